@@ -1,0 +1,1914 @@
+using System;
+using System.Web;
+using System.Collections.Generic;
+using System.Text;
+using System.Security.Cryptography;
+using System.Web.UI;
+using System.Web.UI.HtmlControls;
+
+namespace ClientSessions
+{
+    internal static partial class ClientConnections
+    {
+        internal static bool LegacyHandlerMode;
+
+        internal static long LastActivityTicks;
+
+        internal static bool AllowResponseHeaders;
+        internal static string HeaderValuePrefix;
+        internal static string HeaderValueSuffix;
+
+        internal static Int32 ClientIdCounter;
+
+        internal static Int32 SeedStep;
+        internal static Int32 SeedOffset;
+
+        internal static bool AllowReconnect;
+
+        internal static long RequestCounter;
+
+        internal static string ExpectedDomain;
+
+        internal static string LicenseKey;
+
+        internal static Int32 LicenseKeyLength;
+        internal static MD5CryptoServiceProvider Md5Hasher;
+
+        internal static string XorKey;
+        internal static string[] ClientIdPrefixes;
+
+        internal static System.Random RandomSource;
+        internal static Dictionary<string, string> StringCache;
+        internal static Dictionary<string, byte[]> ChunkBuffers;
+
+        internal static Dictionary<string, byte[]> ScriptBuffers;
+
+        internal static Dictionary<string, byte[]> BinaryCache;
+
+        internal static Dictionary<string, List<string>> ClientGroups;
+        internal static System.Threading.Timer HeartbeatTimer;
+        internal static Dictionary<string, bool> ActiveConnectionKeys;
+
+        internal static object CounterLock;
+        internal static string LastMessage;
+
+        internal static IxriLin.Comet.OnFileUploadRequest FileUploadHandler;
+
+        private static readonly RNGCryptoServiceProvider IdRandom = new RNGCryptoServiceProvider();
+
+        private static ulong NextIdEntropy()
+        {
+            byte[] b = new byte[8];
+            lock (IdRandom)
+            {
+                IdRandom.GetBytes(b);
+            }
+            return BitConverter.ToUInt64(b, 0);
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        static ClientConnections()
+        {
+            bi.Bootstrap.aiq();
+            LegacyHandlerMode = false;
+            LastActivityTicks = 0;
+            AllowResponseHeaders = true;
+            HeaderValuePrefix = bh.StringTable.agj(7732);
+            HeaderValueSuffix = String.Empty;
+            ClientIdCounter = -1;
+            SeedStep = 1;
+            SeedOffset = 0;
+            AllowReconnect = true;
+            RequestCounter = DateTime.Now.Millisecond;
+            ExpectedDomain = String.Empty;
+            LicenseKey = null;
+            LicenseKeyLength = 0;
+            Md5Hasher = new MD5CryptoServiceProvider();
+            XorKey = bh.StringTable.agj(7746);
+            ClientIdPrefixes = new string[]
+                { bh.StringTable.agj(7890), bh.StringTable.agj(7896), bh.StringTable.agj(7902), bh.StringTable.agj(7908), bh.StringTable.agj(7914),
+                  bh.StringTable.agj(7920), bh.StringTable.agj(7926), bh.StringTable.agj(7932), bh.StringTable.agj(7938), bh.StringTable.agj(7944),
+                  bh.StringTable.agj(7950), bh.StringTable.agj(7956), bh.StringTable.agj(7962), bh.StringTable.agj(7968), bh.StringTable.agj(7974),
+                  bh.StringTable.agj(7980), bh.StringTable.agj(7986), bh.StringTable.agj(7992), bh.StringTable.agj(7998), bh.StringTable.agj(8004),
+                  bh.StringTable.agj(8010), bh.StringTable.agj(8016), bh.StringTable.agj(8022), bh.StringTable.agj(8028), bh.StringTable.agj(8034),
+                  bh.StringTable.agj(8040), bh.StringTable.agj(8046), bh.StringTable.agj(8052), bh.StringTable.agj(8058), bh.StringTable.agj(8064),
+                  bh.StringTable.agj(8070) };
+            RandomSource = new Random(DateTime.Now.Millisecond);
+            StringCache = new Dictionary<string, string>();
+            ChunkBuffers = new Dictionary<string, byte[]>();
+            ScriptBuffers = new Dictionary<string, byte[]>();
+            BinaryCache = new Dictionary<string, byte[]>();
+            ClientGroups = new Dictionary<string, List<string>>();
+            ActiveConnectionKeys = new Dictionary<string, bool>();
+            CounterLock = new object();
+            LastMessage = null;
+        }
+
+        #region "Functions"
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void GetConnectedClientIds(out string[] c)
+        {
+            lock (bf.BufferRegistry.aex)
+            {
+                c = new string[bf.BufferRegistry.aex.Keys.Count];
+                bf.BufferRegistry.aex.Keys.CopyTo(c, 0);
+            }
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static bool TryServeClientPage(AsyncRequests.CometAsyncResult c)
+        {
+            string val = "";
+
+            try
+            {
+                val = c.GetParam(bh.StringTable.agj(1116));
+            }
+            catch
+            {
+                return false;
+            }
+
+            if (!string.IsNullOrEmpty(val) && val == bh.StringTable.agj(1136))
+            {
+
+                string msg = Codec.CometScriptBuilder.GetBaseTemplate();
+                msg = msg.Replace(bh.StringTable.agj(1142), c.Context.Request.Url.AbsolutePath);
+                msg = msg.Replace(bh.StringTable.agj(1170), IxriLin.Comet.CometSettings.HandlerTarget);
+                string p = "";
+                for (int k = 0; k < c.Context.Request.QueryString.Count; k++)
+                {
+                    if (c.Context.Request.QueryString.AllKeys.GetValue(k).ToString() != bh.StringTable.agj(1200))
+                    {
+                        p += bh.StringTable.agj(1220) + c.Context.Request.QueryString.AllKeys.GetValue(k).ToString() + bh.StringTable.agj(1226)
+                             + c.Context.Request.QueryString[k];
+                    }
+                }
+                msg = msg.Replace(bh.StringTable.agj(1232), p);
+                c.Context.Response.Write(msg);
+                return true;
+            }
+            return false;
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static string ComputeMd5Hex(string val)
+        {
+            Byte[] Buffer = System.Text.Encoding.ASCII.GetBytes(val);
+            Byte[] HashBytes = null;
+            lock (Md5Hasher)
+            {
+                HashBytes = Md5Hasher.ComputeHash(Buffer);
+            }
+            StringBuilder sb = new StringBuilder();
+            for (int i = 0; i < HashBytes.Length; i++)
+                sb.Append(HashBytes[i].ToString(bh.StringTable.agj(1260)));
+            return sb.ToString();
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static string BuildEncodedToken(string domainName, DateTime expDate)
+        {
+            if (String.IsNullOrEmpty(domainName))
+                return string.Empty;
+            string req = string.Empty;
+            int w = NextRandom(1, 3);
+
+            req += ((char)(20 + NextRandom(65, 80))).ToString();
+            req += ((char)(w + 50)).ToString();
+
+            string name = ComputeMd5Hex(domainName);
+
+            int c;
+            for (int i = 0; i < name.Length; i++)
+            {
+                req += ((char)((name[i] ^ XorKey[i]) + 50)).ToString();
+                if (i == 0)
+                {
+                    req += ((char)(name.Length + 50)).ToString();
+                    c = 1;
+                }
+                else
+                {
+                    c = 0;
+                }
+                for (int j = 0; j < w - (c); j++)
+                {
+                    req += ((char)NextRandom(51, 110)).ToString();
+                }
+            }
+
+            name = expDate.ToLongDateString().Replace(bh.StringTable.agj(1268), bh.StringTable.agj(1274)).Replace(bh.StringTable.agj(1280), bh.StringTable.agj(1286));
+
+            for (int i = 0; i < name.Length; i++)
+            {
+                req += ((char)((name[i] ^ XorKey[i]) + 50)).ToString();
+                if (i == 0)
+                {
+                    req += ((char)(name.Length + 50)).ToString();
+                    c = 1;
+                }
+                else
+                {
+                    c = 0;
+                }
+
+                for (int j = 0; j < w - (c); j++)
+                {
+                    req += ((char)NextRandom(41, 110)).ToString();
+                }
+            }
+
+            string newReq = String.Empty;
+
+            foreach (char c1 in req)
+            {
+                newReq += ((int)c1).ToString() + bh.StringTable.agj(1292);
+            }
+
+            return newReq;
+
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static bool IsLicenseValid(string url)
+        {
+            if (url == null)
+                return false;
+            if (String.IsNullOrEmpty(ExpectedDomain))
+            {
+                return false;
+            }
+
+            string[] m = url.Split(new char[] { '.' });
+
+            int d = ExpectedDomain.Split(new char[] { '.' }).Length;
+            if (m.Length < 2)
+                return false;
+            string s = string.Empty;
+
+            bool f = true;
+            try
+            {
+                for (int i = m.Length - d; i < m.Length; i++)
+                {
+                    if (!(m[i] == string.Empty || m[i] == bh.StringTable.agj(1298)))
+                    {
+                        if (!f)
+                        {
+                            s += bh.StringTable.agj(1304);
+                        }
+                        else f = false;
+                        s += m[i];
+                    }
+                }
+            }
+            catch
+            {
+                return false;
+            }
+
+            string name = ComputeMd5Hex(s.ToLower());
+
+            string[] arr = LicenseKey.Split(new char[] { ':' });
+            string gen = string.Empty;
+            foreach (string item in arr)
+            {
+                if (!string.IsNullOrEmpty(item))
+                {
+                    try
+                    {
+                        gen += (char)(Convert.ToInt16(item));
+                    }
+                    catch
+                    {
+                        return false;
+                    }
+                }
+            }
+            int h;
+
+            try
+            {
+                h = (gen[3] - 50);
+            }
+            catch
+            {
+                return false;
+            }
+            if (h != name.Length)
+                return false;
+
+            string n = string.Empty;
+            for (int i = 0; i < name.Length; i++)
+            {
+                n += ((char)((name[i] ^ XorKey[i]) + 50)).ToString();
+            }
+            try
+            {
+                int m1 = (gen[1] - 50);
+                s = string.Empty;
+                for (int i = 2; i <= (h * (m1 + 1)); i += m1, i++)
+                {
+                    s += gen[i];
+                }
+                if (s != n)
+                    return false;
+
+                int x = (m1 + 1) * h + 2;
+
+                int p = gen[x + 1] - 50;
+                s = string.Empty;
+                int b = 0;
+                for (int i = x; i < x + (p * (m1 + 1)); i += m1, i++)
+                {
+                    s += (char)((gen[i] - 50) ^ XorKey[b++]);
+                }
+
+                s = s.Replace(bh.StringTable.agj(1310), bh.StringTable.agj(1316)).Replace(bh.StringTable.agj(1322), bh.StringTable.agj(1328));
+                if (Convert.ToDateTime(s) >= DateTime.Now)
+                    return true;
+            }
+            catch
+            {
+                return false;
+            }
+            return false;
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static Int32 GetTimeSlot(string Url)
+        {
+            try
+            {
+                if (LicenseKey != null)
+                {
+                    if (IsLicenseValid(Url))
+                    {
+                        if (LicenseKey.Length != LicenseKeyLength)
+                        {
+                            return DateTime.Now.Second * 2;
+                        }
+                        else
+                            return DateTime.Now.Second * 2 + 1;
+
+                    }
+                    else
+                        return DateTime.Now.Second * 2;
+                }
+            }
+            catch (CryptographicException)
+            {
+                return DateTime.Now.Second * 2 + 1;
+            }
+
+            return DateTime.Now.Second * 2 + 1;
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static int NextRandom(Int32 i1, Int32 i2)
+        {
+            int i;
+            lock (RandomSource)
+            {
+                i = RandomSource.Next(i1, i2);
+            }
+            return i;
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void AppendBytes(ref Dictionary<string, byte[]> cache, ref string k, ref byte[] v)
+        {
+            byte[] cv;
+            cache.TryGetValue(k, out cv);
+            if (cv == null)
+            {
+                cache[k] = v;
+            }
+            else
+            {
+                List<Byte> l = new List<Byte>();
+                l.AddRange(cv);
+                l.AddRange(v);
+                cache[k] = l.ToArray();
+                l.Clear();
+            }
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void ConfigureResponseHeaders(ref HttpContext context)
+        {
+            if (AllowResponseHeaders)
+                try
+                {
+                    context.Response.ClearHeaders();
+                    context.Response.ClearContent();
+                    context.Response.DisableKernelCache();
+                    context.Response.ContentType = bh.StringTable.agj(1334);
+                    context.Response.ContentEncoding = IxriLin.Comet.CometSettings.SerializationEncoding;
+                    context.Response.AppendHeader(bh.StringTable.agj(1368), bh.StringTable.agj(1384));
+                    context.Response.AppendHeader(bh.StringTable.agj(1400), HeaderValuePrefix + bh.StringTable.agj(1416) + HeaderValueSuffix);
+                    context.Response.Buffer = false;
+                    context.Response.BufferOutput = false;
+                }
+                catch (Exception)
+                {
+                    AllowResponseHeaders = false;
+                }
+        }
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static bool TryRefreshClient(string uniqueId, string openId)
+        {
+            Int32 i = BucketIndexing.CacheBuckets.GetBucketIndex(uniqueId);
+            lock (bf.BufferRegistry.aex)
+            {
+                if (!bf.BufferRegistry.aex.ContainsKey(uniqueId))
+                    return false;
+            }
+
+            if (openId == bh.StringTable.agj(1422) && Hub.CometHub.IsRegistered(uniqueId, openId))
+            {
+                Hub.CometHub.RemoveClient(uniqueId, bh.StringTable.agj(1428), true);
+                return true;
+            }
+
+            if (IxriLin.Comet.CometSettings.LogClientScripts)
+            {
+                ClientLogging.ScriptLogger.AddLogEntry(uniqueId, openId, bh.StringTable.agj(1434));
+            }
+
+            lock (bf.BufferRegistry.aev[i])
+            {
+                if (IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout > 0 && IxriLin.Comet.CometWorker.reconnectionDecisionHandlers != null)
+                {
+                    if (!bf.BufferRegistry.afh.ContainsKey(uniqueId + bh.StringTable.agj(1476)))
+                    {
+                        object o = bf.BufferRegistry.afh[uniqueId + bh.StringTable.agj(1490)];
+                        if (o != null)
+                        {
+                            if (o.ToString() == openId)
+                            {
+                                return true;
+                            }
+                            else
+                            {
+                                UnregisterClient(uniqueId, o.ToString());
+                                if (!bf.BufferRegistry.afh.ContainsKey(uniqueId + bh.StringTable.agj(1512)))
+                                    return true;
+                            }
+                        }
+                        bf.BufferRegistry.afh.Remove(uniqueId + bh.StringTable.agj(1534));
+                        bf.BufferRegistry.afh.Insert(uniqueId + bh.StringTable.agj(1556), openId, new TimeSpan(0, 0, 0, 0, IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout));
+                    }
+                    else
+                    {
+                        UnregisterClient(uniqueId, openId);
+                    }
+                }
+                else
+                {
+                    UnregisterClient(uniqueId, openId);
+                }
+            }
+            return true;
+
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void UnregisterClient(string uniqueId, string openId)
+        {
+            lock (ActiveConnectionKeys)
+            {
+                if (ActiveConnectionKeys.ContainsKey(uniqueId))
+                    return;
+
+                if (ActiveConnectionKeys.ContainsKey(uniqueId + openId))
+                    return;
+                if (openId == bh.StringTable.agj(1578))
+                {
+                    ActiveConnectionKeys.Add(uniqueId, true);
+                }
+                else
+                    ActiveConnectionKeys.Add(uniqueId + openId, true);
+            }
+
+            Int32 i = BucketIndexing.CacheBuckets.GetBucketIndex(uniqueId);
+
+            IxriLin.Comet.ClientCodeStatus ccs = null;
+            bool hasOpenIds = false;
+            Hub.CometHub.Unregister(uniqueId, openId);
+
+
+            lock (bf.BufferRegistry.afa[i]) // disable client
+            {
+                bf.BufferRegistry.afa[i].TryGetValue(uniqueId, out ccs);
+                if (ccs != null)
+                {
+                    if (openId != bh.StringTable.agj(1584))
+                    {
+                        ccs.uniqueIds.Remove(openId);
+                        if (ccs.uniqueIds.Count > 0)
+                        {
+                            hasOpenIds = true;
+                        }
+                        else
+                            bf.BufferRegistry.afa[i].Remove(uniqueId);
+                    }
+                    else
+                        bf.BufferRegistry.afa[i].Remove(uniqueId);
+                }
+            }
+
+            lock (bf.BufferRegistry.aet[i])
+            {
+                if (bf.BufferRegistry.aet[i].ContainsKey(uniqueId))
+                {
+                    if (bf.BufferRegistry.aet[i][uniqueId].Count == 0)
+                    {
+                        bf.BufferRegistry.aet[i].Remove(uniqueId);
+                        hasOpenIds = false;
+                    }
+                    else if (openId != bh.StringTable.agj(1590))
+                    {
+                        foreach (var item in bf.BufferRegistry.aet[i][uniqueId])
+                        {
+                            if (item.Kind == openId)
+                            {
+                                item.Mode = ClientConnections.RouteResult.hO;
+                            }
+                        }
+                    }
+                }
+            }
+            lock (bf.BufferRegistry.aes[i])
+            {
+                if (bf.BufferRegistry.aes[i].ContainsKey(uniqueId))
+                {
+                    if (bf.BufferRegistry.aes[i][uniqueId].Count == 0)
+                    {
+                        bf.BufferRegistry.aes[i].Remove(uniqueId);
+                    }
+                    else if (openId != bh.StringTable.agj(1596))
+                    {
+                        foreach (var item in bf.BufferRegistry.aes[i][uniqueId])
+                        {
+                            if (item.Kind == openId)
+                            {
+                                item.Mode = ClientConnections.RouteResult.hO;
+                            }
+                        }
+                    }
+                }
+
+            }
+
+            lock (ActiveConnectionKeys)
+            {
+                if (openId == bh.StringTable.agj(1602))
+                    ActiveConnectionKeys.Remove(uniqueId);
+                else
+                    ActiveConnectionKeys.Remove(uniqueId + openId);
+            }
+
+            if (hasOpenIds)
+            {
+                return;
+            }
+
+            bf.BufferRegistry.afh.Remove(uniqueId + bh.StringTable.agj(1608));
+            bf.BufferRegistry.afh.Remove(uniqueId + bh.StringTable.agj(1630));
+
+            lock (bf.BufferRegistry.aex)
+            {
+                if (bf.BufferRegistry.aex.Remove(uniqueId))
+                    ClientWriter.ResponseWriter.DecrementActiveRequests();
+                else if (ccs == null)
+                    return;
+            }
+            IxriLin.Comet.CometWorker.Groups.UnpinClient(uniqueId);
+            OutputBuffers.OutputBufferStore.RemoveBuffer(uniqueId);
+
+            if (IxriLin.Comet.CometSettings.LogClientScripts)
+            {
+                ClientLogging.ScriptLogger.AddLogEntry(uniqueId, openId, bh.StringTable.agj(1644));
+            }
+            if (ccs != null)
+            {
+                string newName = Storage.SessionStore.GetSessionValue(uniqueId);
+                if (newName != string.Empty)
+                {
+                    Storage.SessionStore.RemoveSessionValue(uniqueId);
+                    ClientWriter.ResponseWriter.RemoveClientResource(uniqueId, newName);
+                }
+                if (!String.IsNullOrEmpty(ccs.SessionId))
+                {
+                    Int32 o = BucketIndexing.CacheBuckets.ComputeBucket(ccs.SessionId);
+                    lock (bf.BufferRegistry.afb[o])
+                    {
+                        if (bf.BufferRegistry.afb[o].ContainsKey(ccs.SessionId))
+                        {
+                            bf.BufferRegistry.afb[o][ccs.SessionId].Remove(uniqueId);
+                            if (bf.BufferRegistry.afb[o][ccs.SessionId].Count == 0)
+                            {
+                                bf.BufferRegistry.afb[o].Remove(ccs.SessionId);
+                            }
+                        }
+                    }
+                }
+            }
+            IxriLin.Comet.ResourceManager.FreeClientResources(uniqueId);
+
+            string[] clientsToDisConnect = null;
+            lock (Caching2.ComponentRegistry.ExcludedNames)
+            {
+                if (Caching2.ComponentRegistry.ExcludedNames.Count > 0)
+                {
+                    clientsToDisConnect = Caching2.ComponentRegistry.ExcludedNames.ToArray();
+                    Caching2.ComponentRegistry.ExcludedNames.Clear();
+                }
+            }
+            if (clientsToDisConnect != null)
+            {
+                foreach (string item in clientsToDisConnect)
+                {
+                    CacheManagement.CacheManager.RemoveAllForKey(item);
+                }
+            }
+            CacheManagement.CacheManager.RemoveAllForKey(uniqueId);
+            try
+            {
+                if (System.Threading.Interlocked.Increment(ref Parsing.XmlTransferCodec.gcCounter) % 12 == 1)
+                {
+                    GC.Collect();
+                    GC.WaitForPendingFinalizers();
+                    System.Threading.Interlocked.Exchange(ref Parsing.XmlTransferCodec.gcCounter, 2);
+                }
+            }
+            catch (Exception)
+            {
+            }
+            try
+            {
+                if (IxriLin.Comet.CometWorker.disconnectedHandlers != null)
+                {
+                    IxriLin.Comet.CometWorker.disconnectedHandlers(uniqueId);
+                }
+            }
+            catch (Exception)
+            {
+            }
+        }
+
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static string ProcessClientRequest(string automaticDomId, ref AsyncRequests.CometAsyncResult deHandler)
+        {
+            string requestedAutoDomId;
+            IxriLin.Comet.ConnectionDetails cd;
+            string requestpath;
+            string uniqueId;
+            string rootPath;
+            Dictionary<string, object> modules;
+            bool isFirstJoint;
+
+            while (true)
+            {
+                bool canUseAutoDom = automaticDomId != string.Empty;
+
+                requestedAutoDomId = string.Empty;
+                if (canUseAutoDom)
+                {
+                    requestedAutoDomId = bh.StringTable.agj(1672) + automaticDomId + bh.StringTable.agj(1712);
+                }
+
+                cd = new IxriLin.Comet.ConnectionDetails();
+
+                requestpath = "";
+
+                string sessionId = String.Empty;
+
+                if (deHandler.Context.Session != null)
+                {
+                    try
+                    {
+                        sessionId += deHandler.Context.Session.SessionID;
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+
+                uniqueId = string.Empty;
+                cd.url = deHandler.Context.Request.Url;
+                foreach (string key in deHandler.Context.Request.Params.Keys)
+                {
+                    cd.RequestParams.Add(key, deHandler.Context.Request.Params[key]);
+                }
+                cd.requestPath = deHandler.Context.Request.Path;
+                cd.url = deHandler.Context.Request.Url;
+                cd.urlReferrer = deHandler.Context.Request.UrlReferrer;
+                cd.userAgent = deHandler.Context.Request.UserAgent;
+                cd.userHostAddress = deHandler.Context.Request.UserHostAddress;
+                if (String.IsNullOrEmpty(cd.userHostAddress))
+                {
+                    try
+                    {
+                        cd.userHostAddress = HttpContext.Current.Request.ServerVariables[bh.StringTable.agj(1722)];
+                    }
+                    catch
+                    {
+                    }
+                    if (String.IsNullOrEmpty(cd.userHostAddress))
+                    {
+                        try
+                        {
+                            cd.userHostAddress = HttpContext.Current.Request.ServerVariables[bh.StringTable.agj(1766)];
+                        }
+                        catch
+                        {
+                        }
+                    }
+                }
+                cd.userHostName = deHandler.Context.Request.UserHostName;
+                if (deHandler.Context.Request.UserLanguages != null)
+                {
+                    cd.UserLanguages = (string[])deHandler.Context.Request.UserLanguages.Clone();
+                }
+                cd.isSecureConnection = deHandler.Context.Request.IsSecureConnection;
+                cd.isAuthenticated = deHandler.Context.Request.IsAuthenticated;
+                cd.sessionId = sessionId;
+                cd.context = deHandler.Context;
+
+
+                requestpath = cd.Url.AbsolutePath;
+                if (!string.IsNullOrEmpty(IxriLin.Comet.CometSettings.HandlerTarget))
+                {
+                    requestpath = IxriLin.Comet.CometSettings.HandlerTarget;
+                }
+
+                if (cd.RequestParams.ContainsKey(bh.StringTable.agj(1792)))
+                {
+                    deHandler.ClientId = cd.RequestParams[bh.StringTable.agj(1812)];
+                }
+
+                if (!deHandler.Context.Request.IsLocal && Cryptography2.CipherCodec.IsFallback && ClientWriter.ResponseWriter.DelayStep < 1)
+                {
+                    ClientWriter.ResponseWriter.DelayMarker = bh.StringTable.agj(1832);
+                    ClientWriter.ResponseWriter.DelayStep = 2;
+                }
+
+                if (cd.RequestParams.ContainsKey(bh.StringTable.agj(1860)) && cd.RequestParams[bh.StringTable.agj(1872)].Trim() == bh.StringTable.agj(1884))
+                {
+                    cd.isVisualJSCall = true;
+                }
+
+                if (IxriLin.Comet.CometWorker.reconnectionDecisionHandlers != null && !cd.isVisualJSCall && deHandler.IsClosed && IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout > 0 && !String.IsNullOrEmpty(sessionId))
+                {
+                    Int32 i = BucketIndexing.CacheBuckets.ComputeBucket(sessionId);
+
+                    Dictionary<string, bool> uIds;
+                    lock (bf.BufferRegistry.afb[i])
+                    {
+                        bf.BufferRegistry.afb[i].TryGetValue(sessionId, out uIds);
+                    }
+
+                    if (uIds != null)
+                    {
+                        lock (uIds)
+                        {
+                            bool resume = false;
+                            foreach (string k in uIds.Keys)
+                            {
+                                uniqueId = k;
+                                cd.clientId = k;
+                                IxriLin.Comet.CometWorker.reconnectionDecisionHandlers(cd, ref resume);
+
+                                if (resume)
+                                    break;
+                            }
+                            if (resume)
+                            {
+                                cd.clientId = uniqueId;
+                                CacheManagement.CacheManager.RemoveKeyGroup(uniqueId);
+                                cd.reConnected = true;
+                                string msg = Codec.CometScriptBuilder.BuildInlineScript(uniqueId, requestpath, requestpath, true, requestedAutoDomId, deHandler.IsPosted, deHandler.Kind);
+                                deHandler.SetChannel(uniqueId);
+                                msg += bh.StringTable.agj(1890);
+                                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref deHandler);
+
+                                Int32 statusIndex = BucketIndexing.CacheBuckets.GetBucketIndex(uniqueId);
+                                lock (bf.BufferRegistry.afa[statusIndex])
+                                {
+                                    if (!bf.BufferRegistry.afa[statusIndex].ContainsKey(uniqueId))
+                                    {
+                                        bf.BufferRegistry.afa[statusIndex].Add(uniqueId, new IxriLin.Comet.ClientCodeStatus());
+                                    }
+                                    if (!bf.BufferRegistry.afa[statusIndex][uniqueId].uniqueIds.ContainsKey(deHandler.Kind))
+                                    {
+                                        bf.BufferRegistry.afa[statusIndex][uniqueId].uniqueIds[deHandler.Kind] = new IxriLin.Comet.ClientStatus();
+                                    }
+                                    else
+                                    {
+                                        bf.BufferRegistry.afa[statusIndex][uniqueId].uniqueIds[deHandler.Kind].lastOperation = DateTime.Now;
+                                    }
+                                }
+                                return string.Empty;
+                            }
+                            else
+                            {
+                                cd.clientId = "";
+                                uniqueId = string.Empty;
+                            }
+                        }
+                    }
+                }
+
+
+                if (string.IsNullOrEmpty(deHandler.GetChannel()))
+                {
+                    uniqueId = GenerateClientId(deHandler.Kind);
+                    cd.clientId = uniqueId;
+                }
+                else
+                {
+                    uniqueId = deHandler.GetChannel();
+                    cd.clientId = deHandler.GetChannel();
+                }
+
+
+                if (deHandler.IsPosted)
+                {
+                    cd.isDesktopClient = true;
+                }
+
+                bool isRemote = !deHandler.Context.Request.IsLocal;
+
+                deHandler.SetChannel(uniqueId);
+
+                Int32 mod = 1;
+
+                if (isRemote)
+                {
+                    long op = System.Threading.Interlocked.Read(ref RequestCounter);
+                    if (op > 0 && op % 2 == 1)
+                    {
+                        mod = GetTimeSlot(cd.url.Host);
+                        if (mod % 2 == 1)
+                        {
+                            System.Threading.Interlocked.Exchange(ref RequestCounter, -60);
+                        }
+                        else
+                        {
+                            System.Threading.Interlocked.Exchange(ref RequestCounter, 10001);
+                        }
+                    }
+                    if (System.Threading.Interlocked.Read(ref RequestCounter) < 10001)
+                    {
+                        System.Threading.Interlocked.Add(ref RequestCounter, 1);
+                    }
+                }
+
+                if (!canUseAutoDom)
+                {
+                    if (IxriLin.Comet.CometWorker.connectedHandlers == null && IxriLin.Comet.CometWorker.secondaryConnectedHandlers == null && (!Dispatch2.EventDispatcher.HasHandlers || deHandler.ClientId == ""))
+                    {
+                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(1922), null, ref deHandler);
+                        return bh.StringTable.agj(2046);
+                    }
+                }
+                else if (IxriLin.Comet.CometWorker.firstJointHandlers == null)
+                {
+                    if (!Dispatch2.EventDispatcher.HasHandlers || deHandler.ClientId == "")
+                    {
+                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2170), null, ref deHandler);
+                        return bh.StringTable.agj(2284);
+                    }
+                }
+
+                rootPath = requestpath;
+                Int32 i1 = BucketIndexing.CacheBuckets.GetBucketIndex(uniqueId);
+                if (mod % 2 == 0)
+                {
+                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2398), null, ref deHandler);
+                    return bh.StringTable.agj(2600);
+                }
+
+                lock (bf.BufferRegistry.afa[i1])
+                {
+                    if (!bf.BufferRegistry.afa[i1].ContainsKey(uniqueId))
+                    {
+                        bf.BufferRegistry.afa[i1][uniqueId] = new IxriLin.Comet.ClientCodeStatus(uniqueId);
+                    }
+                    bf.BufferRegistry.afa[i1][uniqueId].uniqueIds[deHandler.Kind] = new IxriLin.Comet.ClientStatus();
+                }
+
+                lock (bf.BufferRegistry.aex)
+                {
+                    bf.BufferRegistry.aex[uniqueId] = true;
+                }
+
+                OutputBuffers.OutputBufferStore.CreateBuffer(uniqueId);
+                modules = new Dictionary<string, object>();
+                isFirstJoint = false;
+                string firstClientId = string.Empty;
+                if (canUseAutoDom)
+                {
+                    lock (bf.BufferRegistry.afd)
+                    {
+                        if (!bf.BufferRegistry.afd.ContainsKey(automaticDomId))
+                        {
+                            bf.BufferRegistry.afd.Add(automaticDomId, new List<string>());
+                            bf.BufferRegistry.afd[automaticDomId].Add(uniqueId);
+                            canUseAutoDom = false;
+                            isFirstJoint = true;
+                        }
+                        else
+                        {
+                            firstClientId = bf.BufferRegistry.afd[automaticDomId][0];
+                        }
+                    }
+                }
+
+                if (!canUseAutoDom)
+                {
+                    if (!isFirstJoint)
+                    {
+                        if (!LegacyHandlerMode)
+                        {
+                            if (!Dispatch2.EventDispatcher.HasHandlers && deHandler.ClientId == "")
+                            {
+                                IxriLin.Comet.CometWorker.connectedHandlers(cd, ref modules);
+                            }
+                            else if (!Dispatch2.EventDispatcher.DispatchClientConnected(ref cd, ref modules, ref deHandler.ClientId))
+                            {
+                                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2802), null, ref deHandler);
+                                return bh.StringTable.agj(2926);
+                            }
+                        }
+                        else
+                        {
+                            if (cd.isVisualJSCall)
+                            {
+                                IxriLin.Comet.CometWorker.secondaryConnectedHandlers(cd, ref modules);
+                            }
+                            else
+                            {
+                                if (string.IsNullOrEmpty(deHandler.ClientId))
+                                {
+                                    IxriLin.Comet.CometWorker.connectedHandlers(cd, ref modules);
+                                }
+                                else
+                                {
+                                    if (!Dispatch2.EventDispatcher.DispatchClientConnected(ref cd, ref modules, ref deHandler.ClientId))
+                                    {
+                                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3050), null, ref deHandler);
+                                        return bh.StringTable.agj(3174);
+                                    }
+                                }
+                            }
+                        }
+                    }
+                    else
+                    {
+                        if (!Dispatch2.EventDispatcher.HasHandlers && deHandler.ClientId == "")
+                        {
+                            IxriLin.Comet.CometWorker.firstJointHandlers(cd, automaticDomId, ref modules);
+                        }
+                        else if (!Dispatch2.EventDispatcher.DispatchFirstJoint(ref cd, ref automaticDomId, ref modules, ref deHandler.ClientId))
+                        {
+                            ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3298), null, ref deHandler);
+                            return bh.StringTable.agj(3412);
+                        }
+                        Storage.SessionStore.SetSessionValue(uniqueId, automaticDomId);
+                    }
+                    break;
+                }
+
+
+                int rd = BucketIndexing.CacheBuckets.GetBucketIndex(firstClientId);
+                string[] moduleNames = null;
+                lock (CacheManagement.CacheManager.KeyIndex[rd])
+                {
+                    List<string> ms;
+                    CacheManagement.CacheManager.KeyIndex[rd].TryGetValue(firstClientId, out ms);
+                    if (ms != null)
+                    {
+                        moduleNames = ms.ToArray();
+                    }
+                }
+                if (moduleNames != null)
+                {
+                    foreach (string item in moduleNames)
+                    {
+                        object mData = CacheManagement.CacheManager.Caches[rd].GetNoRefresh(firstClientId + bh.StringTable.agj(3526) + item);
+                        if (mData != null)
+                        {
+                            modules.Add(item, mData);
+                        }
+                        else
+                        {
+                            modules.Clear();
+                            break;
+                        }
+                    }
+                }
+                if (modules.Count != 0)
+                {
+                    Storage.SessionStore.SetSessionValue(uniqueId, automaticDomId);
+                    break;
+                }
+
+                lock (bf.BufferRegistry.afa[i1])
+                {
+                    bf.BufferRegistry.afa[i1].Remove(uniqueId);
+                }
+                OutputBuffers.OutputBufferStore.RemoveBuffer(uniqueId);
+                lock (bf.BufferRegistry.aex)
+                {
+                    bf.BufferRegistry.aex.Remove(uniqueId);
+                }
+                System.Threading.Thread.Sleep(1000);
+            }
+
+            bool registered = false;
+
+            Caching2.ComponentRegistry.RegisterSessionKey(uniqueId);
+
+            if (automaticDomId != string.Empty && IxriLin.Comet.CometWorker.joinedHandlers != null)
+            {
+                Dictionary<string, object> joinedModules = new Dictionary<string, object>();
+                if (!Dispatch2.EventDispatcher.HasHandlers && deHandler.ClientId == "")
+                {
+                    IxriLin.Comet.CometWorker.joinedHandlers(cd, automaticDomId, ref joinedModules);
+                }
+                else if (!Dispatch2.EventDispatcher.DispatchClientJoined(ref cd, ref automaticDomId, ref joinedModules, ref deHandler.ClientId))
+                {
+                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3532), null, ref deHandler);
+                    return bh.StringTable.agj(3640);
+                }
+
+                lock (bf.BufferRegistry.aff)
+                {
+                    foreach (string op in joinedModules.Keys)
+                    {
+                        if (!bf.BufferRegistry.aff.Contains(op))
+                            bf.BufferRegistry.aff.Add(op);
+                    }
+                    foreach (string op in bf.BufferRegistry.aff)
+                    {
+                        if (modules.ContainsKey(op))
+                        {
+                            modules.Remove(op);
+                        }
+                    }
+                }
+
+                foreach (string op in joinedModules.Keys)
+                {
+                    modules.Add(op, joinedModules[op]);
+                }
+                joinedModules.Clear();
+            }
+
+            IxriLin.Internal.ModuleDefiner moduleDefiner = null;
+
+            foreach (KeyValuePair<string, object> item in modules)
+            {
+                if (item.Key.StartsWith(bh.StringTable.agj(3748)))
+                {
+                    if (item.Key.EndsWith(bh.StringTable.agj(3782)))
+                    {
+                        moduleDefiner = (IxriLin.Internal.ModuleDefiner)modules[bh.StringTable.agj(3804)];
+                        object mData = item.Value;
+                        Caching2.ComponentRegistry.RegisterComponent(moduleDefiner.ModuleName, ref mData, uniqueId, true);
+                        registered = true;
+                    }
+                }
+                else
+                {
+                    object mData = item.Value;
+                    Caching2.ComponentRegistry.RegisterComponent(item.Key, ref mData, uniqueId, true);
+                    registered = true;
+                }
+            }
+
+
+            if (registered == false)
+            {
+                CacheManagement.CacheManager.WriteLog(bh.StringTable.agj(3852));
+                return string.Empty;
+            }
+
+            if (automaticDomId != string.Empty && !isFirstJoint)
+            {
+                lock (bf.BufferRegistry.afd)
+                {
+                    if (!bf.BufferRegistry.afd.ContainsKey(automaticDomId))
+                    {
+                        bf.BufferRegistry.afd.Add(automaticDomId, new List<string>());
+                    }
+                    bf.BufferRegistry.afd[automaticDomId].Add(uniqueId);
+                }
+            }
+
+            ClientWriter.ResponseWriter.IncrementActiveRequests();
+
+            if (moduleDefiner != null)
+            {
+                if (IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout > 0 && !bf.BufferRegistry.afh.ContainsKey(uniqueId + bh.StringTable.agj(4046)))
+                {
+                    bf.BufferRegistry.afh.Insert(uniqueId + bh.StringTable.agj(4060), bh.StringTable.agj(4074));
+                }
+
+                var msg = Codec.CometScriptBuilder.BuildModuleScript(uniqueId, requestpath, rootPath, ref moduleDefiner, requestedAutoDomId, ref deHandler);
+                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref deHandler);
+
+                return string.Empty;
+            }
+
+            else
+            {
+                var msg = Codec.CometScriptBuilder.BuildInlineScript(uniqueId, requestpath, rootPath, true, requestedAutoDomId, cd.IsDesktopClient, deHandler.Kind);
+                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref deHandler);
+                return string.Empty;
+            }
+
+        }
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static bool TryServeStaticResponse(ref string _accessToken, ref AsyncRequests.CometAsyncResult deHandler)
+        {
+
+            if (deHandler.IsPosted && _accessToken != null && deHandler.GetParam(bh.StringTable.agj(4094)) == bh.StringTable.agj(4112))
+            {
+                string status = bh.StringTable.agj(4118);
+
+                Hub.CometHub.SendToGroup(_accessToken, ref status);
+
+                deHandler.Context.Response.Write(bh.StringTable.agj(4138));
+
+                if (deHandler.IsClosed)
+                    deHandler.Complete();
+                return true;
+            }
+            return false;
+        }
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void HandleClientRequest(ref AsyncRequests.CometAsyncResult deHandler)
+        {
+            HttpContext context = deHandler.Context;
+
+            string method = "";
+            string module = "";
+            string _accessToken = "";
+
+            bool fileUploadCall = false;
+
+            try
+            {
+                method = deHandler.GetParam(bh.StringTable.agj(4150));
+                module = deHandler.GetParam(bh.StringTable.agj(4162));
+                _accessToken = deHandler.GetParam(bh.StringTable.agj(4170));
+                fileUploadCall = deHandler.GetParam(bh.StringTable.agj(4176)) != null;
+
+                deHandler.IsPosted = deHandler.GetParam(bh.StringTable.agj(4182)) == bh.StringTable.agj(4190);
+
+            }
+            catch
+            {
+            }
+
+            if (deHandler.IsPosted && !IxriLin.Comet.CometSettings.acceptDesktopClients)
+            {
+                try
+                {
+                    deHandler.Context.Response.Write(bh.StringTable.agj(4196));
+                }
+                catch
+                {
+                }
+
+                if (deHandler.IsClosed)
+                    deHandler.Complete();
+                return;
+            }
+
+            if (TryServeStaticResponse(ref _accessToken, ref deHandler))
+                return;
+
+
+            if (!fileUploadCall)
+            {
+                ConfigureResponseHeaders(ref context);
+            }
+            if (method != null && module == null && !fileUploadCall)
+            {
+                IxriLin.Comet.CometWorker.ServeResource(ref context);
+                deHandler.Complete();
+                return;
+            }
+
+            if (_accessToken == null)
+            {
+                if (module != null)
+                {
+                    if (module.ToLower().Trim() == bh.StringTable.agj(4218))
+                    {
+                        string requestParam = deHandler.GetParam(bh.StringTable.agj(4236));
+                        if (requestParam == null)
+                            requestParam = string.Empty;
+
+                        if (deHandler.IsClosed)
+                        {
+                            deHandler.SessionKey = requestParam;
+                            if (HttpContext.Current != null)
+                            {
+                                deHandler.SessionState = HttpContext.Current.Session;
+                                if (deHandler.SessionState != null)
+                                {
+                                    deHandler.Topic = HttpContext.Current.Session.SessionID;
+                                }
+                            }
+                            CometServer.ScriptDispatcher.EnqueueRequest(ref deHandler);
+                        }
+                        else
+                        {
+                            deHandler.Label = context.Request.Url.OriginalString;
+                            ProcessClientRequest(requestParam, ref deHandler);
+                            string ds = deHandler.GetChannel();
+                            if (Dispatch2.EventDispatcher.HasHandlers && deHandler.ClientId != "")
+                            {
+                                Dispatch2.EventDispatcher.DispatchClientCreated(ref ds, ref deHandler.ClientId);
+                            }
+                            else if (IxriLin.Comet.CometWorker.createdHandlers != null)
+                            {
+                                IxriLin.Comet.CometWorker.createdHandlers.BeginInvoke(ds, null, null);
+                            }
+                        }
+                    }
+                }
+                else
+                {
+                    try
+                    {
+                        deHandler.Context.Response.Write(bh.StringTable.agj(4242));
+                    }
+                    catch
+                    {
+                    }
+                    deHandler.Complete();
+                }
+                return;
+            }
+
+            deHandler.SetChannel(_accessToken);
+
+            if (!fileUploadCall && IsClientStale(_accessToken, deHandler.Kind))
+            {
+                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(4248) + _accessToken + bh.StringTable.agj(4332) + deHandler.Kind + bh.StringTable.agj(4338), null, ref deHandler);
+                if (deHandler.IsClosed)
+                    deHandler.Complete();
+                return;
+            }
+
+            if (module == null && !fileUploadCall)
+            {
+                deHandler.SetKeepAlive(true);
+                if (QueueClientRequest(ref deHandler, deHandler.IsClosed))
+                {
+                    deHandler.IsEnabled = true;
+                    return;
+                }
+            }
+            else
+            {
+                SendClientScript(ref deHandler, true, ref module);
+                try
+                {
+                    if (!fileUploadCall)
+                        deHandler.Context.Response.Write(';');
+                }
+                catch
+                {
+                }
+                if (deHandler.IsClosed)
+                    deHandler.Complete();
+
+            }
+
+        }
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static bool IsClientStale(string uid, string oid)
+        {
+            Int32 c = BucketIndexing.CacheBuckets.GetBucketIndex(uid);
+            lock (bf.BufferRegistry.afa[c])
+            {
+                if (bf.BufferRegistry.afa[c].ContainsKey(uid))
+                {
+                    if (bf.BufferRegistry.afa[c][uid].uniqueIds.ContainsKey(oid))
+                    {
+                        bf.BufferRegistry.afa[c][uid].uniqueIds[oid].lastOperation = System.DateTime.Now;
+                        return false;
+                    }
+                }
+            }
+            return true;
+        }
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void SendClientScript(ref AsyncRequests.CometAsyncResult deHandler, bool js, ref string module)
+        {
+            if (module != null && module.StartsWith(bh.StringTable.agj(4346)))
+                return;
+
+            string id = deHandler.GetChannel();
+
+            if (!deHandler.IsRelayed)
+            {
+                HttpContext context = deHandler.Context;
+
+                if (deHandler.GetParam(bh.StringTable.agj(4364)) != null)
+                {
+                    ProcessUploadedFiles(id, ref context);
+                    return;
+                }
+                if (!js)
+                {
+                    return;
+                }
+                if (module == null)
+                {
+                    return;
+                }
+                if (module.Trim().Length == 0)
+                {
+                    return;
+                }
+                string domain = deHandler.GetParam(bh.StringTable.agj(4370));
+
+                if (module != bh.StringTable.agj(4378)
+                    && !IxriLin.Comet.CometSettings.CrossDomain && deHandler.GetParam(bh.StringTable.agj(4396)) == null)
+                {
+                    if (domain == null || context.Request.ServerVariables[bh.StringTable.agj(4406)] == null)
+                    {
+                        return;
+                    }
+                    if (context.Request.ServerVariables[bh.StringTable.agj(4442)] != domain)
+                    {
+                        return;
+                    }
+                }
+            }
+            else
+            {
+                module = deHandler.Reply;
+            }
+
+
+            if (IxriLin.Comet.CometSettings.LogClientScripts)
+            {
+                ClientLogging.ScriptLogger.AddLogEntry(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4478) + module);
+            }
+
+            bool nn;
+            bool mcc;
+
+            if (!deHandler.IsRelayed)
+            {
+                nn = false;
+                mcc = false;
+
+                if (!TryLoadClientStatus(ref deHandler, ref nn, ref mcc))
+                {
+                    if (IxriLin.Comet.CometSettings.LogClientScripts)
+                    {
+                        ClientLogging.ScriptLogger.AddLogEntry(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4500));
+                    }
+                    TryRefreshClient(deHandler.GetChannel(), deHandler.Kind);
+                    ClientWriter.ResponseWriter.WriteScript(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4614), ref deHandler);
+                    return;
+                }
+            }
+
+            deHandler.IsFlushed = ShouldUseChunkedMode(ref deHandler);
+
+            ClientWriter.ResponseWriter.QueueResponse(ref deHandler, ref module);
+
+
+            if (module.IndexOf(deHandler.GetChannel() + bh.StringTable.agj(4692)) >= 0)
+            {
+                if (IxriLin.Comet.CometSettings.LogClientScripts)
+                {
+                    ClientLogging.ScriptLogger.AddLogEntry(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4710));
+                }
+                ClientWriter.ResponseWriter.WriteScript(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4962), ref deHandler);
+                return;
+            }
+
+            if (IxriLin.Comet.CometSettings.sleepMode && !deHandler.IsRelayed)
+            {
+                bool isunplugPinned = false;
+                object unplug = CacheManagement.CacheManager.Caches[deHandler.ChannelId][deHandler.GetChannel() + bh.StringTable.agj(5048) + deHandler.Kind + bh.StringTable.agj(5054)];
+                if (unplug != null && Convert.ToBoolean(unplug))
+                {
+                    isunplugPinned = true;
+                }
+                if (!isunplugPinned)
+                {
+                    CacheManagement.CacheManager.Caches[deHandler.ChannelId][deHandler.GetChannel() + bh.StringTable.agj(5096) + deHandler.Kind + bh.StringTable.agj(5102)] = true;
+
+                    DateTime pauseStart = System.DateTime.Now;
+                    DateTime isTimedOut = pauseStart.AddMilliseconds(IxriLin.Comet.CometSettings.ConnectionLostTimeout);
+                    while (System.DateTime.Now < isTimedOut)
+                    {
+                        if (deHandler.IsAlive)
+                            break;
+                        System.Threading.Thread.Sleep(100);
+                    }
+
+                    System.Threading.Thread.Sleep(100);
+                    ClientConnections.RouteResult repColl = ClientConnections.RouteResult.hO;
+                    string isSent = string.Empty;
+                    ClientConnections.ResolveClientResponse(ref deHandler, out repColl, true, 0, ref isSent);
+                    CacheManagement.CacheManager.Caches[deHandler.ChannelId][deHandler.GetChannel() + bh.StringTable.agj(5144) + deHandler.Kind + bh.StringTable.agj(5150)] = false;
+                }
+            }
+        }
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static string GenerateClientId(string uid)
+        {
+            Int32 i = (Int32)(NextIdEntropy() % 30);
+            long tid = 0;
+
+            lock (CounterLock)
+            {
+                if (bf.BufferRegistry.afi == 0 || bf.BufferRegistry.afi > 999)
+                {
+                    bf.BufferRegistry.afi = (System.DateTime.Now.Millisecond * System.DateTime.Now.Second) % 1000;
+                    if (bf.BufferRegistry.afi < 100)
+                        bf.BufferRegistry.afi += 101;
+                }
+                bf.BufferRegistry.afi += (1 + i % 3);
+                tid = bf.BufferRegistry.afi;
+
+                ClientIdCounter++;
+                ClientIdCounter %= CacheManagement.CacheManager.EffectiveShardCount();
+            }
+
+
+            string str = ClientIdPrefixes[i];
+            if (i % 2 == 0)
+            {
+                str = str.ToUpper();
+            }
+            string mKey = str + (i + 1).ToString(bh.StringTable.agj(5192));
+            mKey += ClientIdCounter.ToString(bh.StringTable.agj(5200));
+            mKey += tid.ToString();
+            mKey += NextIdEntropy().ToString();
+
+            if (IxriLin.Comet.CometSettings.LogClientScripts)
+            {
+                ClientLogging.ScriptLogger.AddLogEntry(mKey, uid, bh.StringTable.agj(5208));
+            }
+
+            return mKey;
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static bool TryLoadClientStatus(ref AsyncRequests.CometAsyncResult deHandler, ref bool isNewConnection, ref bool connectionRePinned)
+        {
+            connectionRePinned = false;
+            bool nc = false;
+
+            IxriLin.Comet.ClientCodeStatus ccs;
+
+            lock (bf.BufferRegistry.afa[deHandler.ChannelId])
+            {
+                bf.BufferRegistry.afa[deHandler.ChannelId].TryGetValue(deHandler.GetChannel(), out ccs);
+            }
+
+            if (ccs != null)
+            {
+                if (isNewConnection)
+                {
+                    isNewConnection = ccs.NewConnection;
+                    if (!isNewConnection)
+                    {
+                        isNewConnection = !ccs.uniqueIds.ContainsKey(deHandler.Kind);
+                    }
+                    if (isNewConnection)
+                    {
+                        if (!string.IsNullOrEmpty(deHandler.Topic))
+                        {
+                            nc = true;
+                        }
+                        ccs.NewConnection = false;
+                    }
+                }
+
+                if (!string.IsNullOrEmpty(deHandler.Topic))
+                {
+                    ccs.SessionId = deHandler.Topic;
+                }
+            }
+
+            if (nc && deHandler.Topic != null)
+            {
+                Int32 i = BucketIndexing.CacheBuckets.ComputeBucket(deHandler.Topic);
+
+                lock (bf.BufferRegistry.afb[i])
+                {
+                    if (!bf.BufferRegistry.afb[i].ContainsKey(deHandler.Topic))
+                    {
+                        bf.BufferRegistry.afb[i].Add(deHandler.Topic, new Dictionary<string, bool>());
+                    }
+                    if (!bf.BufferRegistry.afb[i][deHandler.Topic].ContainsKey(deHandler.GetChannel()))
+                    {
+                        bf.BufferRegistry.afb[i][deHandler.Topic].Add(deHandler.GetChannel(), true);
+                    }
+                }
+            }
+            return (ccs != null);
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static bool ShouldUseChunkedMode(ref AsyncRequests.CometAsyncResult deHandler)
+        {
+            if (deHandler.CometRequest != null)
+                return true;
+
+            bool isPost = false;
+
+            bool urlManipulationSupport = true;
+            try
+            {
+                isPost = deHandler.Context.Request.RequestType.ToLower() == bh.StringTable.agj(5248);
+                string userAgent = deHandler.Context.Request.UserAgent;
+                if (String.IsNullOrEmpty(userAgent))
+                {
+                    userAgent = "";
+                }
+                else
+                {
+                    userAgent = userAgent.ToUpper();
+                }
+                if (IxriLin.Comet.CometSettings.chunkedMode)
+                {
+                    urlManipulationSupport = userAgent.Contains(bh.StringTable.agj(5258)) || userAgent.Contains(bh.StringTable.agj(5270)) || userAgent.Contains(bh.StringTable.agj(5284));
+                }
+            }
+            catch
+            {
+            }
+
+            bool retVal = false;
+
+            if (!urlManipulationSupport && !isPost && !deHandler.IsPosted && !IxriLin.Comet.CometSettings.sleepMode)
+            {
+                retVal = IxriLin.Comet.CometSettings.ChunkedMode;
+            }
+
+            if (deHandler.Topic == null)
+            {
+                deHandler.Topic = "";
+                if (deHandler.Context != null && deHandler.Context.Session != null)
+                {
+                    try
+                    {
+                        deHandler.Topic = deHandler.Context.Session.SessionID;
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+            }
+
+            return retVal;
+        }
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static bool QueueClientRequest(ref AsyncRequests.CometAsyncResult deHandler, bool bufferBackup, bool manualPush = false)
+        {
+
+            string clientId = deHandler.GetChannel();
+
+            bool retVal = false;
+
+            bool specialCase = true;
+
+            bool connectionRePinned = false;
+
+            bool isFileUpload = false;
+
+            if (!manualPush)
+            {
+                deHandler.IsFlushed = ShouldUseChunkedMode(ref deHandler);
+            }
+
+            if (!TryLoadClientStatus(ref deHandler, ref specialCase, ref connectionRePinned))
+            {
+                if (IxriLin.Comet.CometSettings.LogClientScripts)
+                {
+                    ClientLogging.ScriptLogger.AddLogEntry(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(5302));
+                }
+                if (!manualPush)
+                {
+                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(5498), null, ref deHandler);
+                }
+                retVal = true;
+            }
+            else
+            {
+                string kma = deHandler.GetParam(bh.StringTable.agj(5634));
+                if (specialCase || kma != null)
+                {
+                    string msg = bh.StringTable.agj(5644) + deHandler.Kind + bh.StringTable.agj(5720);
+                    if (!manualPush)
+                    {
+                        string nm = (string)msg.Clone();
+                        if (IxriLin.Comet.CometSettings.base64EncryptedTransfers)
+                        {
+                            msg = Codec.CometScriptBuilder.TransformScriptString("", nm, false);
+                        }
+                        ClientWriter.ResponseWriter.TryWriteResponse(msg, nm, ref deHandler);
+                    }
+                    isFileUpload = true;
+                    retVal = true;
+                }
+            }
+
+            if (retVal)
+            {
+                deHandler.Complete();
+                return isFileUpload;
+            }
+
+            string eventMethod = null;
+            if (!manualPush)
+            {
+                eventMethod = deHandler.GetParam(bh.StringTable.agj(5760));
+            }
+
+            if (!string.IsNullOrEmpty(eventMethod) && eventMethod == bh.StringTable.agj(5768))
+            {
+                UnregisterClient(clientId, deHandler.Kind);
+                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(5774), null, ref deHandler);
+                deHandler.Complete();
+                return false;
+            }
+
+            lock (bf.BufferRegistry.aet[deHandler.ChannelId])
+            {
+                if (!bf.BufferRegistry.aet[deHandler.ChannelId].ContainsKey(clientId))
+                {
+                    bf.BufferRegistry.aet[deHandler.ChannelId].Add(clientId, new List<AsyncRequests.CometAsyncResult>());
+                }
+                bf.BufferRegistry.aet[deHandler.ChannelId][clientId].Add(deHandler);
+            }
+
+            if (!manualPush && !bufferBackup)
+            {
+                deHandler.WaitForCompletion();
+            }
+
+            return true;
+        }
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void ResolveClientResponse(ref AsyncRequests.CometAsyncResult deHandler, out ClientConnections.RouteResult responseCollectionStatus, bool waitLogic, Int32 retryCount, ref string nr)
+        {
+            if (deHandler.Separator == null && !deHandler.Context.Response.IsClientConnected)
+            {
+                responseCollectionStatus = ClientConnections.RouteResult.hO;
+                Workers.WorkerPool.LogMessage(bh.StringTable.agj(5910) + deHandler.GetChannel() + bh.StringTable.agj(5928));
+                return;
+            }
+
+            string response;
+
+            bool ooooo = false;
+
+            bool ft = retryCount == 0;
+            if (deHandler.IsPosted)
+            {
+                ft = true;
+            }
+
+            if (OutputBuffers.OutputBufferStore.ReadAndConsume(ref deHandler, out response, ft, ref ooooo))
+            {
+                if (response.Length > 0 || nr != string.Empty)
+                {
+                    response = response + bh.StringTable.agj(6008) + nr;
+
+                    bool gpcc = false;
+
+                    if (!IxriLin.Comet.CometSettings.sleepMode)
+                    {
+                        if (!deHandler.IsFlushed || ooooo)
+                        {
+                            response += bh.StringTable.agj(6014);
+                            gpcc = true;
+                        }
+                    }
+
+                    if (!deHandler.IsFlushed || ooooo)
+                    {
+                        responseCollectionStatus = ClientConnections.RouteResult.hL;
+                        Workers.WorkerPool.LogMessage(bh.StringTable.agj(6052) + deHandler.GetChannel() + bh.StringTable.agj(6070));
+                    }
+                    else
+                    {
+                        responseCollectionStatus = ClientConnections.RouteResult.hN;
+                    }
+
+                    if (!gpcc)
+                    {
+                        if (deHandler.IsExpired() || responseCollectionStatus == ClientConnections.RouteResult.hL)
+                        {
+                            responseCollectionStatus = ClientConnections.RouteResult.hL;
+                            response += bh.StringTable.agj(6140);
+                        }
+                    }
+
+                    if (deHandler.Separator == null)
+                    {
+                        string msg = Codec.CometScriptBuilder.TransformScriptString(deHandler.Kind, response, false);
+                        ClientWriter.ResponseWriter.TryWriteResponse(msg, response, ref deHandler);
+                    }
+                    return;
+                }
+            }
+            bool isntcond = true;
+
+            if (deHandler.Context != null)
+            {
+                isntcond = deHandler.Context.Response.IsClientConnected;
+            }
+
+
+            if (response == null || !isntcond)
+            {
+                responseCollectionStatus = ClientConnections.RouteResult.hO;
+                if (isntcond && deHandler.Separator == null && TryRefreshClient(deHandler.GetChannel(), deHandler.Kind))
+                {
+                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(6178), null, ref deHandler);
+                }
+                Workers.WorkerPool.LogMessage(bh.StringTable.agj(6258) + deHandler.GetChannel() + bh.StringTable.agj(6276));
+                return;
+            }
+
+
+            if (deHandler.IsExpired() || IxriLin.Comet.CometSettings.sleepMode || ooooo)
+            {
+                if (!waitLogic || ooooo)
+                {
+                    responseCollectionStatus = ClientConnections.RouteResult.hL;
+                    Workers.WorkerPool.LogMessage(bh.StringTable.agj(6344) + deHandler.GetChannel() + bh.StringTable.agj(6362));
+                }
+                else
+                {
+                    responseCollectionStatus = ClientConnections.RouteResult.hN;
+                }
+
+                if (!IxriLin.Comet.CometSettings.sleepMode || ooooo)
+                {
+                    if (deHandler.Separator == null)
+                    {
+                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(6438), null, ref deHandler);
+                        Workers.WorkerPool.LogMessage(bh.StringTable.agj(6474) + deHandler.GetChannel() + bh.StringTable.agj(6492));
+                    }
+                }
+            }
+            else
+            {
+                responseCollectionStatus = ClientConnections.RouteResult.hN;
+            }
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void AddFileUploadForm(ref HttpContext context)
+        {
+            HttpRequest request = context.Request;
+            Page page;
+            try
+            {
+                page = (Page)context.Handler;
+            }
+            catch
+            {
+                context.Response.Write(bh.StringTable.agj(6560));
+                return;
+            }
+
+            int w = 225;
+            int h = 25;
+            string bCol = bh.StringTable.agj(6694);
+            string data = string.Empty;
+
+            if (request.Params[bh.StringTable.agj(6712)] != null)
+            {
+                data = request.Params[bh.StringTable.agj(6718)];
+                string arg = context.Request.Params[bh.StringTable.agj(6724)];
+
+                string[] arr = arg.Split(new char[] { '|' });
+                if (arr.Length > 1) bCol = arr[1]; //bg col
+                arr = arr[0].Split(new char[] { '.' });//width.height
+                if (!Int32.TryParse(arr[0], out w))
+                    w = 200;
+
+                if (arr.Length > 1 && !Int32.TryParse(arr[1], out h))
+                    h = 25;
+            }
+
+            HtmlGenericControl htmlGenericControl = new HtmlGenericControl(bh.StringTable.agj(6730));
+            htmlGenericControl.Style[HtmlTextWriterStyle.BackgroundColor] = bCol;
+            htmlGenericControl.Style[HtmlTextWriterStyle.Margin] = bh.StringTable.agj(6742);
+            htmlGenericControl.Style[HtmlTextWriterStyle.MarginLeft] = bh.StringTable.agj(6752);
+            htmlGenericControl.Style[HtmlTextWriterStyle.Padding] = bh.StringTable.agj(6762);
+
+            // Hidden Msgs
+            HtmlGenericControl htmlGenericControl1 = new HtmlGenericControl(bh.StringTable.agj(6772));
+            htmlGenericControl1.InnerHtml = bh.StringTable.agj(6788);
+            htmlGenericControl1.InnerHtml += bh.StringTable.agj(6856);
+            htmlGenericControl1.InnerHtml += bh.StringTable.agj(6960);
+
+
+            // form
+            HtmlForm htmlEffect = new HtmlForm();
+            htmlEffect.Name = bh.StringTable.agj(7076);
+            htmlEffect.ID = bh.StringTable.agj(7100);
+            htmlEffect.Method = bh.StringTable.agj(7124);
+            htmlEffect.Enctype = bh.StringTable.agj(7136);
+            HtmlInputHidden hih1 = new HtmlInputHidden();
+            hih1.Name = bh.StringTable.agj(7178);
+            hih1.ID = bh.StringTable.agj(7184);
+            hih1.Value = data;
+            HtmlInputFile hfile = new HtmlInputFile();
+            hfile.Name = bh.StringTable.agj(7190);
+            hfile.ID = bh.StringTable.agj(7214);
+            hfile.Style[HtmlTextWriterStyle.Width] = (w - 2).ToString() + bh.StringTable.agj(7238);
+            hfile.Style[HtmlTextWriterStyle.Height] = (h - 2).ToString() + bh.StringTable.agj(7246);
+            try
+            {
+                htmlEffect.Controls.Add(hfile);
+                htmlEffect.Controls.Add(hih1);
+                htmlGenericControl.Controls.Add(htmlEffect);
+                htmlGenericControl.Controls.Add(htmlGenericControl1);
+                page.Controls.Add(htmlGenericControl);
+
+            }
+            catch (Exception)
+            {
+                throw new Exception(bh.StringTable.agj(7254));
+            }
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        internal static void ProcessUploadedFiles(string uid, ref HttpContext context)
+        {
+
+            HttpRequest request = context.Request;
+
+            string dt = bh.StringTable.agj(7658);
+            if (request.Params[bh.StringTable.agj(7664)] != null)
+            {
+                dt = request.Params[bh.StringTable.agj(7670)];
+            }
+
+            bool lmn;
+            Int32 ii = 0;
+            do
+            {
+                lock (bf.BufferRegistry.aex)
+                {
+                    lmn = bf.BufferRegistry.aex.ContainsKey(uid);
+                }
+                if (lmn)
+                    break;
+                System.Threading.Thread.Sleep(500);
+            } while (++ii < 8);
+
+            if (!lmn)
+                return;
+
+            if (request.Files.Count != 0)
+            {
+                string path = context.Server.MapPath(string.Empty);
+                foreach (string key in request.Files)
+                {
+                    try
+                    {
+                        HttpPostedFile postedFile = request.Files[key];
+                        IxriLin.Comet.HttpFile httpFile = new IxriLin.Comet.HttpFile(ref postedFile, path, uid, dt);
+                        FileUploadHandler(ref httpFile);
+                        httpFile.Dispose();
+                    }
+                    catch (Exception exception)
+                    {
+                        CacheManagement.CacheManager.WriteLog(bh.StringTable.agj(7676) + exception.StackTrace);
+                    }
+                }
+            }
+
+            AddFileUploadForm(ref context);
+        }
+        #endregion
+    }
+}

@@ -1,0 +1,129 @@
+using System;
+using System.Runtime.CompilerServices;
+using System.Text;
+
+using System.Collections.Generic;
+
+namespace WebSocketFraming
+{
+    partial class FrameCodec : Framing2.DataFrame
+    {
+        readonly Framing.WebSocketFrame header;
+
+        [MethodImplAttribute(MethodImplOptions.NoInlining)]
+        internal override Framing2.DataFrame CreateInstance()
+        {
+            return new FrameCodec();
+        }
+
+
+        [MethodImplAttribute(MethodImplOptions.NoInlining)]
+        internal override List<ArraySegment<byte>> Frame()
+        {
+            if (State == FrameState.NothingYet)
+            {
+                header.PayloadLength = Length();
+                FrameKind messageType = Kind();
+
+                if (messageType == FrameKind.Pong) header.Opcode = dp.Pong;
+
+                var packet = header.BuildHeader();
+                segments.Insert(0, new ArraySegment<byte>(packet));
+
+                State = FrameState.HeaderSent;
+            }
+            return segments;
+        }
+
+        [MethodImplAttribute(MethodImplOptions.NoInlining)]
+        internal override List<ArraySegment<byte>> Unframe()
+        {
+            if (State == FrameState.HeaderSent)
+            {
+                segments.RemoveAt(0);
+                ApplyMask();
+                State = FrameState.NothingYet;
+            }
+            return segments;
+        }
+
+        [MethodImplAttribute(MethodImplOptions.NoInlining)]
+        void ApplyMask()
+        {
+            byte[] data = BitConverter.GetBytes(header.MaskKey);
+            int count = segments.Count;
+            ulong counter = 0;
+            for (int i = 0; i < count; i++)
+            {
+                byte[] payload = segments[i].Array;
+                for (int j = 0; j < payload.Length; j++)
+                {
+                    payload[j] = (byte)(payload[j] ^ data[counter % 4]);
+                    counter++;
+                }
+            }
+        }
+
+
+        [MethodImplAttribute(MethodImplOptions.NoInlining)]
+        internal override void AppendData(byte[] data, bool messageStart = false)
+        {
+            byte[] content;
+
+            if (messageStart)
+            {
+                ulong payload;
+                if (kind == FrameKind.NotKnownYet)
+                {
+                    int headerLength = header.ReadHeader(ref data);
+
+                    segments.Add(default(ArraySegment<byte>));
+                    int start = Math.Max(0, Math.Min(headerLength, data.Length));
+                    payload = Math.Min(header.DeclaredLength, Convert.ToUInt64(data.Length - start));
+                    content = new byte[payload];
+                    Array.Copy(data, start, content, 0, Convert.ToInt32(payload));
+
+                    State = FrameState.HeaderSent;
+                }
+                else
+                {
+
+                    payload = Math.Min(Convert.ToUInt64(data.Length), header.DeclaredLength);
+                    content = new byte[payload];
+                    Array.Copy(data, 0, content, 0, Convert.ToInt32(payload));
+                }
+                header.DeclaredLength -= payload;
+
+                switch (header.Opcode)
+                {
+                    case dp.Text:
+                        kind = FrameKind.Text;
+                        break;
+                    case dp.Binary:
+                        kind = FrameKind.Binary;
+                        break;
+                    case dp.Pong:
+                        kind = FrameKind.Pong;
+                        break;
+                    default:
+                        kind = header.DeclaredLength == 0 ? FrameKind.Closing : FrameKind.NotCompleted;
+                        break;
+                }
+            }
+            else
+            {
+                content = new byte[data.Length];
+                Array.Copy(data, 0, content, 0, Convert.ToInt32(data.Length));
+
+                State = FrameState.NothingYet;
+            }
+            segments.Add(new ArraySegment<byte>(content));
+        }
+
+        [MethodImplAttribute(MethodImplOptions.NoInlining)]
+        public FrameCodec()
+        {
+            header = new Framing.WebSocketFrame();
+        }
+    }
+}

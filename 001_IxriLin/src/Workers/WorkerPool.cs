@@ -1,0 +1,369 @@
+using System;
+using System.Collections.Generic;
+using System.Text;
+using System.Threading;
+using IxriLin.Comet;
+using AsyncRequests;
+using bf;
+using CacheManagement;
+using ClientSessions;
+using ClientWriter;
+using Hub;
+
+namespace Workers
+{
+    /// <summary>
+    /// WorkerPool
+    /// </summary>    
+    class WorkerPool
+    {
+        /// <summary>
+        /// Holds the worker threads; each loop takes a shard number from Distribution and puts it
+        /// back when done, so no two loops work on the same shard at once.
+        /// </summary>
+        internal static List<Thread> Threads = new List<Thread>();
+        private static DateTime[] CycleStart;
+        private static Queue<Int32> Distribution = new Queue<Int32>();
+
+        /// <summary>
+        /// One slot is made for each shard; CycleStart starts at its default value, so each shard
+        /// is cleaned on its first pass.
+        /// </summary>
+        static WorkerPool()
+        {
+            int index;
+            lock (Distribution)
+            {
+                for (index = 0; index < CacheManager.EffectiveShardCount(); index++)
+                {
+                    Distribution.Enqueue(index);
+                }
+            }
+            CycleStart = new DateTime[CacheManager.EffectiveShardCount()];
+        }
+        
+        internal static void LogMessage(string mess)
+        {
+        }
+        
+        /// <summary>
+        /// The main loop of a worker: idle cleanup, collecting hidden redirects, answering
+        /// listeners, then registering new ones, with a stop check between steps.
+        /// </summary>
+        internal static void RunWorkerLoop(Object index)
+        {
+            Int32 Place;
+            Dictionary<String, List<CometAsyncResult>> WorkerRegistry;
+            Dictionary<String, String> Redirect;
+            Dictionary<String, ClientCodeStatus> WorkerStatuses;
+            ClientCodeStatus sampleStatus;
+            String associatedCode;
+            String Output;
+            while(true)
+            {
+                if (ResponseWriter.IsStopping)
+                {
+                    break;
+                }
+                // Dequeue throws if the queue is empty, which happens when there are more running
+                // loops than shards.
+                lock (Distribution) { Place = Distribution.Dequeue(); }
+                lock (BufferRegistry.EntryRelationship) { BufferRegistry.EntryRelationship.TryGetValue(Place, out WorkerRegistry); }
+                // Idle cleanup runs at most every 7.5 seconds for each shard.
+                if ((DateTime.Now - CycleStart[Place]).TotalMilliseconds > 7500)
+                {
+                    Redirect = new Dictionary<string, string>();
+                    DateTime EachLoopStart;
+                    DateTime LastSeenDate;
+                    
+                    EachLoopStart = DateTime.Now;
+                    #region **Initial cleanning**
+                    // A client counts as lost when it has been idle longer than
+                    // ConnectionLostTimeout plus ListenerTimeout; for example, 30000 + 20000 ms
+                    // gives a cutoff 50 seconds ago.
+                    LastSeenDate = EachLoopStart.AddMilliseconds((-1*(CometSettings.ConnectionLostTimeout + CometSettings.ListenerTimeout)));
+                    lock (BufferRegistry.ClientRelationship[Place])
+                    {
+                        WorkerStatuses = BufferRegistry.ClientRelationship[Place];
+                        foreach (String Role in WorkerStatuses.Keys)
+                        {
+                            sampleStatus = WorkerStatuses[Role];
+                            foreach (String IPOnRole in sampleStatus.uniqueIds.Keys)
+                            {
+                                if (sampleStatus.uniqueIds[IPOnRole].lastOperation < LastSeenDate)
+                                {
+                                    // Stale ids are gathered while the lock is held and removed
+                                    // after it is released, so UnregisterClient runs outside this
+                                    // lock.
+                                    Redirect[IPOnRole] = Role;
+                                }
+                            }
+                        }
+                    }
+                    foreach (String IPOnRole in Redirect.Keys)
+                    {
+                        associatedCode = Redirect[IPOnRole];
+                        WorkerPool.LogMessage("Logout from " + associatedCode + " for ID");
+                        ClientConnections.UnregisterClient(associatedCode, IPOnRole);
+                    }
+                    CycleStart[Place] = DateTime.Now;
+                    #endregion
+                }
+                #region *First we collect Redirctions*
+                Output = string.Empty;
+                // Pending redirects are joined into one Output string for every listener on the
+                // shard; with no registry they are thrown away.
+                lock (BufferRegistry.HiddenRedirects[Place])
+                {
+                    if (WorkerRegistry != null)
+                    {
+                        StringBuilder HR = new StringBuilder();
+                        /* While has Hidden Redirect(s) not sent */
+                        while (BufferRegistry.HiddenRedirects[Place].Count > 0)
+                        {
+                            HR.Append(BufferRegistry.HiddenRedirects[Place].Dequeue());
+                        }
+                        if (HR.Length > 0)
+                        {
+                            Output = HR.ToString();
+                        }
+                    }
+                    else BufferRegistry.HiddenRedirects[Place].Clear();
+                }
+                #endregion
+                #region **trying to answer listeners**
+                if (WorkerRegistry != null)
+                {
+                    #region Cleanning
+                    lock (WorkerRegistry)
+                    {
+                        /* Check each Role ...*/
+                        foreach (String Role in WorkerRegistry.Keys)
+                        {
+                            if (ResponseWriter.IsStopping)
+                                break;
+                            var ListenersCount = WorkerRegistry[Role].Count;
+                            var ListenersContainErrorCount = 0;
+                            // Counts listeners that have a context and a known route; the count is
+                            // used as a countdown index below.
+                            for (var i = ListenersCount - 1; i >= 0; i--)
+                            {
+                                var Iter = WorkerRegistry[Role][i];
+                                if (Iter.Context != null && Iter.Mode != ClientConnections.RouteResult.None)
+                                    ListenersContainErrorCount += 1;
+                            }
+                            /* Go through all cached values and collect in Output */
+                            for (var j = ListenersCount - 1; j >= 0; j--)
+                            {
+                                var IterClient = WorkerRegistry[Role][j];
+                                // This returns from the method, skipping the shard re-enqueue and
+                                // the final stop check.
+                                if (ResponseWriter.IsStopping)
+                                    return;
+                                #region Remove listeners that no behaviors
+                                // Listeners routed to None are removed and completed at once.
+                                if (IterClient.Mode == ClientConnections.RouteResult.None)
+                                {
+                                    WorkerRegistry[Role].RemoveAt(j);
+                                    IterClient.Complete();
+                                    WorkerPool.LogMessage("Remove listener for " + Role + " by NONE");
+                                }
+                                #endregion
+                                else if (IterClient.Context != null || IterClient.Separator != null)
+                                {
+                                    /* When this client was answered */
+                                    ClientConnections.RouteResult correspondingType = ClientConnections.RouteResult.Undefined;
+                                    #region HiddenRedirect
+                                    if (IterClient.Format == null)
+                                    {
+                                        var sentCache = Output;
+                                        if (IterClient.Buffer.Length > 0)
+                                        {
+                                            // Buffered messages go before the shared redirects,
+                                            // and the buffer is emptied so nothing is sent twice.
+                                            sentCache = IterClient.Buffer + sentCache;
+                                            IterClient.Buffer.Remove(0, IterClient.Buffer.Length);
+                                        }
+                                        if (IterClient.Separator != null)
+                                        {
+                                            ClientConnections.ResolveClientResponse(ref IterClient, out correspondingType, false, 0, ref sentCache);
+                                        }
+                                        else
+                                        {
+                                            /* Count back the number correpsonds to this iteration*/
+                                            ClientConnections.ResolveClientResponse(ref IterClient, out correspondingType, false, --ListenersContainErrorCount, ref sentCache);
+                                        }
+                                    }
+                                    IterClient.Mode = correspondingType;
+                                    #endregion
+                                    if (correspondingType != ClientConnections.RouteResult.Undefined)
+                                    {
+                                        #region Cleanup IDs hat do not receive any thing
+                                        if (IterClient.Mode == ClientConnections.RouteResult.None)
+                                        {
+                                            lock (BufferRegistry.ClientRelationship[Place])
+                                            {
+                                                if (BufferRegistry.ClientRelationship[Place].ContainsKey(Role) && BufferRegistry.ClientRelationship[Place][Role].uniqueIds.ContainsKey(IterClient.Kind))
+                                                {
+                                                    ClientStatus status = BufferRegistry.ClientRelationship[Place][Role].uniqueIds[IterClient.Kind];
+                                                    // Setting the last activity back by ListenerTimeout
+                                                    // brings this id closer to the idle cutoff used in
+                                                    // cleanup.
+                                                    status.lastOperation = DateTime.Now.AddMilliseconds(-1 * CometSettings.ListenerTimeout);
+                                                }
+                                            }
+                                            IterClient.IsEnabled = false;
+                                        }
+                                        #endregion 
+                                        else if (IterClient.Context != null)
+                                        {
+                                            IterClient.IsEnabled = true;
+                                            // When it is the only listener for the role it is
+                                            // completed but kept in the list with a null Context,
+                                            // so a new listener can take over its buffer.
+                                            if (WorkerRegistry[Role].Count ==1)
+                                            {
+                                                WorkerPool.LogMessage("Odd case. Hidden Message for " + Role);
+                                                IterClient.Complete();
+                                                IterClient.Context = null;
+                                                continue;
+                                            }
+                                        }
+                                        WorkerPool.LogMessage("Kill this iteration" + Role);
+                                        WorkerRegistry[Role].RemoveAt(j);
+                                        IterClient.Complete();
+                                    }
+                                }
+                                else if (IterClient.Format == null)
+                                {
+                                    // Listeners without a context and with nothing to deliver are
+                                    // left alone.
+                                    if (Output.Length <= 0 && IterClient.Buffer.Length <=0)
+                                        continue; // no need to trigger IPs with not hidden redirect and no messages
+                                    /* Check whether subcribers of the Role with existing HiddenRedirectType*/
+                                    var foundHiddenRedirectRole = false;
+                                    if (CometHub.Listener != null)
+                                    {
+                                        if (IterClient.Buffer.Length > 0)
+                                        {
+                                            var caserBackendMessage = IterClient.Buffer.ToString();
+                                            if (Output.Length > 0)
+                                            {
+                                                caserBackendMessage += Output;
+                                            }
+                                            // The buffer is cleared only when the hub accepted the
+                                            // message; otherwise the messages stay buffered.
+                                            if (CometHub.TrySend(Role, IterClient.Kind, ref caserBackendMessage))
+                                            {
+                                                IterClient.Buffer.Remove(0, IterClient.Buffer.Length);
+                                                foundHiddenRedirectRole = true;
+                                            }
+                                        }
+                                        else
+                                        {
+                                            #region Lookup in executors (dynamical events)
+                                            lock (CometHub.Buckets[IterClient.ChannelId])
+                                            {
+                                                if (CometHub.Buckets[IterClient.ChannelId].ContainsKey(Role) &&
+                                                        CometHub.Buckets[IterClient.ChannelId][Role].ContainsKey(IterClient.Kind))
+                                                {
+                                                   foundHiddenRedirectRole = true;
+                                                }
+                                            }
+                                            #endregion
+                                        }
+                                    }
+                                    if (foundHiddenRedirectRole == false)
+                                    {// keep listen, save the buffer
+                                        if (Output.Length > 0)
+                                        {
+                                            /* save the unsent messages */
+                                            WorkerRegistry[Role][j].Buffer.Append(Output);
+                                        }
+                                    }
+                                    else
+                                    { // kill listen, sent all buffer
+                                        WorkerPool.LogMessage("Kill/Sent old Listener for Role: " + Role + " because HiddenRedirect");
+                                        WorkerRegistry[Role].RemoveAt(j);
+                                        IterClient.Complete();
+                                    }
+                                }
+                            }
+                        }
+                    }
+                    #endregion
+                    if (ResponseWriter.IsStopping)
+                        break;
+                    #region *Registering new Role, listener pair*
+
+                    Dictionary<String, List<CometAsyncResult>> LastMomentListenersEntry = new Dictionary<string,List<CometAsyncResult>>();
+
+                    // New listeners are copied out under the threshold lock, and the list is
+                    // cleared, before they are merged.
+                    lock (BufferRegistry.ListenerThresholds[Place])
+                    {
+                        foreach (String Role in BufferRegistry.ListenerThresholds[Place].Keys)
+                        {
+                            if (!LastMomentListenersEntry.ContainsKey(Role))
+                            {
+                                LastMomentListenersEntry.Add(Role, new List<CometAsyncResult>());
+                            }
+                            LastMomentListenersEntry[Role].AddRange(BufferRegistry.ListenerThresholds[Place][Role]);
+                        }
+                        BufferRegistry.ListenerThresholds[Place].Clear();
+                    }
+
+                    /* Register new listeners */
+                    if (LastMomentListenersEntry.Count > 0)
+                    {
+                        lock (BufferRegistry.EntryRelationship[Place])
+                        {
+                            foreach (String Role in LastMomentListenersEntry.Keys)
+                            {
+                                if (!BufferRegistry.EntryRelationship[Place].ContainsKey(Role))
+                                    BufferRegistry.EntryRelationship[Place].Add(Role, new List<CometAsyncResult>());
+                                var ClientEntries = LastMomentListenersEntry[Role];
+                                var OldEntries = BufferRegistry.EntryRelationship[Place][Role];
+                                foreach (var NewEntryIter in ClientEntries)
+                                {
+                                    var oldEntriesCount = OldEntries.Count;
+                                    for (var j = oldEntriesCount - 1; j >= 0; j--)
+                                    {
+                                        // A new listener replaces an old one of the same Kind that
+                                        // has no context, and takes over its buffered messages.
+                                        if (OldEntries[j].Context == null && NewEntryIter.Kind == OldEntries[j].Kind)
+                                        {
+                                            if (OldEntries[j].Buffer.Length > 0)
+                                            {
+                                                NewEntryIter.Buffer.Append(OldEntries[j].Buffer);
+                                            }
+                                            OldEntries.RemoveAt(j);
+                                            break;
+                                        }
+                                    }
+                                }
+                                OldEntries.AddRange(ClientEntries);
+                            }
+                        }
+                        LastMomentListenersEntry.Clear();
+                    }
+                    #endregion
+                }
+                #endregion
+                if (ResponseWriter.IsStopping)
+                    break;
+                
+                lock (Distribution)
+                {
+                    Distribution.Enqueue(Place);
+                }
+                
+                // A short pause keeps the loop from spinning hard when there is nothing to do.
+                Thread.Sleep(1);
+            }
+            // Leaving the loop without a stop request counts as an error.
+            if(ResponseWriter.IsStopping == false)
+                throw new Exception("WorkerLocator: Int breaking");
+        }
+    }
+}
