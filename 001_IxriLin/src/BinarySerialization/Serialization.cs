@@ -83,7 +83,6 @@ namespace Parsing {
                json.Append("]");
                {
                     string t = CometSettings.SerializationEncoding.GetString(p).Replace("<?xml version=\"1.0\"?>", "");
-                    t = t.Replace("xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"", "");
                     t = t.Replace("xmlns=\"http://schemas.datacontract.org/2004/07/System.\"", "").Trim();
                     json.Append(t);
                     if (CometSettings.base64EncryptedTransfers) json = json.Replace("\"", "#q#");
@@ -110,11 +109,11 @@ namespace Parsing {
                          if (m < 0) return null;
                          types = json.Substring(m + 1, json.Length - (m + 1));
                          json = json.Replace("]" + types, string.Empty);
-                         if (!types.Contains("["))
-                              types = "[" + types;
-                         string ninja = json;
+                         // json now holds the type list "[|T1|T2" and types the XML with its
+                         // closing "|".
+                         string ninja = json.TrimStart('[');
                          string[] typs = ninja.Split(new char[] { '|' });
-                         byte[] data = CometSettings.SerializationEncoding.GetBytes(types + json);
+                         byte[] data = CometSettings.SerializationEncoding.GetBytes(types.TrimEnd('|'));
                          using (MemoryStream m2 = new MemoryStream(data)) {
 
                               XmlSerializer xml;

@@ -173,7 +173,7 @@ namespace Client
                 // After the handshake the whole buffer is passed to the frame decoder, not just
                 // the PendingFrames bytes that were read.
                 connection.Context.Packet.AppendData(connection.Buffer, true);
-                if (connection.Context.Packet.Kind() == Framing2.DataFrame.FrameKind.Complete)
+                if (connection.Context.Packet.Kind == Framing2.DataFrame.FrameKind.Complete)
                 {
                     connection.Context.RaiseIdle();
                     connection.Context.Packet.Reset();

@@ -1655,6 +1655,7 @@ namespace ClientSessions
                 return false;
             }
 
+            Workers.WorkerPool.Start();
             lock (bf.BufferRegistry.aet[deHandler.ChannelId])
             {
                 if (!bf.BufferRegistry.aet[deHandler.ChannelId].ContainsKey(clientId))

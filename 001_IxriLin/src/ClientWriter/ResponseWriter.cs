@@ -120,7 +120,7 @@ namespace ClientWriter
                     {
                         if (request.IsRelayed)
                         {
-                            request.CometRequest.tq(script, false, false);
+                            request.CometRequest.SendText(script, false, false);
                         }
                         else
                         {

@@ -417,7 +417,7 @@ namespace Comet
             {
                 if (connection.PendingFrames > 0)
                 {
-                    connection.Decoder.jn(connection);
+                    connection.Decoder.Handle(connection);
                 }
                 else
                 {

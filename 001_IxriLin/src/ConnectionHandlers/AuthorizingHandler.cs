@@ -37,7 +37,7 @@ namespace ConnectionHandlers
 
                     if( !string.IsNullOrEmpty( ProtocolHandler.GetRequiredApp() ) )
                     {
-                        if (ws.Host != ProtocolHandler.GetRequiredApp() + "<host-delimiter>" + result.Server.GetIdentifier().ToString())
+                        if (ws.Host != ProtocolHandler.GetRequiredApp() + "<host-delimiter>" + result.Server.Port.ToString())
                             return false;
                     }
 

@@ -18,7 +18,7 @@ namespace Dispatch
     class CallDispatcher
     {
         internal static Dictionary<Type, XmlSerializer> SerializerCache = new Dictionary<Type, XmlSerializer>();
-        internal static Regex ArgumentPattern = new Regex(@"\s*<executable_xml\s+room_name=(?<room>(?>"".*?""))\s+id=(?<ID>(?>"".*?""))\s+signature=(?<signature>(?>"".*?""))\s*>(?<method>.+?)</executable_xml>\s*");
+        internal static Regex ArgumentPattern = new Regex(@"\s*<executable_xml\s+room_name=(?<room>(?>"".*?""))\s+id=(?<ID>(?>"".*?""))\s+signature=(?<signature>(?>"".*?""))\s*>(?<method>[^(<]+?)(\((?<params>.*?)\))?</executable_xml>\s*");
 
         internal static object[] ParseArguments( string XMLobject, string serializedParams)
         {
@@ -167,7 +167,7 @@ namespace Dispatch
 
                         int room = CacheBuckets.GetBucketIndex(roomName);
 
-                        instance = CacheManager.Caches[room].Get(roomName + "_" + instanceid);
+                        instance = CacheManager.Caches[room].Get(roomName + Variables.ClientObjectSeparator + instanceid);
 
                         if (instance == null)
                         {

@@ -16,14 +16,24 @@ namespace Framing2
         {
             None = -1,
             Unframed = 0,
-            Framed = 1
+            Framed = 1,
+            NothingYet = Unframed,
+            HeaderSent = Framed
         }
 
         internal enum FrameKind
         {
             None = -1,
             Fragment = 0,
-            Complete = 1
+            Complete = 1,
+            NotKnownYet = None,
+            NotCompleted = Fragment,
+            Text = Complete,
+            Binary,
+            Close,
+            Closing = Close,
+            Ping,
+            Pong
         }
 
         protected List<ArraySegment<byte>> segments;

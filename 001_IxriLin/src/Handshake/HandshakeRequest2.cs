@@ -51,11 +51,11 @@ namespace Handshake
             this.Path = string.Empty;
             this.ChallengeBytes = challengeBytes;
             this.Path = request.RequestPath;
-            this.Key1 = request.aau(StringTable.agj(15192));
-            this.Key2 = request.aau(StringTable.agj(15232));
-            this.QueryString = request.aau(StringTable.agj(15272));
-            this.Origin = request.aau(StringTable.agj(15320));
-            this.Host = request.aau(StringTable.agj(15336));
+            this.Key1 = request[StringTable.agj(15192)];
+            this.Key2 = request[StringTable.agj(15232)];
+            this.QueryString = request[StringTable.agj(15272)];
+            this.Origin = request[StringTable.agj(15320)];
+            this.Host = request[StringTable.agj(15336)];
             this.Cookies = request.Cookies;
         }
 

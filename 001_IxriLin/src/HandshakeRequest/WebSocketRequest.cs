@@ -40,14 +40,14 @@ namespace HandshakeRequest
             this.Host = String.Empty; this.Key = String.Empty; this.Origin = String.Empty; this.Path = String.Empty;
             // required
             this.Path = nvp.RequestPath;
-            Key = nvp.aau("Sec-WebSocket-Key");
-            SetProtocol(nvp.aau("Sec-WebSocket-Protocol"));
+            Key = nvp["Sec-WebSocket-Key"];
+            SetProtocol(nvp["Sec-WebSocket-Protocol"]);
             // Origin and Host are filled from each other's headers: Origin holds the Host header,
             // falling back to Origin, while Host holds the Origin header.
-            Origin = nvp.aau("Host");
-            if (String.IsNullOrEmpty(Origin)) Origin = nvp.aau("Origin");
-            Host = nvp.aau("Origin");
-            SetVersion(nvp.aau("Sec-WebSocket-Version"));
+            Origin = nvp["Host"];
+            if (String.IsNullOrEmpty(Origin)) Origin = nvp["Origin"];
+            Host = nvp["Origin"];
+            SetVersion(nvp["Sec-WebSocket-Version"]);
             // cookies
             SetCookies(nvp.Cookies);
         }// New

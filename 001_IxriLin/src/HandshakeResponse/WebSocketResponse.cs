@@ -66,8 +66,8 @@ namespace HandshakeResponse
             // Sec-WebSocket-Extensions, as the setters below receive them.
             this.Accept = String.Empty; this.Extensions = String.Empty;
             // required
-            SetAccept(nvp.aau("Sec-WebSocket-Protocol"));
-            SetProtocol(nvp.aau("Sec-WebSocket-Extensions"));
+            SetAccept(nvp["Sec-WebSocket-Protocol"]);
+            SetProtocol(nvp["Sec-WebSocket-Extensions"]);
         }// New
 
         // property

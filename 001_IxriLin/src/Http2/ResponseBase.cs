@@ -9,7 +9,7 @@ namespace Http2
         protected ResponseBase()
         {
             // Runs whenever any response is created, since every subclass constructor chains here.
-            Bootstrap.Bootstrap.Initialize();
+            bi.Bootstrap.aiq();
         }
     }
 }

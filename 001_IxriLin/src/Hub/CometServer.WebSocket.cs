@@ -64,7 +64,7 @@ namespace Hub {
             try
             {
                 Listener             = new CometServer2(IxriLin.Comet.CometSettings.socketPort, IxriLin.Comet.CometSettings.socketServerIp);
-                Listener.SubscriptionId(IxriLin.Comet.CometSettings.socketOrigin);
+                Listener.SubscriptionId = IxriLin.Comet.CometSettings.socketOrigin;
                 Listener.DataHandler = new ConnectionEvent(HandleRegister);
                 Listener.PingHandler = new ConnectionEvent(HandleSubscribe);
                 ThreadPool.QueueUserWorkItem(new WaitCallback(StartListener));

@@ -94,7 +94,7 @@ namespace Messages
 
         internal void SendFrame(DataFrame frame, bool immediate = false, bool isLast = false)
         {
-            connection.Decoder.WriteFrame(frame, connection, immediate, isLast);
+            connection.Decoder.SendAsync(frame, connection, immediate, isLast);
         }
 
         internal void SendText(string text, bool immediate = false, bool isLast = false)
@@ -103,7 +103,7 @@ namespace Messages
             {
                 DataFrame frame = Packet.CreateInstance();
                 frame.AppendText(text);
-                connection.Decoder.WriteFrame(frame, connection, immediate, isLast);
+                connection.Decoder.SendAsync(frame, connection, immediate, isLast);
             }
         }
 
@@ -113,7 +113,7 @@ namespace Messages
             {
                 DataFrame frame = Packet.CreateInstance();
                 frame.AppendData(data, false);
-                connection.Decoder.WriteFrame(frame, connection, immediate, isLast);
+                connection.Decoder.SendAsync(frame, connection, immediate, isLast);
             }
         }
 

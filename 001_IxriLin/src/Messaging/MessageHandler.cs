@@ -72,7 +72,7 @@ namespace Messaging
             // reaches HTTP parsing.
             if (InitialMessage == MessageAggregator.Client_POLICY_FILE)
             {
-                Detail.Server.PolicyTcpClient.SendPolicyXML(Detail.Client);
+                Detail.Server.Gateway.SendPolicyFile(Detail.Client);
                 Detail.Halt();
                 return;
             }
@@ -179,5 +179,17 @@ namespace Messaging
             OnSendComplete(Result);
             Detail.Halt();
         }
+    }
+}
+
+namespace Messaging
+{
+    /// <summary>
+    /// Messages a socket client can open with.
+    /// </summary>
+    internal static class MessageAggregator
+    {
+        // the cross-domain policy request of a plug-in client, answered by PolicyServer
+        internal const string Client_POLICY_FILE = "<policy-file-request/>\0";
     }
 }

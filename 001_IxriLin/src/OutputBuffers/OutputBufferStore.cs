@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Web;
 using AsyncRequests;
-using r;
+using Recording;
 using IxriLin.Comet;
 
 namespace OutputBuffers

@@ -24,9 +24,9 @@ namespace Polling
                 // check.
                 Detail.Context.Packet.AppendData(Detail.Buffer, true);
                 // A packet larger than MaxMessageSize halts the connection.
-                if (Detail.Context.Packet.Length() <= Detail.MaxMessageSize)
+                if (Detail.Context.Packet.Length <= Detail.MaxMessageSize)
                 {
-                    switch (Detail.Context.Packet.Kind())
+                    switch (Detail.Context.Packet.Kind)
                     {
                         case DataFrame.FrameKind.Text:
                             Detail.Context.RaiseIdle();
@@ -44,9 +44,9 @@ namespace Polling
                         case DataFrame.FrameKind.Ping:
                             // The packet kind is set back to Text before the reply is built, so
                             // the next data is read as text.
-                            Detail.Context.Packet.Kind(DataFrame.FrameKind.Text);
+                            Detail.Context.Packet.Kind = DataFrame.FrameKind.Text;
                             DataFrame pong = Detail.Context.Packet.CreateInstance();
-                            pong.Kind(DataFrame.FrameKind.Pong);
+                            pong.Kind = DataFrame.FrameKind.Pong;
                             // The ping payload goes back unframed inside the pong.
                             List<ArraySegment<byte>> payload = Detail.Context.Packet.Unframe();
                             foreach (ArraySegment<byte> segment in payload)
@@ -57,7 +57,7 @@ namespace Polling
                             return;
                         case DataFrame.FrameKind.Pong:
                             // A pong only resets the packet kind; nothing is sent in reply.
-                            Detail.Context.Packet.Kind(DataFrame.FrameKind.Text);
+                            Detail.Context.Packet.Kind = DataFrame.FrameKind.Text;
                             return;
                         default:
                             return;

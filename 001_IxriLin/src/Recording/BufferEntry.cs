@@ -7,19 +7,19 @@ namespace Recording
     internal class BufferEntry
     {
 
-        internal System.Text.StringBuilder Text;
-        internal long Cursor;
-        internal long Limit;
-        internal System.Collections.Generic.List<long> Offsets;
+        internal System.Text.StringBuilder Output;
+        internal long QueuedCount;
+        internal long DeliveredLength;
+        internal System.Collections.Generic.List<long> QueuedLengths;
 
 
         /// <summary>
-        /// Text and Offsets start empty rather than null; Cursor and Limit keep the default zero.
+        /// Output and QueuedLengths start empty rather than null; QueuedCount and DeliveredLength keep the default zero.
         /// </summary>
         public BufferEntry()
         {
-            this.Text = new System.Text.StringBuilder();
-            this.Offsets = new System.Collections.Generic.List<long>();
+            this.Output = new System.Text.StringBuilder();
+            this.QueuedLengths = new System.Collections.Generic.List<long>();
         }
     }
 }

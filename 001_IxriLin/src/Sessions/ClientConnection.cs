@@ -49,7 +49,7 @@ namespace Sessions {
         }
 
         internal void ReleaseSend() {
-            if (Context.Packet != null && Context.Packet.Kind() == DataFrame.FrameKind.Complete)
+            if (Context.Packet != null && Context.Packet.Kind == DataFrame.FrameKind.Complete)
                 Context.Packet.Reset();
             PendingFrames = 0;
         }

@@ -3,6 +3,7 @@ using System.Runtime.CompilerServices;
 using System.Text;
 
 using System.Collections.Generic;
+using dp = WebSocketFraming.FrameCodec.FrameOpcode;
 
 namespace WebSocketFraming
 {
@@ -22,8 +23,8 @@ namespace WebSocketFraming
         {
             if (State == FrameState.NothingYet)
             {
-                header.PayloadLength = Length();
-                FrameKind messageType = Kind();
+                header.PayloadLength = Length;
+                FrameKind messageType = Kind;
 
                 if (messageType == FrameKind.Pong) header.Opcode = dp.Pong;
 

@@ -44,7 +44,7 @@ namespace WebSocketHandshake
 
 					if (Handlers.ProtocolHandler.GetRequiredApp() != string.Empty)
 					{
-						if (hs.Host != (Handlers.ProtocolHandler.GetRequiredApp() + bh.StringTable.agj(24338) + conn.Server.ni().ToString()))
+						if (hs.Host != (Handlers.ProtocolHandler.GetRequiredApp() + bh.StringTable.agj(24338) + conn.Server.Port.ToString()))
 						{
 							return false;
 						}
@@ -67,8 +67,8 @@ namespace WebSocketHandshake
 			handshake.Location = bh.StringTable.agj(24344) + header.Host + header.Path;
 			handshake.Origin = header.Origin;
 
-			handshake.Protocol(header.QueryString());
-			handshake.Body(ComputeChallengeResponse(header.Key1, header.Key2, header.ChallengeBytes()));
+			handshake.Protocol = header.QueryString;
+			handshake.Body = ComputeChallengeResponse(header.Key1, header.Key2, header.ChallengeBytes);
 
 			return handshake;
 
@@ -78,8 +78,8 @@ namespace WebSocketHandshake
 		static void SendResponse(HandshakeReplies.HandshakeResponse2 hand, Sessions.ClientConnection conn)
 		{
 			byte[] buffer = Encoding.UTF8.GetBytes(hand.ToString());
-			Array.Copy(hand.Body(), 0, buffer, buffer.Length - 16, 16);
-			conn.Context.tr(buffer, true, false);
+			Array.Copy(hand.Body, 0, buffer, buffer.Length - 16, 16);
+			conn.Context.SendBytes(buffer, true, false);
 		}
 
 		[MethodImplAttribute(MethodImplOptions.NoInlining)]

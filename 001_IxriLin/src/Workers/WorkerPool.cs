@@ -42,6 +42,23 @@ namespace Workers
             CycleStart = new DateTime[CacheManager.EffectiveShardCount()];
         }
         
+        /// <summary>
+        /// Starts one worker loop for each shard count unit, once.
+        /// </summary>
+        internal static void Start()
+        {
+            lock (Threads)
+            {
+                for (int i = Threads.Count; i < CacheManager.ShardCount(); i++)
+                {
+                    Thread thread = new Thread(RunWorkerLoop);
+                    thread.IsBackground = true;
+                    Threads.Add(thread);
+                    thread.Start(i);
+                }
+            }
+        }
+
         internal static void LogMessage(string mess)
         {
         }

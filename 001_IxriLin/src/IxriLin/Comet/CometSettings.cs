@@ -151,7 +151,7 @@ namespace IxriLin.Comet
                 // Passes the new origin to a running listener before the stored value changes.
                 // Without a listener only the field is updated.
                 if(Hub.CometHub.Listener != null) 
-                    Hub.CometHub.Listener.SelfChange(value);
+                    Hub.CometHub.Listener.SubscriptionId = value;
 
                 socketOrigin = value;
             }

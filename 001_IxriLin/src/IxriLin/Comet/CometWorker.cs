@@ -373,14 +373,14 @@ namespace IxriLin.Comet
 				try
 				{
 					Monitor.Enter(CacheManager.Caches[mod], ref Lock);
-					// Objects are stored under the key "clientId|name". A PBox is unwrapped after
+					// Objects are stored under the key clientId, separator, name. A PBox is unwrapped after
 					// the lock is released, and any other value is cast directly.
-					if (CacheManager.Caches[mod].ContainsKey(clientId + "|" + objectClientName))
+					if (CacheManager.Caches[mod].ContainsKey(clientId + Variables.ClientObjectSeparator + objectClientName))
 					{
-						strgObject = CacheManager.Caches[mod][clientId + "|" + objectClientName];
+						strgObject = CacheManager.Caches[mod][clientId + Variables.ClientObjectSeparator + objectClientName];
 						if (strgObject is PBox)
 						{
-							strgObject = (PBox)CacheManager.Caches[mod][clientId + "|" + objectClientName];
+							strgObject = (PBox)CacheManager.Caches[mod][clientId + Variables.ClientObjectSeparator + objectClientName];
 						}
 						else
 						{

@@ -1,0 +1,9 @@
+#!/usr/bin/env bash
+# Builds the solution and runs every test project (net48 tests run under Mono).
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+dotnet build BackEnd.sln
+for project in */tests/*.*proj; do
+    dotnet test "$project" --no-build
+done
