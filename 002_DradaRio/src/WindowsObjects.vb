@@ -99,11 +99,10 @@ Module WindowsObjects
         Dim scFolder As String
         Dim SourceDirInfo As DirectoryInfo
         Dim aFileInfo As FileInfo
+        ' A missing cache folder, or a file that cannot be changed or deleted, is skipped.
+        On Error Resume Next
         scFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.InternetCache)
         SourceDirInfo = New DirectoryInfo(scFolder)
-        ' Errors above still throw; from here on a file that cannot be changed or deleted is
-        ' skipped.
-        On Error Resume Next
         If SourceDirInfo.Exists Then   'make sure we have the temp dir
             'remove the attributes, some times cause leaving the readonly will cause an err
             File.SetAttributes(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache).ToString(), FileAttributes.Normal)

@@ -466,6 +466,7 @@ Partial Class frmAlert
         '
         'extraTimer
         '
+        Me.extraTimer.Enabled = True
         Me.extraTimer.Interval = 38000
         '
         'frmAlert

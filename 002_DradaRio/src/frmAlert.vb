@@ -336,11 +336,9 @@ Public Class frmAlert
             gLastVisitorGUID = 0
             gAlertWav = AlertWav.Space
 
-            ' The SAPI voice is created late-bound from its COM class ID and is kept in oVoice for
-            ' reuse.
+            ' The SAPI voice is created late-bound from its ProgId and is kept in oVoice for reuse.
             If oVoice Is Nothing Then
-                Dim clsidSPVoice As New Guid("96749377-3391-11D2-9EE3-00C04F797396")
-                oVoice = CType(Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(clsidSPVoice)), SpeechLib.SpVoice)
+                oVoice = CType(CreateObject("SAPI.SpVoice"), SpeechLib.SpVoice)
             End If
 
             ' Voices are added in token order, so the saved SpeechSpeaker index only stays valid

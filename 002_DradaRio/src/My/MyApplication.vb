@@ -10,7 +10,7 @@ Namespace My
         Private Sub MyApplication_StartupNextInstance(ByVal sender As Object, ByVal e As Microsoft.VisualBasic.ApplicationServices.StartupNextInstanceEventArgs) Handles Me.StartupNextInstance
 
             Try
-                WebService.lhnCHATLogin()
+                WebService.evlatroCHATLogin()
 
             Catch ex As Exception
                 Dim Source As String = ex.Source.ToString() + " | MyApplication_StartupNextInstance"
@@ -31,7 +31,7 @@ Namespace My
             e.ExitApplication = False
 
 
-            WebService.LogError("Alerter", e.Exception.InnerException.ToString(), e.Exception.Message, e.Exception.StackTrace.ToString())
+            WebService.LogError("Alerter", If(e.Exception.InnerException, e.Exception).ToString(), e.Exception.Message, e.Exception.StackTrace.ToString())
 
         End Sub
 
