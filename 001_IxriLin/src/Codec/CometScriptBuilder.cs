@@ -268,10 +268,10 @@ namespace Codec
                     result = outMarkup + bh.StringTable.agj(11848) + ComponentRegistry.CurrentScript().Replace(bh.StringTable.agj(11854), bh.StringTable.agj(11862)) + scriptText;
                 else
                 {
-                    // In sync mode the template is cut at a marker and the rest is dropped. If the
-                    // marker is absent, IndexOf returns -1 and Substring throws.
+                    // In sync mode the template is cut at a marker and the rest is dropped; without
+                    // the marker the whole template is kept.
                     int markerIndex = outMarkup.IndexOf(bh.StringTable.agj(11874));
-                    result = outMarkup.Substring(0, markerIndex) + bh.StringTable.agj(11894);
+                    result = outMarkup.Substring(0, markerIndex < 0 ? outMarkup.Length : markerIndex) + bh.StringTable.agj(11894);
                 }
 
             result = result.Replace(bh.StringTable.agj(11908), string.Empty);
