@@ -142,8 +142,8 @@ namespace Dispatch
 
                 if (isMatched)
                 {
-                    string roomName = mResults[i].Groups["room"].Value.Trim();
-                    string instanceid = mResults[i].Groups["signature"].Value.Trim();
+                    string roomName = mResults[i].Groups["room"].Value.Trim('"');
+                    string instanceid = mResults[i].Groups["signature"].Value.Trim('"');
                     string method = mResults[i].Groups["method"].Value.Trim();
                     string sParams = mResults[i].Groups["params"].Value.Trim();
 

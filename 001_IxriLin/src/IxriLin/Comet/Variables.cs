@@ -30,11 +30,12 @@ namespace IxriLin.Comet
         internal static readonly string ClientObjectSeparator = bh.StringTable.agj(432);
         internal const string Connection_ClosedOrNotFound = "The client is closed or was not found.";
         internal const string Connection_NotFoundForSession = "No client was found for this session.";
-        internal const string ForceExitSessionClose = "session-close";
+        // the connection id UnregisterClient reads as "every connection of the client"
+        internal static readonly string ForceExitSessionClose = bh.StringTable.agj(1584);
+        internal static readonly string CometRemoveClientReason = ForceExitSessionClose;
+        internal static readonly string Group_KickReason = ForceExitSessionClose;
         internal const string CometRemoveClientMessage = "IxriLin.Close();";
-        internal const string CometRemoveClientReason = "removed";
         internal const string Group_KickMessage = "IxriLin.Close();";
-        internal const string Group_KickReason = "kicked";
         // the parameters ResourceManager.GetResourceURL writes, and the ResourceType names
         internal const string RequestResourceName = "group";
         internal const string RequestResourceType = "resource";
