@@ -9,7 +9,6 @@ Public Class NotifyWindow
     Public Event TitleClicked As EventHandler
     Public Event TextClicked As EventHandler
 
-    Public backColor As Color = Color.SteelBlue
     Public TitleColor As Color = Color.Blue
     Public TextColor As Color = Color.Black
     Public closeColor As Color = Color.DarkBlue
@@ -23,6 +22,7 @@ Public Class NotifyWindow
     Private WithEvents closeTimer As New Timer()
 
     Public Sub New(ByVal title As String, ByVal text As String)
+        Me.BackColor = Color.SteelBlue
         Me.FormBorderStyle = FormBorderStyle.None
         Me.ShowInTaskbar = False
         Me.TopMost = True
@@ -46,7 +46,6 @@ Public Class NotifyWindow
     ''' close timer.
     ''' </summary>
     Public Sub Notify()
-        Me.BackColor = backColor
         lblTitle.SetBounds(8, 8, Width - 60, 20)
         lblClose.SetBounds(Width - 48, 8, 40, 20)
         lblText.SetBounds(8, 36, Width - 16, Height - 44)
@@ -69,7 +68,7 @@ Public Class NotifyWindow
         If WaitOnMouseOver Then closeTimer.Stop()
     End Sub
 
-    Private Sub Leave(ByVal sender As Object, ByVal e As EventArgs) Handles lblTitle.MouseLeave, lblText.MouseLeave, lblClose.MouseLeave
+    Private Sub Unhover(ByVal sender As Object, ByVal e As EventArgs) Handles lblTitle.MouseLeave, lblText.MouseLeave, lblClose.MouseLeave
         If Not TitleFont Is Nothing Then lblTitle.Font = TitleFont
         lblText.Font = Me.Font
         If Not closeFont Is Nothing Then lblClose.Font = closeFont
@@ -86,7 +85,7 @@ Public Class NotifyWindow
         Me.Close()
     End Sub
 
-    Private Sub Closing_(ByVal sender As Object, ByVal e As EventArgs) Handles lblClose.Click, closeTimer.Tick
+    Private Sub CloseNow(ByVal sender As Object, ByVal e As EventArgs) Handles lblClose.Click, closeTimer.Tick
         closeTimer.Stop()
         Me.Close()
     End Sub

@@ -1,0 +1,65 @@
+Imports System.Net
+
+Public Class SignInTests
+    Inherits ProgramTest
+
+    Private Sub SignInAs(ByVal userName As String, ByVal password As String)
+        gUserName = userName
+        gPassword = password
+        MainForm.LogIn(False)
+    End Sub
+
+    <Fact>
+    Public Sub EachValidateLoginStatusIsShownAsTheCodeSays()
+        Dim status As Integer
+        gUserName = ""
+        Assert.False(ValidateLogin(status))
+        Assert.Equal(1, status)
+
+        SignInAs("anna", "wrong")
+        Assert.Equal("Login Failed", MainForm.lblMessage.Text)
+        Assert.True(MainForm.Visible)
+
+        SignInAs("cleo", "lily")
+        Assert.Equal("cleo is not assigned to a department.", gLabelText)
+        Assert.NotEmpty(OpenPopups())
+        Assert.False(bLoggedIN)
+
+        SignInAs("dan", "iris")
+        Assert.Equal(-10, gOperatorID)
+        Assert.Equal(1.0, gClientID)
+        Assert.Equal("Account disabled", gLinkText)
+    End Sub
+
+    <Fact>
+    Public Sub LogOutWithoutSignInOnlySwitchesTheIconOff()
+        gUserName = "anna"
+        Assert.False(MainForm.LogOut())
+        Assert.Equal("DradaRio (anna) - Offline", MainForm.nfiAlert.Text)
+        Assert.False(bOnline)
+    End Sub
+
+    <Fact>
+    Public Sub ProxySetupGivesTheProxyEveryCallUses()
+        Dim setup As New ProxySetup()
+        setup.Show()
+        setup.chkUseDefault.Checked = False
+        setup.txtIP(0).Text = "10" : setup.txtIP(1).Text = "1" : setup.txtIP(2).Text = "2" : setup.txtIP(3).Text = "3"
+        setup.txtPort.Text = "3128"
+        setup.txtUserName.Text = "op" : setup.txtPassword.Text = "pw" : setup.txtDomain.Text = "office"
+        setup.btnOk.PerformClick()
+        Assert.Equal(0, gUseDefaultProxy)
+
+        Dim proxy As WebProxy = GetProxy()
+        Assert.Equal(New Uri("http://10.1.2.3:3128/"), proxy.Address)
+        Assert.Equal("office", CType(proxy.Credentials, NetworkCredential).Domain)
+        Dim service As New DradaRioService()
+        AddProxy(service)
+        Assert.Equal(New Uri("http://10.1.2.3:3128/"), CType(service.Proxy, WebProxy).Address)
+
+        gProxyIP1 = ""
+        gUseDefaultProxy = 0
+        Assert.Null(GetProxy())
+    End Sub
+
+End Class
