@@ -32,6 +32,18 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub TrayMenuOnlineAndOfflineSignInAndOff()
+        MainForm.Show()
+        gUserName = "ben" : gPassword = "tulip"
+        MainForm.mnuOnline.PerformClick()
+        Assert.Equal(8, gOperatorID)
+        Assert.True(IsOperatorOnline(0))
+        MainForm.mnuOffline.PerformClick()
+        Assert.False(IsOperatorOnline(0))
+        Assert.Equal("DradaRio (ben) - Offline", MainForm.nfiAlert.Text)
+    End Sub
+
+    <Fact>
     Public Sub LogOutWithoutSignInOnlySwitchesTheIconOff()
         gUserName = "anna"
         Assert.False(MainForm.LogOut())
