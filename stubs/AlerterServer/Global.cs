@@ -11,6 +11,15 @@ namespace AlerterStub
         protected void Application_Start(object sender, EventArgs e)
         {
             CometWorker.OnClientConnected += ClientConnected;
+            CometWorker.FileUploadRequested += SaveUpload;
+        }
+
+        // Uploads are kept in App_Data/uploads as "clientId-fileName".
+        private static void SaveUpload(ref HttpFile file)
+        {
+            string folder = file.ServerMapPath + "/App_Data/uploads/";
+            System.IO.Directory.CreateDirectory(folder);
+            file.SaveAs(folder + file.ClientId + "-" + file.FileName);
         }
 
         private static void ClientConnected(ConnectionDetails details, ref Dictionary<string, object> classList)
