@@ -60,10 +60,10 @@ namespace IxriLin.Tests
             return after[0];
         }
 
-        private static string Listen(string clientId, Action whileWaiting = null)
+        private static string Listen(string clientId, Action whileWaiting = null, string extra = "")
         {
             string answer = null;
-            Thread listener = new Thread(() => answer = Request(H(4170) + "=" + Uri.EscapeDataString(clientId) + "&ixr=1&" + H(4182) + "=" + H(4190), 40));
+            Thread listener = new Thread(() => answer = Request(H(4170) + "=" + Uri.EscapeDataString(clientId) + "&ixr=1&" + H(4182) + "=" + H(4190) + extra, 40));
             listener.Start();
             Thread.Sleep(500);
             if (whileWaiting != null)
@@ -127,6 +127,40 @@ namespace IxriLin.Tests
 
             CometWorker.Groups.UnpinClient(second, "operators");
             Assert.False(CometWorker.Groups.GroupHasMembers("operators"));
+        }
+
+        [Fact]
+        public void SessionsKnowTheirClients()
+        {
+            string clientId = Connect();
+            Listen(clientId, null, "&ixk=session-1");
+            Assert.Equal("session-1", CometWorker.GetSessionId(clientId));
+            Assert.Equal(new List<string> { clientId }, CometWorker.GetClientIdsBySessionId("session-1"));
+            CometWorker.Groups.PinSessionMembers("session-1", "night-shift");
+            Assert.Equal(new List<string> { "night-shift" }, CometWorker.Groups.GetSessionGroups("session-1"));
+            CometWorker.ForceExitBySessionId("session-1", null);
+            Assert.DoesNotContain(clientId, CometWorker.GetClientIds());
+            Assert.Throws<Exception>(() => CometWorker.GetClientIdsBySessionId("session-1"));
+        }
+
+        [Fact]
+        public void ClientLogKeepsWhatWasSentToAClientUntilCleared()
+        {
+            CometSettings.LogClientScripts = true;
+            try
+            {
+                string clientId = Connect();
+                Assert.NotEmpty(CometWorker.ClientLog.GetClientLogs(clientId));
+                string exported = Path.GetTempFileName();
+                CometWorker.ClientLog.Export(exported, false);
+                Assert.Contains(clientId, File.ReadAllText(exported));
+                CometWorker.ClientLog.ClearClientScriptLog(clientId);
+                Assert.Empty(CometWorker.ClientLog.GetClientLogs(clientId));
+            }
+            finally
+            {
+                CometSettings.LogClientScripts = false;
+            }
         }
 
         [Fact]
