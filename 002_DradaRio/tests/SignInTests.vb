@@ -43,6 +43,38 @@ Public Class SignInTests
         Assert.Equal("DradaRio (ben) - Offline", MainForm.nfiAlert.Text)
     End Sub
 
+    Private Shared Sub PumpFor(ByVal milliseconds As Integer)
+        Dim until As Date = Now.AddMilliseconds(milliseconds)
+        While Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    <Fact>
+    Public Sub ExtraTimerFollowsTheOperatorsWebStatus()
+        MainForm.Show()
+        MainForm.extraTimer.Interval = 100
+        gUserName = "anna" : gPassword = "rose"
+        Dim status As Integer
+        Assert.True(ValidateLogin(status))
+        PumpFor(600)
+        Assert.Equal("DradaRio (anna) - Online", MainForm.nfiAlert.Text)
+        Assert.True(MainForm.mainTimer.Enabled)
+
+        LogMeOff()
+        PumpFor(600)
+        Assert.Equal("DradaRio (anna) - Offline", MainForm.nfiAlert.Text)
+        Assert.False(bLoggedIN)
+    End Sub
+
+    <Fact>
+    Public Sub ClearCacheSkipsAMissingCacheFolder()
+        Dim cache As String = Environment.GetFolderPath(Environment.SpecialFolder.InternetCache)
+        DelIECache()
+        Assert.Equal(cache, Environment.GetFolderPath(Environment.SpecialFolder.InternetCache))
+    End Sub
+
     <Fact>
     Public Sub LogOutWithoutSignInOnlySwitchesTheIconOff()
         gUserName = "anna"
