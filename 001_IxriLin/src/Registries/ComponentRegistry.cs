@@ -84,30 +84,18 @@ namespace Serialization2
 {
     /// <summary>
     /// The Base64EncryptedTransfers encoding: text travels as Base64 of its bytes in
-    /// CometSettings.SerializationEncoding.
+    /// CometSettings.SerializationEncoding. Its callers ask for no caching.
     /// </summary>
     internal static class CachedCipher
     {
-        private static readonly Dictionary<string, string> decoded = new Dictionary<string, string>();
-
         internal static void EncryptCached(ref string text, out string converted, bool cached)
         {
             converted = Convert.ToBase64String(CometSettings.SerializationEncoding.GetBytes(text));
         }
 
-        /// <summary>
-        /// With cached, a text seen before is answered from the cache.
-        /// </summary>
         internal static void DecryptCached(ref string text, out string converted, bool cached)
         {
-            if (cached)
-                lock (decoded)
-                    if (decoded.TryGetValue(text, out converted))
-                        return;
             converted = CometSettings.SerializationEncoding.GetString(Convert.FromBase64String(text));
-            if (cached)
-                lock (decoded)
-                    decoded[text] = converted;
         }
     }
 }
