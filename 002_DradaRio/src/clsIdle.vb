@@ -24,7 +24,7 @@ Public Class clsIdle
                 End If
             Catch ex As Exception
 
-                Dim Source As String = ex.Source.ToString() + " | cldIdle.IdleTimeInTicks"
+                Dim Source As String = ex.Source + " | cldIdle.IdleTimeInTicks"
 
             Finally
                 lii = Nothing
@@ -44,7 +44,7 @@ Public Class clsIdle
                 End If
             Catch ex As Exception
 
-                Dim Source As String = ex.Source.ToString() + " | cldIdle.IdleTimeInSecs"
+                Dim Source As String = ex.Source + " | cldIdle.IdleTimeInSecs"
                 retVal = 0
 
             Finally

@@ -581,7 +581,7 @@ Public Class frmAlert
                 If DateDiff(DateInterval.Minute, dUptimeLastTime, Now) >= 2 And bTryingToConnect = False Then
                     bTryingToConnect = True
                     objPing = New Ping
-                    objPing.SendAsync("area3.dradario.example", 1000)
+                    objPing.SendAsync(My.MySettings.Default.PingHost, 1000)
                     AddHandler objPing.PingCompleted, AddressOf PingResult2
 
                     ' After more than 15 minutes without a successful login, the timer stops and

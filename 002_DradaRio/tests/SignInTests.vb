@@ -1,4 +1,6 @@
+Imports System.IO
 Imports System.Net
+Imports DradaRio.My
 
 Public Class SignInTests
     Inherits ProgramTest
@@ -66,6 +68,32 @@ Public Class SignInTests
         PumpFor(600)
         Assert.Equal("DradaRio (anna) - Offline", MainForm.nfiAlert.Text)
         Assert.False(bLoggedIN)
+    End Sub
+
+    <Fact>
+    Public Sub MainTimerPingsThisMachineAndSignsTheOperatorInAgain()
+        Dim errorLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/AlerterServer/App_Data/errors.log")
+        Dim errorsBefore As Integer = If(File.Exists(errorLog), File.ReadAllLines(errorLog).Length, 0)
+        ' Mono reads application settings from the entry assembly's config and the test host has none:
+        ' this is the value App.config gives the program.
+        MySettings.Default("PingHost") = "127.0.0.1"
+        MainForm.Show()
+        gUserName = "ben" : gPassword = "tulip"
+        Dim status As Integer
+        Assert.True(ValidateLogin(status))
+        MainForm.mainTimer.Interval = 100
+        MainForm.mainTimer.Enabled = True
+        MainForm.dUptimeLastTime = Now.AddMinutes(-3)
+        LogMeOff()
+        Assert.False(IsOperatorOnline(0))
+
+        Dim until As Date = Now.AddSeconds(10)
+        While Now < until AndAlso Not IsOperatorOnline(0)
+            PumpFor(200)
+        End While
+        Assert.True(IsOperatorOnline(0))
+        ' LogIn's comet connection logs its own stop (the hidden client script template); the tick logs nothing.
+        Assert.DoesNotContain(File.ReadAllLines(errorLog).Skip(errorsBefore), Function(line) line.Contains("maintimer_tick"))
     End Sub
 
     <Fact>

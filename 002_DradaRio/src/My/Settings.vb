@@ -1,7 +1,7 @@
 Namespace My
 
     ''' <summary>
-    ''' The application's settings: the SOAP service's URL, read from App.config.
+    ''' The application's settings: the SOAP service's URL and the host mainTimer pings, read from App.config.
     ''' </summary>
     Partial Friend NotInheritable Class MySettings
         Inherits Global.System.Configuration.ApplicationSettingsBase
@@ -20,6 +20,14 @@ Namespace My
         Public ReadOnly Property DradaRio_welberio_alerter_Alerter() As String
             Get
                 Return CType(Me("DradaRio_welberio_alerter_Alerter"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("area3.dradario.example")>
+        Public ReadOnly Property PingHost() As String
+            Get
+                Return CType(Me("PingHost"), String)
             End Get
         End Property
 
