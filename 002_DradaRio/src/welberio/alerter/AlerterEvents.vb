@@ -30,27 +30,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Long
-            Get
-                Return CType(Item(0), Long)
-            End Get
-        End Property
-        Public ReadOnly Property sURL() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLabelText() As String
-            Get
-                Return CType(Item(2), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLinkText() As String
-            Get
-                Return CType(Item(3), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub ValidateLoginCompletedEventHandler(ByVal sender As Object, ByVal e As ValidateLoginCompletedEventArgs)
@@ -61,12 +40,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Long
-            Get
-                Return CType(Item(0), Long)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub IsOperatorOnlineCompletedEventHandler(ByVal sender As Object, ByVal e As IsOperatorOnlineCompletedEventArgs)
@@ -93,27 +66,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Double
-            Get
-                Return CType(Item(0), Double)
-            End Get
-        End Property
-        Public ReadOnly Property sURL() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLabelText() As String
-            Get
-                Return CType(Item(2), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLinkText() As String
-            Get
-                Return CType(Item(3), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub HasNewChattersCompletedEventHandler(ByVal sender As Object, ByVal e As HasNewChattersCompletedEventArgs)
@@ -124,27 +76,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Double
-            Get
-                Return CType(Item(0), Double)
-            End Get
-        End Property
-        Public ReadOnly Property sURL() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLabelText() As String
-            Get
-                Return CType(Item(2), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLinkText() As String
-            Get
-                Return CType(Item(3), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub HasCallsRequestedCompletedEventHandler(ByVal sender As Object, ByVal e As HasCallsRequestedCompletedEventArgs)
@@ -155,27 +86,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Double
-            Get
-                Return CType(Item(0), Double)
-            End Get
-        End Property
-        Public ReadOnly Property sURL() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLabelText() As String
-            Get
-                Return CType(Item(2), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLinkText() As String
-            Get
-                Return CType(Item(3), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub HasNewOperatorMessagesCompletedEventHandler(ByVal sender As Object, ByVal e As HasNewOperatorMessagesCompletedEventArgs)
@@ -186,27 +96,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Integer
-            Get
-                Return CType(Item(0), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property sURL() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLabelText() As String
-            Get
-                Return CType(Item(2), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLinkText() As String
-            Get
-                Return CType(Item(3), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub HasNewAnnouncementsCompletedEventHandler(ByVal sender As Object, ByVal e As HasNewAnnouncementsCompletedEventArgs)
@@ -217,27 +106,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Double
-            Get
-                Return CType(Item(0), Double)
-            End Get
-        End Property
-        Public ReadOnly Property sLabelText() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
-        Public ReadOnly Property surl() As String
-            Get
-                Return CType(Item(2), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLinkText() As String
-            Get
-                Return CType(Item(3), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub LogMeOffCompletedEventHandler(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
@@ -254,12 +122,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As String
-            Get
-                Return CType(Item(0), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub GetAlerterPropertiesCompletedEventHandler(ByVal sender As Object, ByVal e As GetAlerterPropertiesCompletedEventArgs)
@@ -270,17 +132,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property sVersion() As String
-            Get
-                Return CType(Item(0), String)
-            End Get
-        End Property
-        Public ReadOnly Property sPokeINURL() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub GetAlerterProperties1CompletedEventHandler(ByVal sender As Object, ByVal e As GetAlerterProperties1CompletedEventArgs)
@@ -291,17 +142,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property sVersion() As String
-            Get
-                Return CType(Item(0), String)
-            End Get
-        End Property
-        Public ReadOnly Property sPokeINURL() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub TodaysStatsCompletedEventHandler(ByVal sender As Object, ByVal e As TodaysStatsCompletedEventArgs)
@@ -312,67 +152,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Boolean
-            Get
-                Return CType(Item(0), Boolean)
-            End Get
-        End Property
-        Public ReadOnly Property iVisitors() As Integer
-            Get
-                Return CType(Item(1), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property iPageViews() As Integer
-            Get
-                Return CType(Item(2), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property iChatSessions() As Integer
-            Get
-                Return CType(Item(3), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property iCallRequests() As Integer
-            Get
-                Return CType(Item(4), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property iTickets() As Integer
-            Get
-                Return CType(Item(5), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property sCompanyName() As String
-            Get
-                Return CType(Item(6), String)
-            End Get
-        End Property
-        Public ReadOnly Property iVisitorsHour() As Integer
-            Get
-                Return CType(Item(7), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property iPageViewsHour() As Integer
-            Get
-                Return CType(Item(8), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property iChatSessionsHour() As Integer
-            Get
-                Return CType(Item(9), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property iCallRequestsHour() As Integer
-            Get
-                Return CType(Item(10), Integer)
-            End Get
-        End Property
-        Public ReadOnly Property iTicketsHour() As Integer
-            Get
-                Return CType(Item(11), Integer)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub HasNewVisitorsCompletedEventHandler(ByVal sender As Object, ByVal e As HasNewVisitorsCompletedEventArgs)
@@ -383,27 +162,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Double
-            Get
-                Return CType(Item(0), Double)
-            End Get
-        End Property
-        Public ReadOnly Property surl() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLabelText() As String
-            Get
-                Return CType(Item(2), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLinkText() As String
-            Get
-                Return CType(Item(3), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub MyOperatorsPanelCompletedEventHandler(ByVal sender As Object, ByVal e As MyOperatorsPanelCompletedEventArgs)
@@ -414,12 +172,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As String
-            Get
-                Return CType(Item(0), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub GetClientIDCompletedEventHandler(ByVal sender As Object, ByVal e As GetClientIDCompletedEventArgs)
@@ -430,12 +182,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Double
-            Get
-                Return CType(Item(0), Double)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub HasNewTicketsCompletedEventHandler(ByVal sender As Object, ByVal e As HasNewTicketsCompletedEventArgs)
@@ -446,27 +192,6 @@ Namespace welberio.alerter
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(results, exception, cancelled, userState)
         End Sub
-
-        Public ReadOnly Property Result() As Short
-            Get
-                Return CType(Item(0), Short)
-            End Get
-        End Property
-        Public ReadOnly Property surl() As String
-            Get
-                Return CType(Item(1), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLabelText() As String
-            Get
-                Return CType(Item(2), String)
-            End Get
-        End Property
-        Public ReadOnly Property sLinkText() As String
-            Get
-                Return CType(Item(3), String)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub HasNewChatsCallsTicketsCompletedEventHandler(ByVal sender As Object, ByVal e As HasNewChatsCallsTicketsCompletedEventArgs)
