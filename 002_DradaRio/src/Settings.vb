@@ -297,10 +297,6 @@ Partial Public Class Settings
             Return IsNull("SpeechSpeaker")
         End Function
 
-        Public Sub SetSpeechSpeakerNull()
-            Me("SpeechSpeaker") = Convert.DBNull
-        End Sub
-
         Public Property AlertType() As Integer
             Get
                 Return CType(Me("AlertType"), Integer)
@@ -313,10 +309,6 @@ Partial Public Class Settings
         Public Function IsAlertTypeNull() As Boolean
             Return IsNull("AlertType")
         End Function
-
-        Public Sub SetAlertTypeNull()
-            Me("AlertType") = Convert.DBNull
-        End Sub
 
         Public Property ShowStats() As Integer
             Get
@@ -331,10 +323,6 @@ Partial Public Class Settings
             Return IsNull("ShowStats")
         End Function
 
-        Public Sub SetShowStatsNull()
-            Me("ShowStats") = Convert.DBNull
-        End Sub
-
         Public Property NewVisitorAlert() As Integer
             Get
                 Return CType(Me("NewVisitorAlert"), Integer)
@@ -347,10 +335,6 @@ Partial Public Class Settings
         Public Function IsNewVisitorAlertNull() As Boolean
             Return IsNull("NewVisitorAlert")
         End Function
-
-        Public Sub SetNewVisitorAlertNull()
-            Me("NewVisitorAlert") = Convert.DBNull
-        End Sub
 
         Public Property NewTicketAlert() As Integer
             Get
@@ -365,10 +349,6 @@ Partial Public Class Settings
             Return IsNull("NewTicketAlert")
         End Function
 
-        Public Sub SetNewTicketAlertNull()
-            Me("NewTicketAlert") = Convert.DBNull
-        End Sub
-
         Public Property AutoOnline() As Integer
             Get
                 Return CType(Me("AutoOnline"), Integer)
@@ -382,10 +362,6 @@ Partial Public Class Settings
             Return IsNull("AutoOnline")
         End Function
 
-        Public Sub SetAutoOnlineNull()
-            Me("AutoOnline") = Convert.DBNull
-        End Sub
-
         Public Property LogOffOnLock() As Integer
             Get
                 Return CType(Me("LogOffOnLock"), Integer)
@@ -398,10 +374,6 @@ Partial Public Class Settings
         Public Function IsLogOffOnLockNull() As Boolean
             Return IsNull("LogOffOnLock")
         End Function
-
-        Public Sub SetLogOffOnLockNull()
-            Me("LogOffOnLock") = Convert.DBNull
-        End Sub
 
         ' frmAlert calls the proxy password's null test under this name too.
         Public Function IsProxyPassword() As Boolean
