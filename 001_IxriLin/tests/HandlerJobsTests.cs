@@ -99,6 +99,8 @@ namespace IxriLin.Tests
             string error = Dispatch.CallDispatcher.ExecuteCalls("<executable_xml room_name=\"" + clientId + "\" id=\"1\" signature=\"Target\">NotificationUpdate(\"a{COMET_COMMA} b\",4,false)</executable_xml>");
             Assert.Equal("", error);
             Assert.Equal("a, b|4|False", target.Calls[0]);
+            Assert.Equal("", Dispatch.CallDispatcher.ExecuteCalls("<executable_xml room_name=\"" + clientId + "\" id=\"1\" signature=\"Target\">NotificationUpdate(\"c, d\",5,true)</executable_xml>"));
+            Assert.Equal("c, d|5|True", target.Calls[1]);
             Assert.Contains("Missing", Dispatch.CallDispatcher.ExecuteCalls("<executable_xml room_name=\"" + clientId + "\" id=\"1\" signature=\"Target\">Missing()</executable_xml>"));
         }
 
@@ -129,6 +131,19 @@ namespace IxriLin.Tests
             Assert.False(CometWorker.Groups.GroupHasMembers("operators"));
         }
 
+        public static void InvokePrivateUIObjects(ConnectionDetails details, ref Dictionary<string, object> classList)
+        {
+        }
+
+        [Fact]
+        public void PrivateUIHandlerIsRemovedFromItsOwnList()
+        {
+            CometWorker.OnClientConnected += InvokePrivateUIObjects;
+            CometWorker.OnClientConnected -= InvokePrivateUIObjects;
+            ClientSessions.ClientConnections.LegacyHandlerMode = false;
+            Assert.Null(CometWorker.secondaryConnectedHandlers);
+        }
+
         [Fact]
         public void SessionsKnowTheirClients()
         {
@@ -156,6 +171,17 @@ namespace IxriLin.Tests
                 Assert.Contains(clientId, File.ReadAllText(exported));
                 CometWorker.ClientLog.ClearClientScriptLog(clientId);
                 Assert.Empty(CometWorker.ClientLog.GetClientLogs(clientId));
+
+                ClientLogging.ScriptLogger.AddLogEntry("abc123", "k", "first");
+                ClientLogging.ScriptLogger.AddLogEntry("abc1234", "k", "second");
+                Assert.Single(CometWorker.ClientLog.GetClientLogs("abc123"));
+                CometWorker.ClientLog.ClearClientScriptLog("abc123");
+                Assert.Single(CometWorker.ClientLog.GetClientLogs("abc1234"));
+
+                ClientLogging.ScriptLogger.AddLogEntry("abc125", "k", "[Handler line");
+                Assert.Throws<Exception>(() => CometWorker.ClientLog.Export(exported, true));
+                Assert.True(CometSettings.LogClientScripts);
+                CometWorker.ClientLog.ClearClientScriptLog("abc125");
             }
             finally
             {

@@ -43,7 +43,8 @@ namespace IxriLin.Tests
         public void UploadedFileReachesTheHostsUploadHandler()
         {
             List<string> before = ClientIds();
-            Post(Host + "comet.axd", "application/x-www-form-urlencoded", Encoding.UTF8.GetBytes(H(4162) + "=" + H(4218) + "&ixr=1&" + H(4182) + "=" + H(4190)));
+            // The connect parameters come as a plain body, which the library decodes itself.
+            Post(Host + "comet.axd?jsonBody=1", "text/plain", Encoding.UTF8.GetBytes(H(4162) + "=" + H(4218) + "&ixr=1&" + H(4182) + "=" + H(4190)));
             List<string> after = ClientIds();
             after.RemoveAll(before.Contains);
             string clientId = Assert.Single(after);

@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
 using System.Text;
 using System.Threading;
 using IxriLin;
@@ -36,6 +38,15 @@ namespace IxriLin.Tests
         public string Name;
     }
 
+    public class Shift
+    {
+        public int[] Hours { get; set; }
+        public int? Break { get; set; }
+        public Guid Id;
+        public List<string> Names;
+        public List<System.Web.HttpCookie> Cookies;
+    }
+
     public class LibraryJobsTests
     {
         [Fact]
@@ -45,6 +56,23 @@ namespace IxriLin.Tests
             Assert.Equal("{\"X\":4,\"Name\":\"p\"}", JSON.ClassTo(new Point { X = 4, Name = "p" }));
             Assert.Equal("[\"x\",null]", JSON.ArrayTo(new[] { "x", null }));
             Assert.Throws<Exception>(() => JSON.Method("m", DayOfWeek.Monday));
+
+            Shift shift = new Shift { Hours = new[] { 8, 9 }, Break = 30, Id = Guid.Empty, Names = new List<string> { "a" } };
+            Assert.Equal("{\"Hours\":[8,9],\"Break\":30,\"Id\":\"" + Guid.Empty + "\",\"Names\":[\"a\"]}", JSON.ClassTo(shift));
+            Assert.Equal("m.aj({\"a\\\"b\":null,\"c\":[true]});", JSON.Method("m", new Dictionary<string, object> { { "a\"b", null }, { "c", new[] { true } } }));
+
+            System.Globalization.CultureInfo culture = System.Globalization.CultureInfo.CurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            CometSettings.base64EncryptedTransfers = true;
+            try
+            {
+                Assert.Equal("m.aj(1.5,[2.5],\"a\\nb\");", JSON.Method("m", 1.5, new[] { 2.5 }, "a\nb"));
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = culture;
+                CometSettings.base64EncryptedTransfers = false;
+            }
         }
 
         [Fact]
@@ -95,10 +123,18 @@ namespace IxriLin.Tests
 
             byte[] backup;
             cache.Insert("kept", new List<int> { 1, 2 });
+            cache.Insert("note", new Note { Text = "nested" });
             cache.BackupCache(out backup, true);
             PCache restored = new PCache();
             restored.RestoreCache(backup, true);
             Assert.Equal(new List<int> { 1, 2 }, restored.Get("kept"));
+            Assert.Equal("nested", ((Note)restored.Get("note")).Text);
+        }
+
+        [Serializable]
+        public class Note
+        {
+            public string Text;
         }
 
         [Fact]
@@ -132,6 +168,37 @@ namespace IxriLin.Tests
             Assert.Equal(CometSettings.ResourceTarget + "/CometResources.axd?group=logo&resource=Image", ResourceManager.GetResourceURL("logo", ResourceType.Image));
             ResourceManager.DeleteResource("logo");
             Assert.False(ResourceManager.IsResourceExist("logo"));
+
+            byte[] text = Encoding.ASCII.GetBytes("ab");
+            byte[] zipped;
+            string mime;
+            ResourceManager.AddResource(ref text, "notes", ResourceType.Text, "txt", "");
+            Assert.True(ResourceManager.TryGetCompressedResource("notes", out zipped, out mime, ResourceManager.Compress.Gzip));
+            ResourceManager.AppendResource(ref more, "notes", ResourceType.Text, "");
+            ResourceManager.ResourceOneShot("notes");
+            Assert.True(ResourceManager.TryGetCompressedResource("notes", out zipped, out mime, ResourceManager.Compress.Gzip));
+            using (StreamReader reader = new StreamReader(new GZipStream(new MemoryStream(zipped), CompressionMode.Decompress)))
+                Assert.Equal("abcd", reader.ReadToEnd());
+            Assert.False(ResourceManager.IsResourceExist("notes"));
+        }
+
+        [Fact]
+        public void SocketFramesKeepTheirFinalBitMarkersAndCookies()
+        {
+            Framing.WebSocketFrame frame = new Framing.WebSocketFrame();
+            byte[] fragment = { 0x01, 0x02, 0x41, 0x42 };
+            frame.ReadHeader(ref fragment);
+            Assert.False(frame.IsFinal);
+
+            FramingVariants.DelimitedFrame continuation = new FramingVariants.DelimitedFrame();
+            continuation.AppendData(new byte[] { 0x43, 0x44, 0xff }, true);
+            Assert.Equal("CD", continuation.ToString());
+
+            HandshakeRequest.WebSocketRequest request = new HandshakeRequest.WebSocketRequest();
+            System.Web.HttpCookieCollection cookies = new System.Web.HttpCookieCollection();
+            cookies.Add(new System.Web.HttpCookie("shift", "night"));
+            request.SetCookies(cookies);
+            Assert.Contains("Cookie: shift=night\r\n", request.ToString());
         }
     }
 }

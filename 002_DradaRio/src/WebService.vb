@@ -9,6 +9,9 @@ Module WebService
     End Enum
     Dim iAsyncState As AsyncState = AsyncState.Completed
     Dim iAsyncState1 As AsyncState = AsyncState.Completed
+    Dim oPendingOnlineService As DradaRioService
+    Dim oPendingChatsService As DradaRioService
+    Dim bLoggingError As Boolean = False
     Public gOPanelURL As String = ""
     Public Sub AddProxy(ByRef oZService As DradaRioService)
         Dim oCredentials As System.Net.NetworkCredential
@@ -146,6 +149,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.ValidateLogin"
+            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
             ValidateLogin = False
             iStatus = 4
         Finally
@@ -172,6 +176,7 @@ Module WebService
             Else
                 IENavigate("http://www.dradario.example/livechatclient/console/")
             End If
+            evlatroCHATLogin = True
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.evlatroCHATLogin"
             LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
@@ -324,11 +329,12 @@ Module WebService
 
             If iAsyncState1 = AsyncState.Started Then
                 iAsyncState1 = AsyncState.Completed
-                oService.Abort()
+                oPendingOnlineService.Abort()
             Else
                 If IsConnectionAvailable() Then
                     AddProxy(oService)
                     iAsyncState1 = AsyncState.Started
+                    oPendingOnlineService = oService
 
                     AddHandler oService.IsOperatorOnlineCompleted, AddressOf IsOperatorOnlineCompleted
                     oService.IsOperatorOnlineAsync(gOperatorID, EncryptText(gUserName, "ENCRYPTION_KEY_PLACEHOLDER"), EncryptText(gPassword, "ENCRYPTION_KEY_PLACEHOLDER"))
@@ -352,11 +358,12 @@ Module WebService
         Try
             If Not bLoggedIN Or iAsyncState = AsyncState.Started Then
                 iAsyncState = AsyncState.Completed
-                oService.Abort()
+                If Not oPendingChatsService Is Nothing Then oPendingChatsService.Abort()
             Else
                 If IsConnectionAvailable() Then
                     AddProxy(oService)
                     iAsyncState = AsyncState.Started
+                    oPendingChatsService = oService
                     AddHandler oService.HasNewChatsCallsTicketsCompleted, AddressOf HasNewChatsCallsTicketsCompleted
                     oService.HasNewChatsCallsTicketsAsync(gOperatorID, gURL, gLabelText, gLinkText, EncryptText(gUserName, "ENCRYPTION_KEY_PLACEHOLDER"), EncryptText(gPassword, "ENCRYPTION_KEY_PLACEHOLDER"))
                 End If
@@ -719,6 +726,10 @@ Module WebService
     End Sub
 
     Public Sub LogError(ByVal app As String, ByVal errn As String, ByVal errdesc As String, ByVal notes As String)
+        ' An error logged while LogError itself sets up the proxy is not logged again, so a
+        ' failing AddProxy does not call back into LogError without end.
+        If bLoggingError Then Exit Sub
+        bLoggingError = True
         Dim oService As New DradaRioService
         Dim etext As String
         Try
@@ -730,6 +741,7 @@ Module WebService
             End If
         Catch ex As Exception
         Finally
+            bLoggingError = False
             If Not oService Is Nothing Then
                 oService.Dispose()
                 oService = Nothing

@@ -20,7 +20,7 @@ Public Class clsIdle
             Try
                 lii.cbSize = Marshal.SizeOf(lii)
                 If GetLastInputInfo(lii) Then
-                    retVal = Environment.TickCount - lii.dwTime
+                    retVal = (CLng(Environment.TickCount) - lii.dwTime) And &HFFFFFFFFL
                 End If
             Catch ex As Exception
 
@@ -40,7 +40,7 @@ Public Class clsIdle
             Try
                 lii.cbSize = Marshal.SizeOf(lii)
                 If GetLastInputInfo(lii) Then
-                    retVal = FormatNumber((Environment.TickCount - lii.dwTime) / 1000, 2)
+                    retVal = FormatNumber(((CLng(Environment.TickCount) - lii.dwTime) And &HFFFFFFFFL) / 1000, 2)
                 End If
             Catch ex As Exception
 

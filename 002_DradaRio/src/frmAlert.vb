@@ -524,11 +524,13 @@ Public Class frmAlert
                     mainTimer.Enabled = False
                 Else
                     SwitchIcon(IconType.LoggedOFF)
+                    bOnline = False
                     mainTimer.Enabled = False
                     LogOut = False
                 End If
             Else
                 SwitchIcon(IconType.LoggedOFF)
+                bOnline = False
                 mainTimer.Enabled = False
                 LogOut = False
             End If
@@ -581,8 +583,10 @@ Public Class frmAlert
                 If DateDiff(DateInterval.Minute, dUptimeLastTime, Now) >= 2 And bTryingToConnect = False Then
                     bTryingToConnect = True
                     objPing = New Ping
-                    objPing.SendAsync(My.MySettings.Default.PingHost, 1000)
                     AddHandler objPing.PingCompleted, AddressOf PingResult2
+                    objPing.SendAsync(My.MySettings.Default.PingHost, 1000)
+                    ' The ping now belongs to PingResult2, which disposes it when it completes.
+                    objPing = Nothing
 
                     ' After more than 15 minutes without a successful login, the timer stops and
                     ' the operator is logged out.
@@ -597,7 +601,9 @@ Public Class frmAlert
             Dim strErrorSource As String = gOperatorID & " | " & Now & " | " & ex.Source.ToString & " | frmAlert.maintimer_tick"
             Call LogError("Alerter", ex.ToString, ex.Message.ToString, strErrorSource)
         Finally
+            ' A ping still held here never started, so no PingResult2 will clear the flag.
             If Not objPing Is Nothing Then
+                bTryingToConnect = False
                 objPing.Dispose()
                 objPing = Nothing
             End If
@@ -619,6 +625,7 @@ Public Class frmAlert
             bTryingToConnect = False
         Finally
             bTryingToConnect = False
+            CType(sender, Ping).Dispose()
         End Try
     End Sub
     ''' <summary>
@@ -632,6 +639,7 @@ Public Class frmAlert
             Me.Cursor = Cursors.WaitCursor
             If Trim(txtUsername.Text) = "" Or Trim(txtPassword.Text) = "" Then
                 MsgBox("Please make sure that both Username and Password are filled in.", vbExclamation, "Alerter - Warning")
+                Me.Cursor = Cursors.Default
                 Exit Sub
             End If
 

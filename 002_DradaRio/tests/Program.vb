@@ -11,6 +11,8 @@ Public MustInherit Class ProgramTest
     Implements IDisposable
 
     Protected ReadOnly SettingsFolder As String = Path.Combine(Path.GetTempPath(), "dradario-" & Guid.NewGuid().ToString("N"))
+    ' The stub back end appends each LogError call here.
+    Protected Shared ReadOnly ErrorLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/AlerterServer/App_Data/errors.log")
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", SettingsFolder)

@@ -72,11 +72,8 @@ Public Class SignInTests
 
     <Fact>
     Public Sub MainTimerPingsThisMachineAndSignsTheOperatorInAgain()
-        Dim errorLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/AlerterServer/App_Data/errors.log")
-        Dim errorsBefore As Integer = If(File.Exists(errorLog), File.ReadAllLines(errorLog).Length, 0)
-        ' Mono reads application settings from the entry assembly's config and the test host has none:
-        ' this is the value App.config gives the program.
-        MySettings.Default("PingHost") = "127.0.0.1"
+        ' A host name that does not resolve makes the ping fail to start; the next tick pings again.
+        MySettings.Default("PingHost") = "no-such-host.invalid"
         MainForm.Show()
         gUserName = "ben" : gPassword = "tulip"
         Dim status As Integer
@@ -86,6 +83,12 @@ Public Class SignInTests
         MainForm.dUptimeLastTime = Now.AddMinutes(-3)
         LogMeOff()
         Assert.False(IsOperatorOnline(0))
+        PumpFor(500)
+
+        Dim errorsBefore As Integer = File.ReadAllLines(ErrorLog).Length
+        ' Mono reads application settings from the entry assembly's config and the test host has none:
+        ' this is the value App.config gives the program.
+        MySettings.Default("PingHost") = "127.0.0.1"
 
         Dim until As Date = Now.AddSeconds(10)
         While Now < until AndAlso Not IsOperatorOnline(0)
@@ -93,7 +96,7 @@ Public Class SignInTests
         End While
         Assert.True(IsOperatorOnline(0))
         ' LogIn's comet connection logs its own stop (the hidden client script template); the tick logs nothing.
-        Assert.DoesNotContain(File.ReadAllLines(errorLog).Skip(errorsBefore), Function(line) line.Contains("maintimer_tick"))
+        Assert.DoesNotContain(File.ReadAllLines(ErrorLog).Skip(errorsBefore), Function(line) line.Contains("maintimer_tick"))
     End Sub
 
     <Fact>
@@ -128,6 +131,14 @@ Public Class SignInTests
         Dim service As New DradaRioService()
         AddProxy(service)
         Assert.Equal(New Uri("http://10.1.2.3:3128/"), CType(service.Proxy, WebProxy).Address)
+
+        ' A port the proxy cannot take is logged once and the call goes on without the proxy.
+        gProxyPort = 70000
+        Dim errorsBefore As Integer = If(File.Exists(ErrorLog), File.ReadAllLines(ErrorLog).Length, 0)
+        gUserName = "anna" : gPassword = "rose"
+        Dim status As Integer
+        Assert.True(ValidateLogin(status))
+        Assert.Contains(File.ReadAllLines(ErrorLog).Skip(errorsBefore), Function(line) line.Contains("WebService.AddProxy"))
 
         gProxyIP1 = ""
         gUseDefaultProxy = 0

@@ -44,14 +44,14 @@ namespace AsyncRequests
                 QueryParams = new NameValueCollection(params1.Length);
                 foreach (var item in params1)
                 {
-                    var params2 = item.Split('=');
+                    var params2 = item.Split(new[] { '=' }, 2);
                     if (params2.Length > 1)
                     {
-                        QueryParams.Add(params2[0], params2[1]);
+                        QueryParams.Add(HttpUtility.UrlDecode(params2[0]), HttpUtility.UrlDecode(params2[1]));
                     }
                     else
                     {
-                        QueryParams.Add(params2[0], "");
+                        QueryParams.Add(HttpUtility.UrlDecode(params2[0]), "");
                     }
                 }
             }

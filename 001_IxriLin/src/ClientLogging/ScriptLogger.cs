@@ -32,39 +32,46 @@ namespace ClientLogging
             try
             {
                 StreamWriter logStream = new StreamWriter(path,false,IxriLin.Comet.CometSettings.SerializationEncoding);
-                // Logging is switched off while the file is written and restored afterwards. If
-                // writing throws, the flag is not restored and the stream is not closed.
+                // Logging is switched off while the file is written and restored afterwards, and
+                // the stream closed, also when writing throws.
                 bool logclientscripts = IxriLin.Comet.CometSettings.LogClientScripts;
                 IxriLin.Comet.CometSettings.LogClientScripts = false;
-                // Locks the bucket array itself, not each bucket, while AddLogEntry locks
-                // individual buckets, so the two do not exclude each other.
-                lock (bf.BufferRegistry.LogBuckets)
+                // Each bucket is also locked while it is read or cleared, as AddLogEntry locks it.
+                try
                 {
-                    for (int j = 0; j < CacheManagement.CacheManager.EffectiveShardCount(); j++)
-                        foreach (String tkey in bf.BufferRegistry.LogBuckets[j].Keys)
-                        {
-                            String key = tkey;
-                            // Assumes keys contain a '.'. A key without one makes key2[1] throw
-                            // for lines that need transforming, and the error surfaces as the
-                            // wrapped exception below.
-                            String[] key2 = key.Split(new char[] { '.' });
-                            logStream.WriteLine("----");
-                            logStream.WriteLine("[Instance ID: " + key2[0]);
-                            logStream.WriteLine("----");
-                            foreach (String value in bf.BufferRegistry.LogBuckets[j][tkey])
-                            {
-                                String st = value;
-                                if (value.Contains("[Handler") || value.Contains("[Context"))
-                                    st = Codec.CometScriptBuilder.TransformScriptString(key2[1], st,true);
-                                logStream.WriteLine(st);
-                            }
-                        }
-                    if (clear)
+                    lock (bf.BufferRegistry.LogBuckets)
+                    {
                         for (int j = 0; j < CacheManagement.CacheManager.EffectiveShardCount(); j++)
-                            bf.BufferRegistry.LogBuckets[j].Clear();
+                            lock (bf.BufferRegistry.LogBuckets[j])
+                            foreach (String tkey in bf.BufferRegistry.LogBuckets[j].Keys)
+                            {
+                                String key = tkey;
+                                // Assumes keys contain a '.'. A key without one makes key2[1] throw
+                                // for lines that need transforming, and the error surfaces as the
+                                // wrapped exception below.
+                                String[] key2 = key.Split(new char[] { '.' });
+                                logStream.WriteLine("----");
+                                logStream.WriteLine("[Instance ID: " + key2[0]);
+                                logStream.WriteLine("----");
+                                foreach (String value in bf.BufferRegistry.LogBuckets[j][tkey])
+                                {
+                                    String st = value;
+                                    if (value.Contains("[Handler") || value.Contains("[Context"))
+                                        st = Codec.CometScriptBuilder.TransformScriptString(key2[1], st,true);
+                                    logStream.WriteLine(st);
+                                }
+                            }
+                        if (clear)
+                            for (int j = 0; j < CacheManagement.CacheManager.EffectiveShardCount(); j++)
+                                lock (bf.BufferRegistry.LogBuckets[j])
+                                    bf.BufferRegistry.LogBuckets[j].Clear();
+                    }
                 }
-                IxriLin.Comet.CometSettings.LogClientScripts = logclientscripts;
-                logStream.Close();
+                finally
+                {
+                    IxriLin.Comet.CometSettings.LogClientScripts = logclientscripts;
+                    logStream.Close();
+                }
             }
             catch (Exception caught)
             {
@@ -81,8 +88,7 @@ namespace ClientLogging
                 return;
             lock (bf.BufferRegistry.LogBuckets[loc])
             {
-                // With no exact match, every key starting with the tag is handled, which covers
-                // the "tag - m" groups made by AddLogEntry.
+                // With no exact match, every "tag - m" group made by AddLogEntry is handled.
                 if (!bf.BufferRegistry.LogBuckets[loc].ContainsKey(tag))
                 {
 
@@ -90,7 +96,7 @@ namespace ClientLogging
                     // live key collection would throw.
                     foreach (String stag in new List<String>(bf.BufferRegistry.LogBuckets[loc].Keys))
                     {
-                        if (stag.StartsWith(tag))
+                        if (stag.StartsWith(tag + " - "))
                         {
                             bf.BufferRegistry.LogBuckets[loc][stag].Clear();
                             // clear=false empties the lists but keeps the keys; clear=true removes
@@ -120,13 +126,13 @@ namespace ClientLogging
                 {
                     if (!bf.BufferRegistry.LogBuckets[loc].ContainsKey(tag))
                     {
-                        // Prefix matches are gathered in key enumeration order and returned with
+                        // The "tag - m" groups are gathered in key enumeration order and returned with
                         // [Handler/[Context lines transformed. An exact match is returned as
                         // stored, untransformed.
                         List<String> tempItems = new List<String>();
                         foreach (String stag in bf.BufferRegistry.LogBuckets[loc].Keys)
                         {
-                            if (stag.StartsWith(tag))
+                            if (stag.StartsWith(tag + " - "))
                             {
                                 String[] ritems = bf.BufferRegistry.LogBuckets[loc][stag].ToArray();
                                 // Like WriteLogFile, this needs a '.' in the key, or shorttag[1]

@@ -141,8 +141,8 @@ namespace ClientSessions
                 {
                     if (c.Context.Request.QueryString.AllKeys.GetValue(k).ToString() != bh.StringTable.agj(1200))
                     {
-                        p += bh.StringTable.agj(1220) + c.Context.Request.QueryString.AllKeys.GetValue(k).ToString() + bh.StringTable.agj(1226)
-                             + c.Context.Request.QueryString[k];
+                        p += bh.StringTable.agj(1220) + HttpUtility.UrlEncode(c.Context.Request.QueryString.AllKeys.GetValue(k).ToString()) + bh.StringTable.agj(1226)
+                             + HttpUtility.UrlEncode(c.Context.Request.QueryString[k]);
                     }
                 }
                 msg = msg.Replace(bh.StringTable.agj(1232), p);
@@ -1894,16 +1894,21 @@ namespace ClientSessions
                 string path = context.Server.MapPath(string.Empty);
                 foreach (string key in request.Files)
                 {
+                    IxriLin.Comet.HttpFile httpFile = null;
                     try
                     {
                         HttpPostedFile postedFile = request.Files[key];
-                        IxriLin.Comet.HttpFile httpFile = new IxriLin.Comet.HttpFile(ref postedFile, path, uid, dt);
+                        httpFile = new IxriLin.Comet.HttpFile(ref postedFile, path, uid, dt);
                         FileUploadHandler(ref httpFile);
-                        httpFile.Dispose();
                     }
                     catch (Exception exception)
                     {
                         CacheManagement.CacheManager.WriteLog(bh.StringTable.agj(7676) + exception.StackTrace);
+                    }
+                    finally
+                    {
+                        if (httpFile != null)
+                            httpFile.Dispose();
                     }
                 }
             }

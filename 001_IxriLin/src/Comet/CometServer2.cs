@@ -270,6 +270,14 @@ namespace Comet
                             }
                             catch (SocketException)
                             {
+                                // No receive started, so no completion returns the permit.
+                                try
+                                {
+                                    WorkerSemaphores[shard].Release();
+                                }
+                                catch
+                                {
+                                }
                                 drop = true;
                             }
                         }
@@ -291,12 +299,14 @@ namespace Comet
                             {
                                 // An idle connection with a request gets a text message first, and
                                 // is dropped only when IsUnauthorizedPath returns false for its
-                                // path.
+                                // path; one that never sent a request is dropped.
                                 if (context.Request != null)
                                 {
                                     context.Context.SendText(StringTable.agj(15186), false, false);
                                     drop = !IsUnauthorizedPath(context.Request.RequestPath);
                                 }
+                                else
+                                    drop = true;
                                 if (drop)
                                 {
                                     if ((context.Client != null) && context.Client.Connected)
@@ -426,6 +436,7 @@ namespace Comet
             }
             catch
             {
+                connection.Halt();
             }
             try
             {

@@ -24,14 +24,14 @@ namespace ConnectionHandlers
                     {
                         if (ProtocolHandler.GetRequiredHost() == "<default-channel>")
                         {
-                            if (!ws.Origin.StartsWith("/websocket") && ws.Origin != "<default-path>")
+                            if (!ws.Path.StartsWith("/websocket") && ws.Path != "<default-path>")
                             {
                                 CometWorker.AddLog("WebSocket: Bad path. Url should be '/websocket' or '/'");
                                 return false;
                             }
                         }
                         else
-                            if (ws.Origin != "/" + ProtocolHandler.GetRequiredHost())
+                            if (ws.Path != "/" + ProtocolHandler.GetRequiredHost())
                                 return false;
                     }
 

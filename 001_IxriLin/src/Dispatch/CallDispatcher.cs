@@ -35,7 +35,7 @@ namespace Dispatch
                 {
                     var str = splitted[i].Trim();
                     str = str.Replace("{COMET_COMMA}", ",");
-                    var type = rMethod.ArgumentTypes[i];
+                    var type = rMethod.ArgumentTypes[pars.Count];
                     if (type != typeof(double) && type != typeof(int) && type != typeof(DateTime) &&
                         type != typeof(float) && type != typeof(bool) && type != typeof(decimal) &&
                         type != typeof(short) && type != typeof(string) && type != typeof(long))

@@ -22,53 +22,67 @@ namespace Dispatch2
         /// </summary>
         internal static void Initialize()
         {
-            // Configuration is read only once; the flag is set before loading, so a failed load is
-            // not retried. There is no locking here.
+            // Configuration is read only once, under a lock; the flag is set once the handlers are
+            // loaded, so no caller sees it set before they are there.
             if (Initialized)
             {
                 return;
             }
-            Initialized = true;
-            IxriLinTargets config = IxriLinTargets.GetConfiguration();
-            if (config == null)
+            lock (Handlers)
             {
-                HasHandlers = false;
-                return;
-            }
-            foreach (EventElement element in config.Events)
-            {
-                // Entries missing a unique name or a handler are skipped without a log.
-                if (!String.IsNullOrEmpty(element.UniqueName) && !String.IsNullOrEmpty(element.Handler))
+                if (Initialized)
                 {
-                    Type targetType = Type.GetType(element.StrongName);
-                    if (targetType != null)
+                    return;
+                }
+                IxriLinTargets config = IxriLinTargets.GetConfiguration();
+                if (config == null)
+                {
+                    HasHandlers = false;
+                    Initialized = true;
+                    return;
+                }
+                foreach (EventElement element in config.Events)
+                {
+                    // Entries missing a unique name or a handler are skipped without a log.
+                    if (!String.IsNullOrEmpty(element.UniqueName) && !String.IsNullOrEmpty(element.Handler))
                     {
-                        EventInvoker invoker = new EventInvoker();
-                        // GetMethod looks up by name only, so an overloaded handler name can make
-                        // it throw.
-                        invoker.HandlerMethod = targetType.GetMethod(element.Handler);
-                        if (invoker.HandlerMethod != null)
+                        Type targetType = Type.GetType(element.StrongName);
+                        if (targetType != null)
                         {
-                            invoker.TargetType = targetType;
+                            EventInvoker invoker = new EventInvoker();
+                            // GetMethod looks up by name only; an overloaded handler name leaves the
+                            // entry out.
                             try
                             {
-                                // The target type needs a public parameterless constructor; if
-                                // creating it fails the entry is logged and left out.
-                                invoker.TargetInstance = Activator.CreateInstance(targetType);
-                                // A later entry with the same name and event type replaces the
-                                // earlier one.
-                                Handlers[element.UniqueName + StringTable.Get(8286) + element.EventType.ToString()] = invoker;
+                                invoker.HandlerMethod = targetType.GetMethod(element.Handler);
                             }
-                            catch
+                            catch (AmbiguousMatchException)
                             {
-                                CometWorker.AddLog(element.StrongName + StringTable.Get(8292));
+                            }
+                            if (invoker.HandlerMethod != null)
+                            {
+                                invoker.TargetType = targetType;
+                                try
+                                {
+                                    // The target type needs a public parameterless constructor; if
+                                    // creating it fails the entry is logged and left out.
+                                    invoker.TargetInstance = Activator.CreateInstance(targetType);
+                                    // A later entry with the same name and event type replaces the
+                                    // earlier one.
+                                    Handlers[element.UniqueName + StringTable.Get(8286) + element.EventType.ToString()] = invoker;
+                                }
+                                catch
+                                {
+                                    CometWorker.AddLog(element.StrongName + StringTable.Get(8292));
+                                }
                             }
                         }
                     }
                 }
+                // This lets each dispatch return early when nothing was registered.
+                HasHandlers = Handlers.Count > 0;
+                Initialized = true;
             }
-            // This lets each dispatch return early when nothing was registered.
-            HasHandlers = Handlers.Count > 0;
         }
 
         internal static Boolean DispatchClientConnected(ref ConnectionDetails details, ref Dictionary<String, Object> values, ref String uniqueName)

@@ -36,8 +36,8 @@ namespace Framing {
                 for(int l_i1LittleIndexer = l_i0Top; l_i1LittleIndexer >= aiIndex; l_i1LittleIndexer--) 
                     l_x94ReversalArray[l_i0Top - l_i1LittleIndexer] = aReceiveBuffer[l_i1LittleIndexer];
             } else {
-                for(int l_i1LittleIndexer = 0; l_i1LittleIndexer <= l_i0Top; l_i1LittleIndexer++) 
-                    l_x94ReversalArray[l_i1LittleIndexer]           = aReceiveBuffer[l_i1LittleIndexer];
+                for(int l_i1LittleIndexer = aiIndex; l_i1LittleIndexer <= l_i0Top; l_i1LittleIndexer++) 
+                    l_x94ReversalArray[l_i1LittleIndexer - aiIndex] = aReceiveBuffer[l_i1LittleIndexer];
             }
             
             if(typeof(T) == typeof(UInt16))
@@ -60,8 +60,7 @@ namespace Framing {
             byte l_ui4Opcode = (byte)(aReceiveBuffer[0] & 0xF);
             byte l_ui4RSV = (byte)(aReceiveBuffer[0] & 0xF0);
 
-            if ((l_ui4RSV & FinBit) == FinBit) 
-                this.IsFinal = true;
+            this.IsFinal = (l_ui4RSV & FinBit) == FinBit;
 
             //the next call is to convert and evaluate the payload length vs the stream of bytes
             this.PayloadLength = (byte)((aReceiveBuffer[1] & 0x7F));

@@ -46,11 +46,19 @@ namespace FramingVariants
         {
             if (base.State == FrameState.Framed)
             {
-                base.segments.RemoveAt(0);
-                base.segments.RemoveAt(base.segments.Count - 1);
+                // Only the marker segments go: data off the wire may lack either one.
+                if (base.segments.Count > 0 && IsMarker(base.segments[0], StartByte))
+                    base.segments.RemoveAt(0);
+                if (base.segments.Count > 0 && IsMarker(base.segments[base.segments.Count - 1], EndByte))
+                    base.segments.RemoveAt(base.segments.Count - 1);
                 base.State = FrameState.Unframed;
             }
             return base.segments;
+        }
+
+        private static bool IsMarker(ArraySegment<byte> segment, byte marker)
+        {
+            return segment.Count == 1 && segment.Array[segment.Offset] == marker;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]

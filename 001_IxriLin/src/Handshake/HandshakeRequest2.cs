@@ -133,7 +133,7 @@ namespace Handshake
             string str = string.Empty;
             if (this.Cookies != null)
             {
-                str = str + "Cookie: " + this.Cookies + "\r\n";
+                str = str + "Cookie: " + string.Join("; ", Array.ConvertAll(this.Cookies.AllKeys, name => name + "=" + this.Cookies[name].Value)) + "\r\n";
             }
             if (this.QueryString != null)
             {

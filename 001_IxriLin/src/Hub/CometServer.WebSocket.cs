@@ -220,10 +220,11 @@ namespace Hub {
 
             string l_sClientId = l_sParts[1];
             string l_sSubId    = l_sParts[2];
-            if (l_sClientId.Length < 5)
+            if (l_sClientId.Length < 5 || !char.IsDigit(l_sClientId, 3) || !char.IsDigit(l_sClientId, 4))
+            {
+                aPipeline.Close();
                 return;
-            if (!char.IsDigit(l_sClientId, 3) || !char.IsDigit(l_sClientId, 4))
-                return;
+            }
 
             CometAsyncResult l_oResult = new CometAsyncResult();
             l_oResult.SetChannel(l_sClientId);

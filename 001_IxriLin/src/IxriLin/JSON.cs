@@ -4,6 +4,7 @@ using System.Text;
 using System.Reflection;
 using System.Collections.Generic;
 using System.Runtime.CompilerServices;
+using System.Globalization;
 // ==================================================
 namespace IxriLin
 {
@@ -20,10 +21,11 @@ namespace IxriLin
             // Go for speed
             if (Comet.CometSettings.base64EncryptedTransfers)
             {
-                // With base64 transfers only backslashes and quotes are escaped, so raw newlines
-                // stay in the text; backslashes go first so the quote escapes are not doubled.
+                // Backslashes go first so the quote and line break escapes are not doubled.
                 return parameter
                     .Replace("\\", @"\\")
+                    .Replace("\n", @"\n")
+                    .Replace("\r", @"\r")
                     .Replace("\"", @"\""");
             }
             // Go for readable code
@@ -45,9 +47,8 @@ namespace IxriLin
 
             // loop through each object in the array
             bool first = true;
-            // Primitive numeric and bool arrays are written bare through ToString, skipping
-            // per-element type dispatch; bool elements then come out as "True"/"False", not
-            // lowercase.
+            // Primitive numeric and bool arrays are written bare in invariant form, skipping
+            // per-element type dispatch; bool elements come out lowercase.
             bool stringless = false;
             // quicker char parses
             Type tt = parameter.GetType(); if (tt == typeof(byte[]) || tt == typeof(bool[]) || tt == typeof(int[])
@@ -69,7 +70,7 @@ namespace IxriLin
                     sb.Append("null");
                 else if (!stringless)
                     sb.Append(ValueToJson(string.Empty, obj));
-                else sb.Append(obj.ToString().Replace("\"", "\\\"\\\""));
+                else sb.Append(Convert.ToString(obj, CultureInfo.InvariantCulture).ToLower().Replace("\"", "\\\"\\\""));
             }// each
             // seal our buffer
             sb.Append("]");
@@ -129,7 +130,7 @@ namespace IxriLin
             else if (i_int)
             {
                 // int
-                val = o.ToString().Replace("False", "false");
+                val = Convert.ToString(o, CultureInfo.InvariantCulture).Replace("False", "false");
             }
 
             // parse dates
@@ -158,10 +159,9 @@ namespace IxriLin
                     // hacking Arrays
                     if (t == typeof(string[]) || t == typeof(DateTime[]) || t == typeof(int[]) || t == typeof(long[]) || t == typeof(double[])
                         || t == typeof(decimal[]) || t == typeof(bool[]) || t == typeof(short[])) { tN = tN[0].ToString().ToLower() + tN.Substring(1, tN.Length - 1); tN = tN.Replace("ing", string.Empty); tN = tN.Replace("Time", string.Empty); tN = tN.Replace("32", string.Empty); }
-                    // For a named member, appends a second statement after the array literal, e.g.
-                    // Int32[] with name c gives "[...];\r\n\tc=new int();"; the result is then no
-                    // longer plain JSON.
-                    val = ArrayTo((Array)o) + ";\r\n\t" + c + "=new " + tN + "();";
+                    // A named member is written as the array literal alone, so it stays a value
+                    // inside the object.
+                    val = ArrayTo((Array)o);
                 }
                 else
                     val = ArrayTo((Array)o);
@@ -171,7 +171,7 @@ namespace IxriLin
             else if (t == typeof(Guid))
             {
                 // convert the clsid to a string
-                val = o.ToString();
+                val = "\"" + o.ToString() + "\"";
             }
 
             // class
@@ -208,7 +208,7 @@ namespace IxriLin
             // reflection returns.
             PropertyInfo[] ps = ti.GetProperties();
             // add the properties
-            bool first = true; string atts = string.Empty; bool hadatts = false;
+            bool first = true; string atts = string.Empty;
             // loop through the properties and add them
             foreach (PropertyInfo pi in ps)
             {
@@ -239,12 +239,11 @@ namespace IxriLin
                         atts = JSON.GenericToJson(pi.PropertyType, obj);
                         if (atts != string.Empty)
                         {
-                            // An empty result (e.g. a cookie type) skips the member; first is
-                            // reset so no dangling comma is written, which is only correct if
-                            // nothing came before it.
+                            // An empty result (e.g. a cookie type) skips the member and takes
+                            // back the comma written for it, or resets first if none was.
                             sb.Append("\"" + pi.Name + "\":" + atts);
-                            hadatts = true;
                         }
+                        else if (sb.Length > 1) sb.Length--;
                         else first = true;
                     }
                 }
@@ -279,15 +278,13 @@ namespace IxriLin
                         if (atts != string.Empty)
                         {
                             sb.Append("\"" + fi.Name + "\":" + atts);
-                            hadatts = true;
                         }
+                        else if (sb.Length > 1) sb.Length--;
                         else first = true;
                     }
                 }
             }// foreach
             // swell
-            if (hadatts && sb.Length > 2)
-                sb.Append(",null");
             sb.Append("}");
 
             return sb.ToString();
@@ -307,6 +304,10 @@ namespace IxriLin
             // cookies
             if (c.FullName.Contains("HttpCookie"))
                 return string.Empty;
+
+            // a nullable member is written as its value, or null
+            if (Nullable.GetUnderlyingType(c) != null)
+                return o == null ? "null" : ValueToJson(string.Empty, o);
 
             // buffer
             string val = string.Empty;
@@ -357,9 +358,8 @@ namespace IxriLin
                         for (int i = 0; i < ak.Length; i++)
                         {
                             if (i != 0) val += ",";
-                            // Keys are written through their ToString without escaping; the key
-                            // text doubles as the member name for ValueToJson.
-                            val += "\"" + ak.GetValue(i) + "\":" + ValueToJson(ak.GetValue(i).ToString(), av.GetValue(i));
+                            // Keys are escaped like string values; a null value is written as null.
+                            val += "\"" + JSON.Tidy(ak.GetValue(i).ToString()) + "\":" + (av.GetValue(i) == null ? "null" : ValueToJson(ak.GetValue(i).ToString(), av.GetValue(i)));
                         }
                         val += "}";
                     }

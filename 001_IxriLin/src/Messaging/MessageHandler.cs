@@ -29,13 +29,13 @@ namespace Messaging
         /// </summary>
         internal static MessageHandler GetInstance()
         {
-            // The null check sits outside the lock, so two threads racing here can each build an
-            // instance.
+            // The null check is repeated inside the lock, so only one instance is built.
             if (_MessageHandler == null)
             {
                 lock(SyncLock)
                 {
-                    _MessageHandler = new MessageHandler();
+                    if (_MessageHandler == null)
+                        _MessageHandler = new MessageHandler();
                 }
             }
             return _MessageHandler;

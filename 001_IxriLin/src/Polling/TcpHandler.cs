@@ -51,7 +51,9 @@ namespace Polling
                             List<ArraySegment<byte>> payload = Detail.Context.Packet.Unframe();
                             foreach (ArraySegment<byte> segment in payload)
                             {
-                                pong.AppendData(segment.Array, false);
+                                byte[] part = new byte[segment.Count];
+                                Array.Copy(segment.Array, segment.Offset, part, 0, segment.Count);
+                                pong.AppendData(part, false);
                             }
                             Detail.Context.SendFrame(pong, false, false);
                             return;
@@ -96,7 +98,8 @@ namespace DefaultPolling
             {
                 lock (MessageHandler.SyncLock)
                 {
-                    _DefaultPollingHandler = new DefaultPollingHandler();
+                    if (_DefaultPollingHandler == null)
+                        _DefaultPollingHandler = new DefaultPollingHandler();
                 }
             }
             return _DefaultPollingHandler;

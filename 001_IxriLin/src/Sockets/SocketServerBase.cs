@@ -136,8 +136,17 @@ namespace Sockets
                 {
                     this.listener.BeginAcceptTcpClient(new AsyncCallback(this.OnAcceptCompleted), null);
                 }
-                catch (SocketException)
+                catch (Exception)
                 {
+                    // No completion runs for an accept that did not start, so its slot comes back
+                    // here; this also covers a listener stopped since the loop's check.
+                    try
+                    {
+                        this.acceptSlots.Release();
+                    }
+                    catch
+                    {
+                    }
                 }
                 this.acceptSlots.WaitOne();
             }

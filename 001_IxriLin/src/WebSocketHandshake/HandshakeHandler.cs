@@ -50,7 +50,15 @@ namespace WebSocketHandshake
 						}
 					}
 
-					HandshakeReplies.HandshakeResponse2 hand = BuildResponse(hs);
+					HandshakeReplies.HandshakeResponse2 hand;
+					try
+					{
+						hand = BuildResponse(hs);
+					}
+					catch (Exception e) when (e is FormatException || e is ArithmeticException)
+					{
+						return false;
+					}
 					SendResponse(hand, conn);
 
 					return true;

@@ -11,6 +11,7 @@ namespace IxriLin.Caching
     [Serializable]
     class PBox : ISerializable
     {
+        [ThreadStatic]
         public static Type PType;
         public object StoredObject;
         public DateTime AbsoluteExpiration;

@@ -217,7 +217,12 @@ namespace IxriLin.Caching {
                     if (pCacheO == null)
                          continue;
                     PBox.PType = pCacheO.GetType();
-                    box = new PBox(pCacheO, entries[key]);
+                    PBox stored;
+                    lock (entries)
+                         entries.TryGetValue(key, out stored);
+                    if (stored == null)
+                         continue;
+                    box = new PBox(pCacheO, stored);
                     BinarySerializer.SerializeToBytes(out st, box);
                     backup.Caches.Add(key + "+" + PBox.PType.AssemblyQualifiedName, st);
                }
@@ -257,7 +262,7 @@ namespace IxriLin.Caching {
                PBox box, pCacheO;
                foreach (string key in backup.Caches.Keys) {
                     string ns = key;
-                    keys = ns.Split(new char[] { '+' });
+                    keys = ns.Split(new char[] { '+' }, 2);
                     if (keys.Length > 1) {
                          PBox.PType = Type.GetType(keys[1]);
                          x = backup.Caches[key];
@@ -331,10 +336,12 @@ namespace IxriLin.Caching {
                }
                set {
                     PBox pc;
-                    lock (entries) { entries.TryGetValue(key, out pc); }
-                    if (pc == null) {
-                         Insert(key, value);
-                         return;
+                    lock (entries) {
+                         entries.TryGetValue(key, out pc);
+                         if (pc == null) {
+                              Insert(key, value);
+                              return;
+                         }
                     }
                     lock (pc) {
                          pc.StoredObject = value;

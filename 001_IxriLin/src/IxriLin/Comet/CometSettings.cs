@@ -422,10 +422,9 @@ namespace IxriLin.Comet
             {
                 try
                 {
-                    // Written straight to the field, bypassing the rule that sleep mode stays off
-                    // while a server IP is set. Only "true" or "false" parse; anything else is
-                    // ignored.
-                    CometSettings.sleepMode = System.Convert.ToBoolean(sleepmode.ToLower());
+                    // Goes through the setter, so sleep mode stays off while a server IP is set.
+                    // Only "true" or "false" parse; anything else is ignored.
+                    CometSettings.SleepMode = System.Convert.ToBoolean(sleepmode.ToLower());
                 }
                 catch (System.Exception) { }
             }

@@ -145,13 +145,13 @@ namespace IxriLin.Comet
 			[MethodImpl(MethodImplOptions.NoInlining)]
 			remove 
 			{
-                // The remove side tests Variables.InvokeUIMethodName to decide which list the
+                // The remove side tests the same name prefix as add to decide which list the
                 // delegate is taken from.
                 bool IsPrivateSender = false;
                 try
                 {
                     string name = value.GetInvocationList()[0].Method.Name;
-                    if (name.StartsWith(Variables.InvokeUIMethodName))
+                    if (name.StartsWith(Variables.InvokePrivateUIMethodName))
                     {
                         ClientConnections.LegacyHandlerMode = true;
                         IsPrivateSender = true;
@@ -1016,15 +1016,13 @@ namespace IxriLin.Comet
                 {
                     Monitor.Enter(BufferRegistry.AllGroupMembers[mod], ref Lock);
                     BufferRegistry.AllGroupMembers[mod].TryGetValue(groupName, out dic);
-
+                    if (dic != null)
+                        client_ids.AddRange(dic.Keys);
                 }
                 finally
                 {
                     if (Lock) Monitor.Exit(BufferRegistry.AllGroupMembers[mod]);
                 }
-
-                if (dic != null)
-                    client_ids.AddRange(dic.Keys);
 
                 return client_ids;
             }

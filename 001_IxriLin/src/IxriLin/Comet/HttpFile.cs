@@ -128,9 +128,9 @@ namespace IxriLin.Comet
 			}
 			catch (Exception)
 			{
-				// Any failure to delete or write is not rethrown; the caller only learns of it
-				// through the completion message sent to the client.
+				// The client is told the upload ended, and the failure goes on to the caller.
 				CometWorker.SendToClient(clientId, JSON.Method("jsme.nController.completeProgress('" + controlId + "', '" + "'); return false;", new object[] {"", false}));
+				throw;
 			}
 		}
     }

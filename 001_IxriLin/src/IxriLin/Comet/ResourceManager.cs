@@ -49,10 +49,10 @@ namespace IxriLin.Comet
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		internal static void GetFileNameFromPath(ref string fileAndPathLocation, out string fileMime)
 		{
-			int pos = fileAndPathLocation.LastIndexOf('\\');
+			int pos = fileAndPathLocation.LastIndexOfAny(new char[] { '\\', '/' });
 			if (pos < 0)
 			{
-				fileMime = String.Empty;
+				fileMime = fileAndPathLocation;
 			}
 			else
 			{
@@ -120,20 +120,19 @@ namespace IxriLin.Comet
 		}
 
         /// <summary>
-        /// The existence check here is not done under the cache lock, so an add can still race with
-        /// another caller.
+        /// An add that loses a race with another caller replaces the entry instead.
         /// </summary>
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static void AddReplaceResource(string fileLocation, string specialName, ResourceType type, string clientOrJointId)
 		{
 			//Check if existing, and replace
-			if (ClientConnections.StringCache.ContainsKey(specialName))
+			if (IsResourceExist(specialName))
 			{
 				UpdateResource(fileLocation, specialName, type);
 			}
-			else
+			else if (!AddResource(fileLocation, specialName, type, clientOrJointId))
 			{
-				AddResource(fileLocation, specialName, type, clientOrJointId);
+				UpdateResource(fileLocation, specialName, type);
 			}
 		}
 
@@ -141,7 +140,7 @@ namespace IxriLin.Comet
         public static void AddReplaceResource(ref byte[] bytes, string specialName, ResourceType type, string fileMime, string clientOrJointId)
 		{
 			//Check if existing, and replace
-			if (ClientConnections.StringCache.ContainsKey(specialName))
+			if (IsResourceExist(specialName))
 			{
 				UpdateResource(ref bytes, specialName, type, fileMime);
 			}
@@ -282,6 +281,9 @@ namespace IxriLin.Comet
                 case ResourceType.Text:
                     lock (ClientConnections.BinaryCache)
                     {
+                        //Remove gzip, deflate, as they no longer hold the whole text.
+                        ClientConnections.BinaryCache.Remove(specialName + "gzip");
+                        ClientConnections.BinaryCache.Remove(specialName + "deflate");
                         ClientConnections.AppendBytes(ref ClientConnections.BinaryCache, ref specialName, ref bytes);
                     }
                     break;
@@ -566,11 +568,6 @@ namespace IxriLin.Comet
 									msall.Close();
 
 									ClientConnections.BinaryCache.Add(specialName + "gzip", file);
-
-									// This return skips the one-shot check below, so a one-shot
-									// text served the first time with compression is not deleted
-									// on that request.
-									return true;
 								}
 							}
 						}
@@ -611,8 +608,6 @@ namespace IxriLin.Comet
 									msall.Close();
 
 									ClientConnections.BinaryCache.Add(specialName + "deflate", file);
-
-									return true;
 								}
 							}
 						}

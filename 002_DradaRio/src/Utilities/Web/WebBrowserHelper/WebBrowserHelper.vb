@@ -102,6 +102,12 @@ Namespace Utilities.Web.WebBrowserHelper
 
         End Function
 
+        ' Closes a search handle from FindFirstUrlCacheGroup or FindFirstUrlCacheEntry.
+        <DllImport("wininet", EntryPoint:="FindCloseUrlCache", SetLastError:=True, CharSet:=CharSet.Auto, CallingConvention:=CallingConvention.StdCall)> _
+        Public Shared Function FindCloseUrlCache(hEnumHandle As IntPtr) As Boolean
+
+        End Function
+
 
         ''' <summary>
         ''' The private constructor and NotInheritable keep this class to its shared members only.
@@ -153,6 +159,7 @@ Namespace Utilities.Web.WebBrowserHelper
                     End If
                 End If
             End While
+            FindCloseUrlCache(returnbuffer)
 
             ' Start to delete URLs that do not belong to any group.
             returnbuffer = FindFirstUrlCacheEntry(Nothing, IntPtr.Zero, buffersize)
@@ -172,7 +179,7 @@ Namespace Utilities.Web.WebBrowserHelper
                     ' The API overwrites buffersize, so it is reset to the allocated size before
                     ' each call.
                     buffersize = retdwSize
-                    hr = DeleteUrlCacheEntry(entry.lpszLocalFileName)
+                    hr = DeleteUrlCacheEntry(entry.lpszSourceUrlName)
                     If False = hr Then
                         hr = FindNextUrlCacheEntry(returnbuffer, buffer, buffersize)
                     End If
@@ -190,6 +197,7 @@ Namespace Utilities.Web.WebBrowserHelper
                     End If
                 End If
             End While
+            FindCloseUrlCache(returnbuffer)
             ' Frees the block from AllocHGlobal or ReAllocHGlobal.
             Marshal.FreeHGlobal(buffer)
         End Sub
