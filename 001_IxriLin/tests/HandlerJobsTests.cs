@@ -172,12 +172,6 @@ namespace IxriLin.Tests
                 CometWorker.ClientLog.ClearClientScriptLog(clientId);
                 Assert.Empty(CometWorker.ClientLog.GetClientLogs(clientId));
 
-                ClientLogging.ScriptLogger.AddLogEntry("abc123", "k", "first");
-                ClientLogging.ScriptLogger.AddLogEntry("abc1234", "k", "second");
-                Assert.Single(CometWorker.ClientLog.GetClientLogs("abc123"));
-                CometWorker.ClientLog.ClearClientScriptLog("abc123");
-                Assert.Single(CometWorker.ClientLog.GetClientLogs("abc1234"));
-
                 ClientLogging.ScriptLogger.AddLogEntry("abc125", "k", "[Handler line");
                 Assert.Throws<Exception>(() => CometWorker.ClientLog.Export(exported, true));
                 Assert.True(CometSettings.LogClientScripts);

@@ -44,7 +44,6 @@ namespace IxriLin.Tests
         public int? Break { get; set; }
         public Guid Id;
         public List<string> Names;
-        public List<System.Web.HttpCookie> Cookies;
     }
 
     public class LibraryJobsTests
