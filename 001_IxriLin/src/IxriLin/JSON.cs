@@ -18,17 +18,8 @@ namespace IxriLin
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static string Tidy(string parameter)
         {
-            // Go for speed
-            if (Comet.CometSettings.base64EncryptedTransfers)
-            {
-                // Backslashes go first so the quote and line break escapes are not doubled.
-                return parameter
-                    .Replace("\\", @"\\")
-                    .Replace("\n", @"\n")
-                    .Replace("\r", @"\r")
-                    .Replace("\"", @"\""");
-            }
-            // Go for readable code
+            // Backslashes go first so the quote and line break escapes are not doubled; base64
+            // transfers take the same escapes.
             return parameter
                 .Replace("\\", @"\\")
                 .Replace("\n", @"\n")
@@ -58,7 +49,7 @@ namespace IxriLin
                 stringless = true;
             }
             // Null elements become the literal null; other elements of non-primitive arrays go
-            // through ValueToJson with no name, so no trailing assignment is added.
+            // through ValueToJson.
             foreach (object obj in parameter)
             {
                 // add commas where needed
@@ -69,7 +60,7 @@ namespace IxriLin
                 if (obj == null)
                     sb.Append("null");
                 else if (!stringless)
-                    sb.Append(ValueToJson(string.Empty, obj));
+                    sb.Append(ValueToJson(obj));
                 else sb.Append(Convert.ToString(obj, CultureInfo.InvariantCulture).ToLower().Replace("\"", "\\\"\\\""));
             }// each
             // seal our buffer
@@ -96,7 +87,7 @@ namespace IxriLin
         }// DateTo
         // --------------------------------------------
         [MethodImpl(MethodImplOptions.NoInlining)]
-        internal static string ValueToJson(string c, object o)
+        internal static string ValueToJson(object o)
         {
             // buffer
             String val;
@@ -150,21 +141,9 @@ namespace IxriLin
             // array
             else if (t.IsArray)
             {
-                // array
-                if (c != string.Empty)
-                {
-                    // Strips the array suffix from the element type name, so String[] gives
-                    // "String" before the adjustments below.
-                    string tN = t.Name.Replace("[]", string.Empty).Replace("i_", string.Empty);
-                    // hacking Arrays
-                    if (t == typeof(string[]) || t == typeof(DateTime[]) || t == typeof(int[]) || t == typeof(long[]) || t == typeof(double[])
-                        || t == typeof(decimal[]) || t == typeof(bool[]) || t == typeof(short[])) { tN = tN[0].ToString().ToLower() + tN.Substring(1, tN.Length - 1); tN = tN.Replace("ing", string.Empty); tN = tN.Replace("Time", string.Empty); tN = tN.Replace("32", string.Empty); }
-                    // A named member is written as the array literal alone, so it stays a value
-                    // inside the object.
-                    val = ArrayTo((Array)o);
-                }
-                else
-                    val = ArrayTo((Array)o);
+                // array: a member's array is written as the literal alone, so it stays a value
+                // inside the object.
+                val = ArrayTo((Array)o);
             }
 
             // CLSID
@@ -228,9 +207,7 @@ namespace IxriLin
                     {
                         // Member names are written without escaping.
                         sb.Append("\"" + pi.Name + "\":");
-                        // The member name is passed on so array members can append their
-                        // assignment statement.
-                        sb.Append(ValueToJson(pi.Name, obj));
+                        sb.Append(ValueToJson(obj));
                     }
                     else
                     {
@@ -270,7 +247,7 @@ namespace IxriLin
                     if (!fi.FieldType.IsGenericType)
                     {
                         sb.Append("\"" + fi.Name + "\":");
-                        sb.Append(ValueToJson(fi.Name, obj));
+                        sb.Append(ValueToJson(obj));
                     }
                     else
                     {
@@ -307,7 +284,7 @@ namespace IxriLin
 
             // a nullable member is written as its value, or null
             if (Nullable.GetUnderlyingType(c) != null)
-                return o == null ? "null" : ValueToJson(string.Empty, o);
+                return o == null ? "null" : ValueToJson(o);
 
             // buffer
             string val = string.Empty;
@@ -359,7 +336,7 @@ namespace IxriLin
                         {
                             if (i != 0) val += ",";
                             // Keys are escaped like string values; a null value is written as null.
-                            val += "\"" + JSON.Tidy(ak.GetValue(i).ToString()) + "\":" + (av.GetValue(i) == null ? "null" : ValueToJson(ak.GetValue(i).ToString(), av.GetValue(i)));
+                            val += "\"" + JSON.Tidy(ak.GetValue(i).ToString()) + "\":" + (av.GetValue(i) == null ? "null" : ValueToJson(av.GetValue(i)));
                         }
                         val += "}";
                     }
@@ -391,7 +368,7 @@ namespace IxriLin
                 // add comma
                 if (!first) sbuffer += ",";
                 else first = false;
-                sbuffer += ValueToJson(string.Empty, o);
+                sbuffer += ValueToJson(o);
             }// foreach
             sbuffer += ");";
             // all frickin done
@@ -422,7 +399,7 @@ namespace IxriLin
                     sbuffer += ((IVISUALJSON)o).json();
                 // check for json object
                 else
-                    sbuffer += ValueToJson(string.Empty, o);
+                    sbuffer += ValueToJson(o);
             }// foreach
             sbuffer += ");";
 
