@@ -125,7 +125,7 @@ namespace HandshakeRequest
             String f = string.Empty;
             // cookies
             if (GetCookies() != null)
-                f += "Cookie: " + String.Join("; ", Array.ConvertAll(GetCookies().AllKeys, name => name + "=" + GetCookies()[name].Value)) + "\r\n";
+                f += "Cookie: " + String.Join("; ", Array.ConvertAll(cookies.AllKeys, name => name + "=" + cookies[name].Value)) + "\r\n";
             // terminate
             f += "\r\n";
 
