@@ -1,46 +1,55 @@
+using System;
+using System.Web.Caching;
+using System.Web;
+using System.Runtime.Serialization;
+using System.Runtime.Serialization.Formatters;
+using System.Security.Permissions;
+using IxriLin.Comet;
+
 namespace IxriLin.Caching
 {
-    using System;
-    using System.Runtime.CompilerServices;
-    using System.Runtime.Serialization;
-    using System.Security.Permissions;
-
-    //Encapsulates an object and some internal data into a container
     [Serializable]
-    class PBox<T> : ISerializable
+    class PBox : ISerializable
     {
+        [ThreadStatic]
+        public static Type PType;
         public object StoredObject;
         public DateTime AbsoluteExpiration;
         public TimeSpan SlidingExpiration;
-        [MethodImpl(MethodImplOptions.NoInlining)]
+
         public PBox()
         {
-            bi.Bootstrap.aiq();
+            
         }
-        [MethodImpl(MethodImplOptions.NoInlining)]
+
+        public PBox(object obj, PBox box)
+        {
+            this.StoredObject = obj;
+            this.AbsoluteExpiration = box.AbsoluteExpiration;
+            this.SlidingExpiration = box.SlidingExpiration;
+        }
+
         public PBox(object obj)
         {
-            bi.Bootstrap.aiq();
             this.StoredObject = obj;
+            this.AbsoluteExpiration = DateTime.Now;
+            this.SlidingExpiration = new TimeSpan();
         }
-        [MethodImpl(MethodImplOptions.NoInlining)]
+
         private PBox(SerializationInfo info, StreamingContext ctxt)
         {
-            bi.Bootstrap.aiq();
-            // Serialized field names must match GetObjectData; renaming either side breaks reading
-            // stored boxes.
-            this.StoredObject = info.GetValue("StoredObject", typeof(T));
-            this.AbsoluteExpiration = info.GetDateTime("AbsoluteExpiration");
-            this.SlidingExpiration = (TimeSpan)info.GetValue("SlidingExpiration", typeof(TimeSpan));
+            StoredObject =  info.GetValue("StoredObject", PType);
+            AbsoluteExpiration = info.GetDateTime("AbsoluteExpiration");
+            SlidingExpiration = (TimeSpan)info.GetValue("SlidingExpiration", typeof(TimeSpan));
+
         }
-        [MethodImpl(MethodImplOptions.NoInlining), SecurityPermission(SecurityAction.LinkDemand, Flags = SecurityPermissionFlag.SerializationFormatter)]
+
+        [SecurityPermission(SecurityAction.LinkDemand, Flags = SecurityPermissionFlag.SerializationFormatter)]
         public void GetObjectData(SerializationInfo info, StreamingContext ctxt)
         {
-            // StoredObject is written as T, so it must be assignable to T for serialization to
-            // succeed.
-            info.AddValue("StoredObject", this.StoredObject, typeof(T));
-            info.AddValue("AbsoluteExpiration", this.AbsoluteExpiration);
-            info.AddValue("SlidingExpiration", this.SlidingExpiration, typeof(TimeSpan));
+            info.AddValue("StoredObject", StoredObject, PType);
+            info.AddValue("AbsoluteExpiration", AbsoluteExpiration);
+            info.AddValue("SlidingExpiration", SlidingExpiration, typeof(TimeSpan));
         }
     }
 }
