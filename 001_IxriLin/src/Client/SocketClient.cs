@@ -268,15 +268,15 @@ namespace Client
 
         internal SocketClient.ConnectionState State;
 
-        internal t.ConnectionEvent OnStartup;
+        internal Messages.ConnectionEvent OnStartup;
 
-        internal t.ConnectionEvent OnAck;
+        internal Messages.ConnectionEvent OnAck;
 
-        internal t.ConnectionEvent OnRefresh;
+        internal Messages.ConnectionEvent OnRefresh;
 
-        internal t.ConnectionEvent OnShutdown;
+        internal Messages.ConnectionEvent OnShutdown;
 
-        internal t.ConnectionEvent OnFault;
+        internal Messages.ConnectionEvent OnFault;
 
         private TcpClient tcpClient;
 

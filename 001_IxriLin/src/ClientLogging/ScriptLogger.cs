@@ -16,14 +16,14 @@ namespace ClientLogging
             int loc = BucketIndexing.CacheBuckets.GetBucketIndex(key);
             if (loc < 0)
                 return;
-            lock (bf.BufferRegistry.LogBuckets[loc])
+            lock (Registries.BufferRegistry.LogBuckets[loc])
             {
                 // Entries are grouped under "key - m", which is the kind of name ClearLog and
                 // GetLog match by prefix on key.
-                if (!bf.BufferRegistry.LogBuckets[loc].ContainsKey(key + " - " + m))
-                    bf.BufferRegistry.LogBuckets[loc].Add(key + " - " + m, new List<string>());
+                if (!Registries.BufferRegistry.LogBuckets[loc].ContainsKey(key + " - " + m))
+                    Registries.BufferRegistry.LogBuckets[loc].Add(key + " - " + m, new List<string>());
                 // Each line carries the local long-time string, with no date.
-                bf.BufferRegistry.LogBuckets[loc][key + " - " + m].Add(DateTime.Now.ToLongTimeString() + " - " + t);
+                Registries.BufferRegistry.LogBuckets[loc][key + " - " + m].Add(DateTime.Now.ToLongTimeString() + " - " + t);
             }
         }
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
@@ -39,11 +39,11 @@ namespace ClientLogging
                 // Each bucket is also locked while it is read or cleared, as AddLogEntry locks it.
                 try
                 {
-                    lock (bf.BufferRegistry.LogBuckets)
+                    lock (Registries.BufferRegistry.LogBuckets)
                     {
                         for (int j = 0; j < CacheManagement.CacheManager.EffectiveShardCount(); j++)
-                            lock (bf.BufferRegistry.LogBuckets[j])
-                            foreach (String tkey in bf.BufferRegistry.LogBuckets[j].Keys)
+                            lock (Registries.BufferRegistry.LogBuckets[j])
+                            foreach (String tkey in Registries.BufferRegistry.LogBuckets[j].Keys)
                             {
                                 String key = tkey;
                                 // Assumes keys contain a '.'. A key without one makes key2[1] throw
@@ -53,7 +53,7 @@ namespace ClientLogging
                                 logStream.WriteLine("----");
                                 logStream.WriteLine("[Instance ID: " + key2[0]);
                                 logStream.WriteLine("----");
-                                foreach (String value in bf.BufferRegistry.LogBuckets[j][tkey])
+                                foreach (String value in Registries.BufferRegistry.LogBuckets[j][tkey])
                                 {
                                     String st = value;
                                     if (value.Contains("[Handler") || value.Contains("[Context"))
@@ -63,8 +63,8 @@ namespace ClientLogging
                             }
                         if (clear)
                             for (int j = 0; j < CacheManagement.CacheManager.EffectiveShardCount(); j++)
-                                lock (bf.BufferRegistry.LogBuckets[j])
-                                    bf.BufferRegistry.LogBuckets[j].Clear();
+                                lock (Registries.BufferRegistry.LogBuckets[j])
+                                    Registries.BufferRegistry.LogBuckets[j].Clear();
                     }
                 }
                 finally
@@ -86,31 +86,31 @@ namespace ClientLogging
             int loc = BucketIndexing.CacheBuckets.GetBucketIndex(tag);
             if (loc < 0)
                 return;
-            lock (bf.BufferRegistry.LogBuckets[loc])
+            lock (Registries.BufferRegistry.LogBuckets[loc])
             {
                 // With no exact match, every "tag - m" group made by AddLogEntry is handled.
-                if (!bf.BufferRegistry.LogBuckets[loc].ContainsKey(tag))
+                if (!Registries.BufferRegistry.LogBuckets[loc].ContainsKey(tag))
                 {
 
                     // Iterates over a copy of the keys, because Remove during enumeration of the
                     // live key collection would throw.
-                    foreach (String stag in new List<String>(bf.BufferRegistry.LogBuckets[loc].Keys))
+                    foreach (String stag in new List<String>(Registries.BufferRegistry.LogBuckets[loc].Keys))
                     {
                         if (stag.StartsWith(tag + " - "))
                         {
-                            bf.BufferRegistry.LogBuckets[loc][stag].Clear();
+                            Registries.BufferRegistry.LogBuckets[loc][stag].Clear();
                             // clear=false empties the lists but keeps the keys; clear=true removes
                             // them too.
                             if (clear)
-                                bf.BufferRegistry.LogBuckets[loc].Remove(stag);
+                                Registries.BufferRegistry.LogBuckets[loc].Remove(stag);
                         }
                     }
                 }
                 else
                 {
-                    bf.BufferRegistry.LogBuckets[loc][tag].Clear();
+                    Registries.BufferRegistry.LogBuckets[loc][tag].Clear();
                     if (clear)
-                        bf.BufferRegistry.LogBuckets[loc].Remove(tag);
+                        Registries.BufferRegistry.LogBuckets[loc].Remove(tag);
                 }
 
             }
@@ -122,19 +122,19 @@ namespace ClientLogging
             if (loc >= 0)
             {
 
-                lock (bf.BufferRegistry.LogBuckets[loc])
+                lock (Registries.BufferRegistry.LogBuckets[loc])
                 {
-                    if (!bf.BufferRegistry.LogBuckets[loc].ContainsKey(tag))
+                    if (!Registries.BufferRegistry.LogBuckets[loc].ContainsKey(tag))
                     {
                         // The "tag - m" groups are gathered in key enumeration order and returned with
                         // [Handler/[Context lines transformed. An exact match is returned as
                         // stored, untransformed.
                         List<String> tempItems = new List<String>();
-                        foreach (String stag in bf.BufferRegistry.LogBuckets[loc].Keys)
+                        foreach (String stag in Registries.BufferRegistry.LogBuckets[loc].Keys)
                         {
                             if (stag.StartsWith(tag + " - "))
                             {
-                                String[] ritems = bf.BufferRegistry.LogBuckets[loc][stag].ToArray();
+                                String[] ritems = Registries.BufferRegistry.LogBuckets[loc][stag].ToArray();
                                 // Like WriteLogFile, this needs a '.' in the key, or shorttag[1]
                                 // throws when a line needs transforming.
                                 String[] shorttag = stag.Split(new char[] { '.' });
@@ -151,7 +151,7 @@ namespace ClientLogging
                         items = tempItems.ToArray();
                     }
                     else
-                        items = bf.BufferRegistry.LogBuckets[loc][tag].ToArray();
+                        items = Registries.BufferRegistry.LogBuckets[loc][tag].ToArray();
                 }
             }
             else

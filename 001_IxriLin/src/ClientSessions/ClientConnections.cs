@@ -109,10 +109,10 @@ namespace ClientSessions
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         internal static void GetConnectedClientIds(out string[] c)
         {
-            lock (bf.BufferRegistry.aex)
+            lock (Registries.BufferRegistry.ConnectedClientIds)
             {
-                c = new string[bf.BufferRegistry.aex.Keys.Count];
-                bf.BufferRegistry.aex.Keys.CopyTo(c, 0);
+                c = new string[Registries.BufferRegistry.ConnectedClientIds.Keys.Count];
+                Registries.BufferRegistry.ConnectedClientIds.Keys.CopyTo(c, 0);
             }
         }
 
@@ -421,9 +421,9 @@ namespace ClientSessions
         internal static bool TryRefreshClient(string uniqueId, string openId)
         {
             Int32 i = BucketIndexing.CacheBuckets.GetBucketIndex(uniqueId);
-            lock (bf.BufferRegistry.aex)
+            lock (Registries.BufferRegistry.ConnectedClientIds)
             {
-                if (!bf.BufferRegistry.aex.ContainsKey(uniqueId))
+                if (!Registries.BufferRegistry.ConnectedClientIds.ContainsKey(uniqueId))
                     return false;
             }
 
@@ -438,13 +438,13 @@ namespace ClientSessions
                 ClientLogging.ScriptLogger.AddLogEntry(uniqueId, openId, bh.StringTable.agj(1434));
             }
 
-            lock (bf.BufferRegistry.aev[i])
+            lock (Registries.BufferRegistry.ShardLocks[i])
             {
                 if (IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout > 0 && IxriLin.Comet.CometWorker.reconnectionDecisionHandlers != null)
                 {
-                    if (!bf.BufferRegistry.afh.ContainsKey(uniqueId + bh.StringTable.agj(1476)))
+                    if (!Registries.BufferRegistry.ReconnectCache.ContainsKey(uniqueId + bh.StringTable.agj(1476)))
                     {
-                        object o = bf.BufferRegistry.afh[uniqueId + bh.StringTable.agj(1490)];
+                        object o = Registries.BufferRegistry.ReconnectCache[uniqueId + bh.StringTable.agj(1490)];
                         if (o != null)
                         {
                             if (o.ToString() == openId)
@@ -454,12 +454,12 @@ namespace ClientSessions
                             else
                             {
                                 UnregisterClient(uniqueId, o.ToString());
-                                if (!bf.BufferRegistry.afh.ContainsKey(uniqueId + bh.StringTable.agj(1512)))
+                                if (!Registries.BufferRegistry.ReconnectCache.ContainsKey(uniqueId + bh.StringTable.agj(1512)))
                                     return true;
                             }
                         }
-                        bf.BufferRegistry.afh.Remove(uniqueId + bh.StringTable.agj(1534));
-                        bf.BufferRegistry.afh.Insert(uniqueId + bh.StringTable.agj(1556), openId, new TimeSpan(0, 0, 0, 0, IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout));
+                        Registries.BufferRegistry.ReconnectCache.Remove(uniqueId + bh.StringTable.agj(1534));
+                        Registries.BufferRegistry.ReconnectCache.Insert(uniqueId + bh.StringTable.agj(1556), openId, new TimeSpan(0, 0, 0, 0, IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout));
                     }
                     else
                     {
@@ -500,9 +500,9 @@ namespace ClientSessions
             Hub.CometHub.Unregister(uniqueId, openId);
 
 
-            lock (bf.BufferRegistry.afa[i]) // disable client
+            lock (Registries.BufferRegistry.ClientStatuses[i]) // disable client
             {
-                bf.BufferRegistry.afa[i].TryGetValue(uniqueId, out ccs);
+                Registries.BufferRegistry.ClientStatuses[i].TryGetValue(uniqueId, out ccs);
                 if (ccs != null)
                 {
                     if (openId != bh.StringTable.agj(1584))
@@ -513,49 +513,49 @@ namespace ClientSessions
                             hasOpenIds = true;
                         }
                         else
-                            bf.BufferRegistry.afa[i].Remove(uniqueId);
+                            Registries.BufferRegistry.ClientStatuses[i].Remove(uniqueId);
                     }
                     else
-                        bf.BufferRegistry.afa[i].Remove(uniqueId);
+                        Registries.BufferRegistry.ClientStatuses[i].Remove(uniqueId);
                 }
             }
 
-            lock (bf.BufferRegistry.aet[i])
+            lock (Registries.BufferRegistry.NewListeners[i])
             {
-                if (bf.BufferRegistry.aet[i].ContainsKey(uniqueId))
+                if (Registries.BufferRegistry.NewListeners[i].ContainsKey(uniqueId))
                 {
-                    if (bf.BufferRegistry.aet[i][uniqueId].Count == 0)
+                    if (Registries.BufferRegistry.NewListeners[i][uniqueId].Count == 0)
                     {
-                        bf.BufferRegistry.aet[i].Remove(uniqueId);
+                        Registries.BufferRegistry.NewListeners[i].Remove(uniqueId);
                         hasOpenIds = false;
                     }
                     else if (openId != bh.StringTable.agj(1590))
                     {
-                        foreach (var item in bf.BufferRegistry.aet[i][uniqueId])
+                        foreach (var item in Registries.BufferRegistry.NewListeners[i][uniqueId])
                         {
                             if (item.Kind == openId)
                             {
-                                item.Mode = ClientConnections.RouteResult.hO;
+                                item.Mode = ClientConnections.RouteResult.None;
                             }
                         }
                     }
                 }
             }
-            lock (bf.BufferRegistry.aes[i])
+            lock (Registries.BufferRegistry.ActiveListeners[i])
             {
-                if (bf.BufferRegistry.aes[i].ContainsKey(uniqueId))
+                if (Registries.BufferRegistry.ActiveListeners[i].ContainsKey(uniqueId))
                 {
-                    if (bf.BufferRegistry.aes[i][uniqueId].Count == 0)
+                    if (Registries.BufferRegistry.ActiveListeners[i][uniqueId].Count == 0)
                     {
-                        bf.BufferRegistry.aes[i].Remove(uniqueId);
+                        Registries.BufferRegistry.ActiveListeners[i].Remove(uniqueId);
                     }
                     else if (openId != bh.StringTable.agj(1596))
                     {
-                        foreach (var item in bf.BufferRegistry.aes[i][uniqueId])
+                        foreach (var item in Registries.BufferRegistry.ActiveListeners[i][uniqueId])
                         {
                             if (item.Kind == openId)
                             {
-                                item.Mode = ClientConnections.RouteResult.hO;
+                                item.Mode = ClientConnections.RouteResult.None;
                             }
                         }
                     }
@@ -576,12 +576,12 @@ namespace ClientSessions
                 return;
             }
 
-            bf.BufferRegistry.afh.Remove(uniqueId + bh.StringTable.agj(1608));
-            bf.BufferRegistry.afh.Remove(uniqueId + bh.StringTable.agj(1630));
+            Registries.BufferRegistry.ReconnectCache.Remove(uniqueId + bh.StringTable.agj(1608));
+            Registries.BufferRegistry.ReconnectCache.Remove(uniqueId + bh.StringTable.agj(1630));
 
-            lock (bf.BufferRegistry.aex)
+            lock (Registries.BufferRegistry.ConnectedClientIds)
             {
-                if (bf.BufferRegistry.aex.Remove(uniqueId))
+                if (Registries.BufferRegistry.ConnectedClientIds.Remove(uniqueId))
                     ClientWriter.ResponseWriter.DecrementActiveRequests();
                 else if (ccs == null)
                     return;
@@ -604,14 +604,14 @@ namespace ClientSessions
                 if (!String.IsNullOrEmpty(ccs.SessionId))
                 {
                     Int32 o = BucketIndexing.CacheBuckets.ComputeBucket(ccs.SessionId);
-                    lock (bf.BufferRegistry.afb[o])
+                    lock (Registries.BufferRegistry.SessionClientIdPrimaryKeys[o])
                     {
-                        if (bf.BufferRegistry.afb[o].ContainsKey(ccs.SessionId))
+                        if (Registries.BufferRegistry.SessionClientIdPrimaryKeys[o].ContainsKey(ccs.SessionId))
                         {
-                            bf.BufferRegistry.afb[o][ccs.SessionId].Remove(uniqueId);
-                            if (bf.BufferRegistry.afb[o][ccs.SessionId].Count == 0)
+                            Registries.BufferRegistry.SessionClientIdPrimaryKeys[o][ccs.SessionId].Remove(uniqueId);
+                            if (Registries.BufferRegistry.SessionClientIdPrimaryKeys[o][ccs.SessionId].Count == 0)
                             {
-                                bf.BufferRegistry.afb[o].Remove(ccs.SessionId);
+                                Registries.BufferRegistry.SessionClientIdPrimaryKeys[o].Remove(ccs.SessionId);
                             }
                         }
                     }
@@ -768,9 +768,9 @@ namespace ClientSessions
                     Int32 i = BucketIndexing.CacheBuckets.ComputeBucket(sessionId);
 
                     Dictionary<string, bool> uIds;
-                    lock (bf.BufferRegistry.afb[i])
+                    lock (Registries.BufferRegistry.SessionClientIdPrimaryKeys[i])
                     {
-                        bf.BufferRegistry.afb[i].TryGetValue(sessionId, out uIds);
+                        Registries.BufferRegistry.SessionClientIdPrimaryKeys[i].TryGetValue(sessionId, out uIds);
                     }
 
                     if (uIds != null)
@@ -798,19 +798,19 @@ namespace ClientSessions
                                 ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref deHandler);
 
                                 Int32 statusIndex = BucketIndexing.CacheBuckets.GetBucketIndex(uniqueId);
-                                lock (bf.BufferRegistry.afa[statusIndex])
+                                lock (Registries.BufferRegistry.ClientStatuses[statusIndex])
                                 {
-                                    if (!bf.BufferRegistry.afa[statusIndex].ContainsKey(uniqueId))
+                                    if (!Registries.BufferRegistry.ClientStatuses[statusIndex].ContainsKey(uniqueId))
                                     {
-                                        bf.BufferRegistry.afa[statusIndex].Add(uniqueId, new IxriLin.Comet.ClientCodeStatus());
+                                        Registries.BufferRegistry.ClientStatuses[statusIndex].Add(uniqueId, new IxriLin.Comet.ClientCodeStatus());
                                     }
-                                    if (!bf.BufferRegistry.afa[statusIndex][uniqueId].uniqueIds.ContainsKey(deHandler.Kind))
+                                    if (!Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds.ContainsKey(deHandler.Kind))
                                     {
-                                        bf.BufferRegistry.afa[statusIndex][uniqueId].uniqueIds[deHandler.Kind] = new IxriLin.Comet.ClientStatus();
+                                        Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds[deHandler.Kind] = new IxriLin.Comet.ClientStatus();
                                     }
                                     else
                                     {
-                                        bf.BufferRegistry.afa[statusIndex][uniqueId].uniqueIds[deHandler.Kind].lastOperation = DateTime.Now;
+                                        Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds[deHandler.Kind].lastOperation = DateTime.Now;
                                     }
                                 }
                                 return string.Empty;
@@ -894,18 +894,18 @@ namespace ClientSessions
                     return bh.StringTable.agj(2600);
                 }
 
-                lock (bf.BufferRegistry.afa[i1])
+                lock (Registries.BufferRegistry.ClientStatuses[i1])
                 {
-                    if (!bf.BufferRegistry.afa[i1].ContainsKey(uniqueId))
+                    if (!Registries.BufferRegistry.ClientStatuses[i1].ContainsKey(uniqueId))
                     {
-                        bf.BufferRegistry.afa[i1][uniqueId] = new IxriLin.Comet.ClientCodeStatus(uniqueId);
+                        Registries.BufferRegistry.ClientStatuses[i1][uniqueId] = new IxriLin.Comet.ClientCodeStatus(uniqueId);
                     }
-                    bf.BufferRegistry.afa[i1][uniqueId].uniqueIds[deHandler.Kind] = new IxriLin.Comet.ClientStatus();
+                    Registries.BufferRegistry.ClientStatuses[i1][uniqueId].uniqueIds[deHandler.Kind] = new IxriLin.Comet.ClientStatus();
                 }
 
-                lock (bf.BufferRegistry.aex)
+                lock (Registries.BufferRegistry.ConnectedClientIds)
                 {
-                    bf.BufferRegistry.aex[uniqueId] = true;
+                    Registries.BufferRegistry.ConnectedClientIds[uniqueId] = true;
                 }
 
                 OutputBuffers.OutputBufferStore.CreateBuffer(uniqueId);
@@ -914,18 +914,18 @@ namespace ClientSessions
                 string firstClientId = string.Empty;
                 if (canUseAutoDom)
                 {
-                    lock (bf.BufferRegistry.afd)
+                    lock (Registries.BufferRegistry.ClientIdsByJoints)
                     {
-                        if (!bf.BufferRegistry.afd.ContainsKey(automaticDomId))
+                        if (!Registries.BufferRegistry.ClientIdsByJoints.ContainsKey(automaticDomId))
                         {
-                            bf.BufferRegistry.afd.Add(automaticDomId, new List<string>());
-                            bf.BufferRegistry.afd[automaticDomId].Add(uniqueId);
+                            Registries.BufferRegistry.ClientIdsByJoints.Add(automaticDomId, new List<string>());
+                            Registries.BufferRegistry.ClientIdsByJoints[automaticDomId].Add(uniqueId);
                             canUseAutoDom = false;
                             isFirstJoint = true;
                         }
                         else
                         {
-                            firstClientId = bf.BufferRegistry.afd[automaticDomId][0];
+                            firstClientId = Registries.BufferRegistry.ClientIdsByJoints[automaticDomId][0];
                         }
                     }
                 }
@@ -1019,14 +1019,14 @@ namespace ClientSessions
                     break;
                 }
 
-                lock (bf.BufferRegistry.afa[i1])
+                lock (Registries.BufferRegistry.ClientStatuses[i1])
                 {
-                    bf.BufferRegistry.afa[i1].Remove(uniqueId);
+                    Registries.BufferRegistry.ClientStatuses[i1].Remove(uniqueId);
                 }
                 OutputBuffers.OutputBufferStore.RemoveBuffer(uniqueId);
-                lock (bf.BufferRegistry.aex)
+                lock (Registries.BufferRegistry.ConnectedClientIds)
                 {
-                    bf.BufferRegistry.aex.Remove(uniqueId);
+                    Registries.BufferRegistry.ConnectedClientIds.Remove(uniqueId);
                 }
                 System.Threading.Thread.Sleep(1000);
             }
@@ -1048,14 +1048,14 @@ namespace ClientSessions
                     return bh.StringTable.agj(3640);
                 }
 
-                lock (bf.BufferRegistry.aff)
+                lock (Registries.BufferRegistry.JoinedModules)
                 {
                     foreach (string op in joinedModules.Keys)
                     {
-                        if (!bf.BufferRegistry.aff.Contains(op))
-                            bf.BufferRegistry.aff.Add(op);
+                        if (!Registries.BufferRegistry.JoinedModules.Contains(op))
+                            Registries.BufferRegistry.JoinedModules.Add(op);
                     }
-                    foreach (string op in bf.BufferRegistry.aff)
+                    foreach (string op in Registries.BufferRegistry.JoinedModules)
                     {
                         if (modules.ContainsKey(op))
                         {
@@ -1102,13 +1102,13 @@ namespace ClientSessions
 
             if (automaticDomId != string.Empty && !isFirstJoint)
             {
-                lock (bf.BufferRegistry.afd)
+                lock (Registries.BufferRegistry.ClientIdsByJoints)
                 {
-                    if (!bf.BufferRegistry.afd.ContainsKey(automaticDomId))
+                    if (!Registries.BufferRegistry.ClientIdsByJoints.ContainsKey(automaticDomId))
                     {
-                        bf.BufferRegistry.afd.Add(automaticDomId, new List<string>());
+                        Registries.BufferRegistry.ClientIdsByJoints.Add(automaticDomId, new List<string>());
                     }
-                    bf.BufferRegistry.afd[automaticDomId].Add(uniqueId);
+                    Registries.BufferRegistry.ClientIdsByJoints[automaticDomId].Add(uniqueId);
                 }
             }
 
@@ -1116,9 +1116,9 @@ namespace ClientSessions
 
             if (moduleDefiner != null)
             {
-                if (IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout > 0 && !bf.BufferRegistry.afh.ContainsKey(uniqueId + bh.StringTable.agj(4046)))
+                if (IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout > 0 && !Registries.BufferRegistry.ReconnectCache.ContainsKey(uniqueId + bh.StringTable.agj(4046)))
                 {
-                    bf.BufferRegistry.afh.Insert(uniqueId + bh.StringTable.agj(4060), bh.StringTable.agj(4074));
+                    Registries.BufferRegistry.ReconnectCache.Insert(uniqueId + bh.StringTable.agj(4060), bh.StringTable.agj(4074));
                 }
 
                 var msg = Codec.CometScriptBuilder.BuildModuleScript(uniqueId, requestpath, rootPath, ref moduleDefiner, requestedAutoDomId, ref deHandler);
@@ -1301,13 +1301,13 @@ namespace ClientSessions
         internal static bool IsClientStale(string uid, string oid)
         {
             Int32 c = BucketIndexing.CacheBuckets.GetBucketIndex(uid);
-            lock (bf.BufferRegistry.afa[c])
+            lock (Registries.BufferRegistry.ClientStatuses[c])
             {
-                if (bf.BufferRegistry.afa[c].ContainsKey(uid))
+                if (Registries.BufferRegistry.ClientStatuses[c].ContainsKey(uid))
                 {
-                    if (bf.BufferRegistry.afa[c][uid].uniqueIds.ContainsKey(oid))
+                    if (Registries.BufferRegistry.ClientStatuses[c][uid].uniqueIds.ContainsKey(oid))
                     {
-                        bf.BufferRegistry.afa[c][uid].uniqueIds[oid].lastOperation = System.DateTime.Now;
+                        Registries.BufferRegistry.ClientStatuses[c][uid].uniqueIds[oid].lastOperation = System.DateTime.Now;
                         return false;
                     }
                 }
@@ -1426,7 +1426,7 @@ namespace ClientSessions
                     }
 
                     System.Threading.Thread.Sleep(100);
-                    ClientConnections.RouteResult repColl = ClientConnections.RouteResult.hO;
+                    ClientConnections.RouteResult repColl = ClientConnections.RouteResult.None;
                     string isSent = string.Empty;
                     ClientConnections.ResolveClientResponse(ref deHandler, out repColl, true, 0, ref isSent);
                     CacheManagement.CacheManager.Caches[deHandler.ChannelId][deHandler.GetChannel() + bh.StringTable.agj(5144) + deHandler.Kind + bh.StringTable.agj(5150)] = false;
@@ -1441,14 +1441,14 @@ namespace ClientSessions
 
             lock (CounterLock)
             {
-                if (bf.BufferRegistry.afi == 0 || bf.BufferRegistry.afi > 999)
+                if (Registries.BufferRegistry.ClientIdSeed == 0 || Registries.BufferRegistry.ClientIdSeed > 999)
                 {
-                    bf.BufferRegistry.afi = (System.DateTime.Now.Millisecond * System.DateTime.Now.Second) % 1000;
-                    if (bf.BufferRegistry.afi < 100)
-                        bf.BufferRegistry.afi += 101;
+                    Registries.BufferRegistry.ClientIdSeed = (System.DateTime.Now.Millisecond * System.DateTime.Now.Second) % 1000;
+                    if (Registries.BufferRegistry.ClientIdSeed < 100)
+                        Registries.BufferRegistry.ClientIdSeed += 101;
                 }
-                bf.BufferRegistry.afi += (1 + i % 3);
-                tid = bf.BufferRegistry.afi;
+                Registries.BufferRegistry.ClientIdSeed += (1 + i % 3);
+                tid = Registries.BufferRegistry.ClientIdSeed;
 
                 ClientIdCounter++;
                 ClientIdCounter %= CacheManagement.CacheManager.EffectiveShardCount();
@@ -1481,9 +1481,9 @@ namespace ClientSessions
 
             IxriLin.Comet.ClientCodeStatus ccs;
 
-            lock (bf.BufferRegistry.afa[deHandler.ChannelId])
+            lock (Registries.BufferRegistry.ClientStatuses[deHandler.ChannelId])
             {
-                bf.BufferRegistry.afa[deHandler.ChannelId].TryGetValue(deHandler.GetChannel(), out ccs);
+                Registries.BufferRegistry.ClientStatuses[deHandler.ChannelId].TryGetValue(deHandler.GetChannel(), out ccs);
             }
 
             if (ccs != null)
@@ -1515,15 +1515,15 @@ namespace ClientSessions
             {
                 Int32 i = BucketIndexing.CacheBuckets.ComputeBucket(deHandler.Topic);
 
-                lock (bf.BufferRegistry.afb[i])
+                lock (Registries.BufferRegistry.SessionClientIdPrimaryKeys[i])
                 {
-                    if (!bf.BufferRegistry.afb[i].ContainsKey(deHandler.Topic))
+                    if (!Registries.BufferRegistry.SessionClientIdPrimaryKeys[i].ContainsKey(deHandler.Topic))
                     {
-                        bf.BufferRegistry.afb[i].Add(deHandler.Topic, new Dictionary<string, bool>());
+                        Registries.BufferRegistry.SessionClientIdPrimaryKeys[i].Add(deHandler.Topic, new Dictionary<string, bool>());
                     }
-                    if (!bf.BufferRegistry.afb[i][deHandler.Topic].ContainsKey(deHandler.GetChannel()))
+                    if (!Registries.BufferRegistry.SessionClientIdPrimaryKeys[i][deHandler.Topic].ContainsKey(deHandler.GetChannel()))
                     {
-                        bf.BufferRegistry.afb[i][deHandler.Topic].Add(deHandler.GetChannel(), true);
+                        Registries.BufferRegistry.SessionClientIdPrimaryKeys[i][deHandler.Topic].Add(deHandler.GetChannel(), true);
                     }
                 }
             }
@@ -1656,13 +1656,13 @@ namespace ClientSessions
             }
 
             Workers.WorkerPool.Start();
-            lock (bf.BufferRegistry.aet[deHandler.ChannelId])
+            lock (Registries.BufferRegistry.NewListeners[deHandler.ChannelId])
             {
-                if (!bf.BufferRegistry.aet[deHandler.ChannelId].ContainsKey(clientId))
+                if (!Registries.BufferRegistry.NewListeners[deHandler.ChannelId].ContainsKey(clientId))
                 {
-                    bf.BufferRegistry.aet[deHandler.ChannelId].Add(clientId, new List<AsyncRequests.CometAsyncResult>());
+                    Registries.BufferRegistry.NewListeners[deHandler.ChannelId].Add(clientId, new List<AsyncRequests.CometAsyncResult>());
                 }
-                bf.BufferRegistry.aet[deHandler.ChannelId][clientId].Add(deHandler);
+                Registries.BufferRegistry.NewListeners[deHandler.ChannelId][clientId].Add(deHandler);
             }
 
             if (!manualPush && !bufferBackup)
@@ -1677,7 +1677,7 @@ namespace ClientSessions
         {
             if (deHandler.Separator == null && !deHandler.Context.Response.IsClientConnected)
             {
-                responseCollectionStatus = ClientConnections.RouteResult.hO;
+                responseCollectionStatus = ClientConnections.RouteResult.None;
                 Workers.WorkerPool.LogMessage(bh.StringTable.agj(5910) + deHandler.GetChannel() + bh.StringTable.agj(5928));
                 return;
             }
@@ -1711,19 +1711,19 @@ namespace ClientSessions
 
                     if (!deHandler.IsFlushed || ooooo)
                     {
-                        responseCollectionStatus = ClientConnections.RouteResult.hL;
+                        responseCollectionStatus = ClientConnections.RouteResult.Answered;
                         Workers.WorkerPool.LogMessage(bh.StringTable.agj(6052) + deHandler.GetChannel() + bh.StringTable.agj(6070));
                     }
                     else
                     {
-                        responseCollectionStatus = ClientConnections.RouteResult.hN;
+                        responseCollectionStatus = ClientConnections.RouteResult.Undefined;
                     }
 
                     if (!gpcc)
                     {
-                        if (deHandler.IsExpired() || responseCollectionStatus == ClientConnections.RouteResult.hL)
+                        if (deHandler.IsExpired() || responseCollectionStatus == ClientConnections.RouteResult.Answered)
                         {
-                            responseCollectionStatus = ClientConnections.RouteResult.hL;
+                            responseCollectionStatus = ClientConnections.RouteResult.Answered;
                             response += bh.StringTable.agj(6140);
                         }
                     }
@@ -1746,7 +1746,7 @@ namespace ClientSessions
 
             if (response == null || !isntcond)
             {
-                responseCollectionStatus = ClientConnections.RouteResult.hO;
+                responseCollectionStatus = ClientConnections.RouteResult.None;
                 if (isntcond && deHandler.Separator == null && TryRefreshClient(deHandler.GetChannel(), deHandler.Kind))
                 {
                     ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(6178), null, ref deHandler);
@@ -1760,12 +1760,12 @@ namespace ClientSessions
             {
                 if (!waitLogic || ooooo)
                 {
-                    responseCollectionStatus = ClientConnections.RouteResult.hL;
+                    responseCollectionStatus = ClientConnections.RouteResult.Answered;
                     Workers.WorkerPool.LogMessage(bh.StringTable.agj(6344) + deHandler.GetChannel() + bh.StringTable.agj(6362));
                 }
                 else
                 {
-                    responseCollectionStatus = ClientConnections.RouteResult.hN;
+                    responseCollectionStatus = ClientConnections.RouteResult.Undefined;
                 }
 
                 if (!IxriLin.Comet.CometSettings.sleepMode || ooooo)
@@ -1779,7 +1779,7 @@ namespace ClientSessions
             }
             else
             {
-                responseCollectionStatus = ClientConnections.RouteResult.hN;
+                responseCollectionStatus = ClientConnections.RouteResult.Undefined;
             }
         }
 
@@ -1877,9 +1877,9 @@ namespace ClientSessions
             Int32 ii = 0;
             do
             {
-                lock (bf.BufferRegistry.aex)
+                lock (Registries.BufferRegistry.ConnectedClientIds)
                 {
-                    lmn = bf.BufferRegistry.aex.ContainsKey(uid);
+                    lmn = Registries.BufferRegistry.ConnectedClientIds.ContainsKey(uid);
                 }
                 if (lmn)
                     break;

@@ -184,16 +184,16 @@ namespace ClientWriter
 
             for (int i = 0; i < CacheManagement.CacheManager.EffectiveShardCount(); i++)
             {
-                lock (bf.BufferRegistry.afa[i])
+                lock (Registries.BufferRegistry.ClientStatuses[i])
                 {
-                    if (bf.BufferRegistry.afa[i].Count == 0)
+                    if (Registries.BufferRegistry.ClientStatuses[i].Count == 0)
                     {
                         continue;
                     }
                 }
-                lock (bf.BufferRegistry.afg[i])
+                lock (Registries.BufferRegistry.BroadcastScripts[i])
                 {
-                    bf.BufferRegistry.afg[i].Enqueue(script);
+                    Registries.BufferRegistry.BroadcastScripts[i].Enqueue(script);
                 }
             }
         }
@@ -278,10 +278,10 @@ namespace ClientWriter
                 return;
 
             bool freeResources = false;
-            lock (bf.BufferRegistry.afd)
+            lock (Registries.BufferRegistry.ClientIdsByJoints)
             {
                 List<string> clients;
-                bf.BufferRegistry.afd.TryGetValue(sessionId, out clients);
+                Registries.BufferRegistry.ClientIdsByJoints.TryGetValue(sessionId, out clients);
 
                 if (clients == null)
                     return;
@@ -290,7 +290,7 @@ namespace ClientWriter
 
                 if (clients.Count == 0)
                 {
-                    bf.BufferRegistry.afd.Remove(sessionId);
+                    Registries.BufferRegistry.ClientIdsByJoints.Remove(sessionId);
                     
                     freeResources = true;
                 }

@@ -16,7 +16,6 @@ namespace Comet
     using System.Net.Sockets;
     using System.Runtime.CompilerServices;
     using System.Threading;
-    using t;
 
     /// <summary>
     /// Socket server that shares a fixed set of static worker threads; each connection is pinned to

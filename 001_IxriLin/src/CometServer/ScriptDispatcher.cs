@@ -39,9 +39,9 @@ namespace CometServer
 		internal static void DispatchScript(ref string clientId, ref string script, string kind)
 		{
 			bool isRegistered;
-			lock (bf.BufferRegistry.aex)
+			lock (Registries.BufferRegistry.ConnectedClientIds)
 			{
-				isRegistered = bf.BufferRegistry.aex.ContainsKey(clientId);
+				isRegistered = Registries.BufferRegistry.ConnectedClientIds.ContainsKey(clientId);
 			}
 			if (isRegistered)
 			{
@@ -83,11 +83,11 @@ namespace CometServer
 				AsyncRequests.CometAsyncResult[] clientsm = null;
 				try
 				{
-					lock (bf.BufferRegistry.aer[index])
+					lock (Registries.BufferRegistry.DispatcherQueues[index])
 					{
-						clientsm = bf.BufferRegistry.aer[index].ToArray();
+						clientsm = Registries.BufferRegistry.DispatcherQueues[index].ToArray();
 
-						bf.BufferRegistry.aer[index].Clear();
+						Registries.BufferRegistry.DispatcherQueues[index].Clear();
 					}
 				}
 				catch
@@ -189,9 +189,9 @@ namespace CometServer
 				index = cki.ChannelId;
 			} 
 
-			lock (bf.BufferRegistry.aer[index])
+			lock (Registries.BufferRegistry.DispatcherQueues[index])
 			{
-				bf.BufferRegistry.aer[index].Add(cki);
+				Registries.BufferRegistry.DispatcherQueues[index].Add(cki);
 			}
 		}
 

@@ -11,7 +11,7 @@ using Binding;
 using Caching2;
 using CacheManagement;
 using BucketIndexing;
-using bf;
+using Registries;
 
 namespace Dispatch
 {

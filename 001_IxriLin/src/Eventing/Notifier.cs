@@ -1,5 +1,3 @@
-using aa;
-
 namespace Eventing
 {
     internal class Notifier

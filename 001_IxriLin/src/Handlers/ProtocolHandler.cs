@@ -1,10 +1,9 @@
 using System;
-using af;
 using Sessions;
 
 namespace Handlers
 {
-    internal abstract class ProtocolHandler : ResponseWriter
+    internal abstract class ProtocolHandler : IConnectionHandler
     {
         private static string requiredHost = string.Empty;
         private static string requiredApp = string.Empty;

@@ -1,7 +1,6 @@
 using System.Collections.Specialized;
 using System.Text.RegularExpressions;
 using System.Web;
-using ax;
 using bh;
 
 namespace Http {
@@ -16,7 +15,7 @@ namespace Http {
         private readonly NameValueCollection m_oHeaders = new NameValueCollection();
         internal HttpCookieCollection Cookies         = new HttpCookieCollection();
         internal string               RequestHost     = string.Empty;
-        internal ConnectionStatus     Version         = ConnectionStatus.Unknown;
+        internal ConnectionStatus     Version         = ConnectionStatus.None;
         internal string               WebSocketKey    = string.Empty;
         internal string               WebSocketOrigin = string.Empty;
         internal string               RequestPath     = string.Empty;

@@ -10,9 +10,8 @@ using Codec;
 using Comet;
 using Messages;
 using OutputBuffers;
-using bf;
+using Registries;
 using bh;
-using t;
 
 namespace Hub {
 

@@ -2,8 +2,6 @@ using System.Net;
 using Sessions;
 using Framing2;
 using Http;
-using t;
-using ax;
 
 namespace Messages
 {
@@ -18,7 +16,7 @@ namespace Messages
         protected ConnectionEvent OnClose = delegate { };
         protected ConnectionEvent OnError = delegate { };
         protected ConnectionEvent OnIdle = delegate { };
-        internal ConnectionStatus Status = ConnectionStatus.Unknown;
+        internal ConnectionStatus Status = ConnectionStatus.None;
         internal string ProtocolName = "<protocol-name>";
 
         internal RequestPipeline(ClientConnection connection)

@@ -5,7 +5,6 @@ using System.Net.Sockets;
 using IxriLin.Comet;
 using Sessions;
 using Http;
-using ax;
 using Framing2;
 using FramingVariants;
 using WebSocketFraming;
@@ -22,7 +21,7 @@ namespace Messaging
     {
         private static MessageHandler _MessageHandler;
         internal static Object SyncLock = new Object();
-        internal af.ResponseWriter NextHandler;
+        internal Handlers.IConnectionHandler NextHandler;
 
         /// <summary>
         /// Get the singleton instance
@@ -81,11 +80,11 @@ namespace Messaging
             // version is set to None so the rejection below applies to it.
             switch (Detail.Request.Version)
             {
-                case ConnectionStatus.Polling:
+                case ConnectionStatus.Legacy:
                     Detail.Decoder = DefaultPollingHandler.GetDefaultInstance();
                     Detail.Context.Packet = new DelimitedFrame();
                     break;
-                case ConnectionStatus.WebSocket:
+                case ConnectionStatus.Modern:
                     Detail.Decoder = SingletonService.GetInstance2();
                     Detail.Context.Packet = new FrameCodec();
                     break;

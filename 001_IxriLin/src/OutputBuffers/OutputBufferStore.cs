@@ -17,12 +17,12 @@ namespace OutputBuffers
             int queueNumber = BucketIndexing.CacheBuckets.GetBucketIndex(key);
             try
             {
-                lock (bf.BufferRegistry.OutputBuckets[queueNumber])
+                lock (Registries.BufferRegistry.OutputBuckets[queueNumber])
                 {
                     // Output for a key with no buffer created by CreateBuffer is discarded.
-                    if (bf.BufferRegistry.OutputBuckets[queueNumber].ContainsKey(key))
+                    if (Registries.BufferRegistry.OutputBuckets[queueNumber].ContainsKey(key))
                     {
-                        BufferEntry instance = bf.BufferRegistry.OutputBuckets[queueNumber][key];
+                        BufferEntry instance = Registries.BufferRegistry.OutputBuckets[queueNumber][key];
                         instance.Output.Append(data);
                         if (CometSettings.QueueLength > 0)
                         {
@@ -51,11 +51,11 @@ namespace OutputBuffers
         internal static void CreateBuffer(string key)
         {
             int queueNumber = BucketIndexing.CacheBuckets.GetBucketIndex(key);
-            lock (bf.BufferRegistry.OutputBuckets[queueNumber])
+            lock (Registries.BufferRegistry.OutputBuckets[queueNumber])
             {
                 // Creating a buffer twice is a no-op, so existing output is kept.
-                if (!bf.BufferRegistry.OutputBuckets[queueNumber].ContainsKey(key))
-                    bf.BufferRegistry.OutputBuckets[queueNumber].Add(key, new BufferEntry());
+                if (!Registries.BufferRegistry.OutputBuckets[queueNumber].ContainsKey(key))
+                    Registries.BufferRegistry.OutputBuckets[queueNumber].Add(key, new BufferEntry());
             }
         }
 
@@ -64,9 +64,9 @@ namespace OutputBuffers
         {
             int queueNumber = BucketIndexing.CacheBuckets.GetBucketIndex(key);
 
-            lock (bf.BufferRegistry.OutputBuckets[queueNumber])
+            lock (Registries.BufferRegistry.OutputBuckets[queueNumber])
             {
-                bf.BufferRegistry.OutputBuckets[queueNumber].Remove(key);
+                Registries.BufferRegistry.OutputBuckets[queueNumber].Remove(key);
             }
             
         }
@@ -78,12 +78,12 @@ namespace OutputBuffers
             int datalength = 0;
             // Uses info.ChannelId as the bucket directly, so it has to match the GetBucketIndex
             // result for the channel key.
-            lock (bf.BufferRegistry.OutputBuckets[info.ChannelId])
+            lock (Registries.BufferRegistry.OutputBuckets[info.ChannelId])
             {
 
-                if (bf.BufferRegistry.OutputBuckets[info.ChannelId].ContainsKey(info.GetChannel()))
+                if (Registries.BufferRegistry.OutputBuckets[info.ChannelId].ContainsKey(info.GetChannel()))
                 {
-                    BufferEntry instance = bf.BufferRegistry.OutputBuckets[info.ChannelId][info.GetChannel()];
+                    BufferEntry instance = Registries.BufferRegistry.OutputBuckets[info.ChannelId][info.GetChannel()];
                     data = instance.Output.ToString();
                     if (CometSettings.QueueLength > 0)
                     {

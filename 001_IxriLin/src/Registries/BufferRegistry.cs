@@ -5,42 +5,35 @@ using IxriLin.Caching;
 using IxriLin.Comet;
 using Recording;
 
-namespace bf
+namespace Registries
 {
     /// <summary>
     /// The shared state of the comet server. Lists indexed by shard hold one entry for each of
-    /// CacheManager.EffectiveShardCount() shards; several names stand for the same object.
+    /// CacheManager.EffectiveShardCount() shards.
     /// </summary>
     internal static class BufferRegistry
     {
         // client id -> status of its connections, per shard
-        internal static readonly List<Dictionary<string, ClientCodeStatus>> afa = NewShards<Dictionary<string, ClientCodeStatus>>();
-        internal static readonly List<Dictionary<string, ClientCodeStatus>> ClientRelationship = afa;
-        internal static readonly List<Dictionary<string, ClientCodeStatus>> ConnectionClientCodeStatusPrimaryKeys = afa;
-        internal static readonly List<Dictionary<string, ClientCodeStatus>> ClientStatuses = afa;
+        internal static readonly List<Dictionary<string, ClientCodeStatus>> ClientStatuses = NewShards<Dictionary<string, ClientCodeStatus>>();
         // session id -> client ids, per shard
-        internal static readonly List<Dictionary<string, Dictionary<string, bool>>> afb = NewShards<Dictionary<string, Dictionary<string, bool>>>();
-        internal static readonly List<Dictionary<string, Dictionary<string, bool>>> SessionClientIdPrimaryKeys = afb;
+        internal static readonly List<Dictionary<string, Dictionary<string, bool>>> SessionClientIdPrimaryKeys = NewShards<Dictionary<string, Dictionary<string, bool>>>();
         // joint id -> client ids
-        internal static readonly Dictionary<string, List<string>> afd = new Dictionary<string, List<string>>();
-        internal static readonly Dictionary<string, List<string>> ClientIdsByJoints = afd;
+        internal static readonly Dictionary<string, List<string>> ClientIdsByJoints = new Dictionary<string, List<string>>();
         // new listeners, per shard, waiting to be taken by a worker
-        internal static readonly List<Dictionary<string, List<CometAsyncResult>>> aet = NewShards<Dictionary<string, List<CometAsyncResult>>>();
-        internal static readonly List<Dictionary<string, List<CometAsyncResult>>> ListenerThresholds = aet;
+        internal static readonly List<Dictionary<string, List<CometAsyncResult>>> NewListeners = NewShards<Dictionary<string, List<CometAsyncResult>>>();
         // active listeners, keyed by shard number
-        internal static readonly Dictionary<int, Dictionary<string, List<CometAsyncResult>>> aes = NewShardMap();
-        internal static readonly Dictionary<int, Dictionary<string, List<CometAsyncResult>>> EntryRelationship = aes;
+        internal static readonly Dictionary<int, Dictionary<string, List<CometAsyncResult>>> ActiveListeners = NewShardMap();
         // broadcast messages, per shard
-        internal static readonly List<Queue<string>> afg = NewShards<Queue<string>>();
-        internal static readonly List<Queue<string>> HiddenRedirects = afg;
+        internal static readonly List<Queue<string>> BroadcastScripts = NewShards<Queue<string>>();
         // connected client ids
-        internal static readonly Dictionary<string, bool> aex = new Dictionary<string, bool>();
+        internal static readonly Dictionary<string, bool> ConnectedClientIds = new Dictionary<string, bool>();
         // requests waiting for the script dispatcher, per shard
-        internal static readonly List<List<CometAsyncResult>> aer = NewShards<List<CometAsyncResult>>();
-        internal static readonly PCache afh = new PCache();
-        internal static readonly List<string> aff = new List<string>();
-        internal static long afi;
-        internal static readonly List<object> aev = NewShards<object>();
+        internal static readonly List<List<CometAsyncResult>> DispatcherQueues = NewShards<List<CometAsyncResult>>();
+        // client id -> the connection it may reconnect to
+        internal static readonly PCache ReconnectCache = new PCache();
+        internal static readonly List<string> JoinedModules = new List<string>();
+        internal static long ClientIdSeed;
+        internal static readonly List<object> ShardLocks = NewShards<object>();
         internal static readonly List<Dictionary<string, Dictionary<string, bool>>> AllGroupMembers = NewShards<Dictionary<string, Dictionary<string, bool>>>();
         internal static readonly List<Dictionary<string, List<string>>> LogBuckets = NewShards<Dictionary<string, List<string>>>();
         internal static readonly List<Dictionary<string, BufferEntry>> OutputBuckets = NewShards<Dictionary<string, BufferEntry>>();

@@ -1,5 +1,5 @@
 using System.Collections.Generic;
-using bf;
+using Registries;
 
 namespace Storage {
 

@@ -3,7 +3,6 @@ using System.Runtime.CompilerServices;
 using System.Text;
 
 using System.Collections.Generic;
-using dp = WebSocketFraming.FrameCodec.FrameOpcode;
 
 namespace WebSocketFraming
 {
@@ -26,7 +25,7 @@ namespace WebSocketFraming
                 header.PayloadLength = Length;
                 FrameKind messageType = Kind;
 
-                if (messageType == FrameKind.Pong) header.Opcode = dp.Pong;
+                if (messageType == FrameKind.Pong) header.Opcode = FrameOpcode.Pong;
 
                 var packet = header.BuildHeader();
                 segments.Insert(0, new ArraySegment<byte>(packet));
@@ -97,13 +96,13 @@ namespace WebSocketFraming
 
                 switch (header.Opcode)
                 {
-                    case dp.Text:
+                    case FrameOpcode.Text:
                         kind = FrameKind.Text;
                         break;
-                    case dp.Binary:
+                    case FrameOpcode.Binary:
                         kind = FrameKind.Binary;
                         break;
-                    case dp.Pong:
+                    case FrameOpcode.Pong:
                         kind = FrameKind.Pong;
                         break;
                     default:

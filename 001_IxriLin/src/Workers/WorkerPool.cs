@@ -4,7 +4,7 @@ using System.Text;
 using System.Threading;
 using IxriLin.Comet;
 using AsyncRequests;
-using bf;
+using Registries;
 using CacheManagement;
 using ClientSessions;
 using ClientWriter;
@@ -85,7 +85,7 @@ namespace Workers
                 // Dequeue throws if the queue is empty, which happens when there are more running
                 // loops than shards.
                 lock (Distribution) { Place = Distribution.Dequeue(); }
-                lock (BufferRegistry.EntryRelationship) { BufferRegistry.EntryRelationship.TryGetValue(Place, out WorkerRegistry); }
+                lock (BufferRegistry.ActiveListeners) { BufferRegistry.ActiveListeners.TryGetValue(Place, out WorkerRegistry); }
                 // Idle cleanup runs at most every 7.5 seconds for each shard.
                 if ((DateTime.Now - CycleStart[Place]).TotalMilliseconds > 7500)
                 {
@@ -99,9 +99,9 @@ namespace Workers
                     // ConnectionLostTimeout plus ListenerTimeout; for example, 30000 + 20000 ms
                     // gives a cutoff 50 seconds ago.
                     LastSeenDate = EachLoopStart.AddMilliseconds((-1*(CometSettings.ConnectionLostTimeout + CometSettings.ListenerTimeout)));
-                    lock (BufferRegistry.ClientRelationship[Place])
+                    lock (BufferRegistry.ClientStatuses[Place])
                     {
-                        WorkerStatuses = BufferRegistry.ClientRelationship[Place];
+                        WorkerStatuses = BufferRegistry.ClientStatuses[Place];
                         foreach (String Role in WorkerStatuses.Keys)
                         {
                             sampleStatus = WorkerStatuses[Role];
@@ -130,22 +130,22 @@ namespace Workers
                 Output = string.Empty;
                 // Pending redirects are joined into one Output string for every listener on the
                 // shard; with no registry they are thrown away.
-                lock (BufferRegistry.HiddenRedirects[Place])
+                lock (BufferRegistry.BroadcastScripts[Place])
                 {
                     if (WorkerRegistry != null)
                     {
                         StringBuilder HR = new StringBuilder();
                         /* While has Hidden Redirect(s) not sent */
-                        while (BufferRegistry.HiddenRedirects[Place].Count > 0)
+                        while (BufferRegistry.BroadcastScripts[Place].Count > 0)
                         {
-                            HR.Append(BufferRegistry.HiddenRedirects[Place].Dequeue());
+                            HR.Append(BufferRegistry.BroadcastScripts[Place].Dequeue());
                         }
                         if (HR.Length > 0)
                         {
                             Output = HR.ToString();
                         }
                     }
-                    else BufferRegistry.HiddenRedirects[Place].Clear();
+                    else BufferRegistry.BroadcastScripts[Place].Clear();
                 }
                 #endregion
                 #region **trying to answer listeners**
@@ -218,11 +218,11 @@ namespace Workers
                                         #region Cleanup IDs hat do not receive any thing
                                         if (IterClient.Mode == ClientConnections.RouteResult.None)
                                         {
-                                            lock (BufferRegistry.ClientRelationship[Place])
+                                            lock (BufferRegistry.ClientStatuses[Place])
                                             {
-                                                if (BufferRegistry.ClientRelationship[Place].ContainsKey(Role) && BufferRegistry.ClientRelationship[Place][Role].uniqueIds.ContainsKey(IterClient.Kind))
+                                                if (BufferRegistry.ClientStatuses[Place].ContainsKey(Role) && BufferRegistry.ClientStatuses[Place][Role].uniqueIds.ContainsKey(IterClient.Kind))
                                                 {
-                                                    ClientStatus status = BufferRegistry.ClientRelationship[Place][Role].uniqueIds[IterClient.Kind];
+                                                    ClientStatus status = BufferRegistry.ClientStatuses[Place][Role].uniqueIds[IterClient.Kind];
                                                     // Setting the last activity back by ListenerTimeout
                                                     // brings this id closer to the idle cutoff used in
                                                     // cleanup.
@@ -317,30 +317,30 @@ namespace Workers
 
                     // New listeners are copied out under the threshold lock, and the list is
                     // cleared, before they are merged.
-                    lock (BufferRegistry.ListenerThresholds[Place])
+                    lock (BufferRegistry.NewListeners[Place])
                     {
-                        foreach (String Role in BufferRegistry.ListenerThresholds[Place].Keys)
+                        foreach (String Role in BufferRegistry.NewListeners[Place].Keys)
                         {
                             if (!LastMomentListenersEntry.ContainsKey(Role))
                             {
                                 LastMomentListenersEntry.Add(Role, new List<CometAsyncResult>());
                             }
-                            LastMomentListenersEntry[Role].AddRange(BufferRegistry.ListenerThresholds[Place][Role]);
+                            LastMomentListenersEntry[Role].AddRange(BufferRegistry.NewListeners[Place][Role]);
                         }
-                        BufferRegistry.ListenerThresholds[Place].Clear();
+                        BufferRegistry.NewListeners[Place].Clear();
                     }
 
                     /* Register new listeners */
                     if (LastMomentListenersEntry.Count > 0)
                     {
-                        lock (BufferRegistry.EntryRelationship[Place])
+                        lock (BufferRegistry.ActiveListeners[Place])
                         {
                             foreach (String Role in LastMomentListenersEntry.Keys)
                             {
-                                if (!BufferRegistry.EntryRelationship[Place].ContainsKey(Role))
-                                    BufferRegistry.EntryRelationship[Place].Add(Role, new List<CometAsyncResult>());
+                                if (!BufferRegistry.ActiveListeners[Place].ContainsKey(Role))
+                                    BufferRegistry.ActiveListeners[Place].Add(Role, new List<CometAsyncResult>());
                                 var ClientEntries = LastMomentListenersEntry[Role];
-                                var OldEntries = BufferRegistry.EntryRelationship[Place][Role];
+                                var OldEntries = BufferRegistry.ActiveListeners[Place][Role];
                                 foreach (var NewEntryIter in ClientEntries)
                                 {
                                     var oldEntriesCount = OldEntries.Count;

@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using IxriLin.Collections;
 
 namespace IxriLin.Comet
 {

@@ -21,7 +21,7 @@ namespace IxriLin.Comet
     using ClientSessions;
     using ClientWriter;
     using Storage;
-    using bf;
+    using Registries;
 
 #region API
 
@@ -294,12 +294,12 @@ namespace IxriLin.Comet
             {
                 // Monitor.Enter with a ref flag lets the finally block release only a lock that
                 // was actually taken. Every locked section in this class uses the same pattern.
-                Monitor.Enter(BufferRegistry.ConnectionClientCodeStatusPrimaryKeys[mod], ref Lock);
-                BufferRegistry.ConnectionClientCodeStatusPrimaryKeys[mod].TryGetValue(clientId, out ccs);
+                Monitor.Enter(BufferRegistry.ClientStatuses[mod], ref Lock);
+                BufferRegistry.ClientStatuses[mod].TryGetValue(clientId, out ccs);
             }
             finally
             {
-                if (Lock) Monitor.Exit(BufferRegistry.ConnectionClientCodeStatusPrimaryKeys[mod]);
+                if (Lock) Monitor.Exit(BufferRegistry.ClientStatuses[mod]);
             }
             // An unknown or closed client id throws rather than returning null.
             if (ccs != null)

@@ -1,5 +1,4 @@
 using System.Web;
-using IxriLin.Collections;
 using IxriLin.Comet;
 using IxriLin.Cube;
 using IxriLin.CustomConfig;

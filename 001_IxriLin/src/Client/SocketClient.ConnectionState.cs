@@ -1,0 +1,12 @@
+namespace Client
+{
+    internal partial class SocketClient
+    {
+        internal enum ConnectionState
+        {
+            Disconnected,
+            Connecting,
+            Connected
+        }
+    }
+}

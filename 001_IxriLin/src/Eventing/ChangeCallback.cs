@@ -1,0 +1,4 @@
+namespace Eventing
+{
+    internal delegate void ChangeCallback();
+}

@@ -1,0 +1,9 @@
+namespace Http
+{
+    internal enum ConnectionStatus
+    {
+        None,
+        Legacy,
+        Modern
+    }
+}

@@ -1,0 +1,4 @@
+namespace Messages
+{
+    internal delegate void ConnectionEvent(RequestPipeline pipeline);
+}
