@@ -15,13 +15,13 @@ using Xunit;
 namespace IxriLin.Tests
 {
     /// <summary>
-    /// The server jobs as a host runs them: requests through IxriLinHandler, sends through CometWorker.
+    /// The server as a host runs it: requests through IxriLinHandler, sends through CometWorker.
     /// </summary>
-    public class HandlerJobsTests
+    public class HandlerTests
     {
         private static readonly List<string> Disconnected = new List<string>();
 
-        static HandlerJobsTests()
+        static HandlerTests()
         {
             CometWorker.OnClientConnected += delegate (ConnectionDetails details, ref Dictionary<string, object> classList)
             {

@@ -46,7 +46,7 @@ namespace IxriLin.Tests
         public List<string> Names;
     }
 
-    public class LibraryJobsTests
+    public class LibraryTests
     {
         [Fact]
         public void JsonMethodWritesEachArgumentInItsForm()

@@ -11,7 +11,7 @@ namespace IxriLin.Tests
     /// <summary>
     /// The library inside its host, the stub back end that test.sh starts on 127.0.0.1:8089.
     /// </summary>
-    public class HostJobsTests
+    public class HostTests
     {
         private const string Host = "http://127.0.0.1:8089/";
 
