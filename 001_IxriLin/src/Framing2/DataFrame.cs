@@ -16,9 +16,7 @@ namespace Framing2
         {
             None = -1,
             Unframed = 0,
-            Framed = 1,
-            NothingYet = Unframed,
-            HeaderSent = Framed
+            Framed = 1
         }
 
         internal enum FrameKind
@@ -26,12 +24,9 @@ namespace Framing2
             None = -1,
             Fragment = 0,
             Complete = 1,
-            NotKnownYet = None,
-            NotCompleted = Fragment,
             Text = Complete,
             Binary,
             Close,
-            Closing = Close,
             Ping,
             Pong
         }

@@ -20,7 +20,7 @@ namespace WebSocketFraming
         [MethodImplAttribute(MethodImplOptions.NoInlining)]
         internal override List<ArraySegment<byte>> Frame()
         {
-            if (State == FrameState.NothingYet)
+            if (State == FrameState.Unframed)
             {
                 header.PayloadLength = Length;
                 FrameKind messageType = Kind;
@@ -30,7 +30,7 @@ namespace WebSocketFraming
                 var packet = header.BuildHeader();
                 segments.Insert(0, new ArraySegment<byte>(packet));
 
-                State = FrameState.HeaderSent;
+                State = FrameState.Framed;
             }
             return segments;
         }
@@ -38,11 +38,11 @@ namespace WebSocketFraming
         [MethodImplAttribute(MethodImplOptions.NoInlining)]
         internal override List<ArraySegment<byte>> Unframe()
         {
-            if (State == FrameState.HeaderSent)
+            if (State == FrameState.Framed)
             {
                 segments.RemoveAt(0);
                 ApplyMask();
-                State = FrameState.NothingYet;
+                State = FrameState.Unframed;
             }
             return segments;
         }
@@ -73,7 +73,7 @@ namespace WebSocketFraming
             if (messageStart)
             {
                 ulong payload;
-                if (kind == FrameKind.NotKnownYet)
+                if (kind == FrameKind.None)
                 {
                     int headerLength = header.ReadHeader(ref data);
 
@@ -83,7 +83,7 @@ namespace WebSocketFraming
                     content = new byte[payload];
                     Array.Copy(data, start, content, 0, Convert.ToInt32(payload));
 
-                    State = FrameState.HeaderSent;
+                    State = FrameState.Framed;
                 }
                 else
                 {
@@ -106,7 +106,7 @@ namespace WebSocketFraming
                         kind = FrameKind.Pong;
                         break;
                     default:
-                        kind = header.DeclaredLength == 0 ? FrameKind.Closing : FrameKind.NotCompleted;
+                        kind = header.DeclaredLength == 0 ? FrameKind.Close : FrameKind.Fragment;
                         break;
                 }
             }
@@ -115,7 +115,7 @@ namespace WebSocketFraming
                 content = new byte[data.Length];
                 Array.Copy(data, 0, content, 0, Convert.ToInt32(data.Length));
 
-                State = FrameState.NothingYet;
+                State = FrameState.Unframed;
             }
             segments.Add(new ArraySegment<byte>(content));
         }
