@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
+using System.Runtime.CompilerServices;
 using System.Text;
 using System.Threading;
 using System.Web;
@@ -23,6 +24,8 @@ namespace IxriLin.Tests
 
         static HandlerTests()
         {
+            // Settings load from this assembly's App.config before a request starts System.Web's own configuration.
+            RuntimeHelpers.RunClassConstructor(typeof(CometSettings).TypeHandle);
             CometWorker.OnClientConnected += delegate (ConnectionDetails details, ref Dictionary<string, object> classList)
             {
                 classList.Add("Target", new Target());
