@@ -10,7 +10,6 @@ Public Class CometProxy
 
             frm = f
         Catch ex As Exception
-            Dim err As String = ex.Message
         End Try
     End Sub
 
@@ -37,12 +36,12 @@ Public Class CometProxy
     ''' alert is sent; fewer fields then raise an error that is logged.
     ''' </summary>
     Public Sub NotificationUpdate(ByVal tm As String)
-        Dim mTime = tm.Split("|")
+        Dim mFields = tm.Split("|")
         Dim mSend As Boolean = False
         ' Events are dropped while gStartTime is still ahead of the clock.
         If gStartTime > Now Then Exit Sub
 
-        Dim mType As String = mTime(0)
+        Dim mType As String = mFields(0)
 
         'type 99 is logout
         If mType = 99 Then
@@ -68,9 +67,9 @@ Public Class CometProxy
             End If
 
             If mSend = True Then
-                gURL = mTime(3).ToString
-                gLabelText = mTime(1)
-                gLinkText = mTime(2)
+                gURL = mFields(3).ToString
+                gLabelText = mFields(1)
+                gLinkText = mFields(2)
                 ' Default sound; type 8 overrides it before its pop-up.
                 gAlertWav = AlertWav.Space
 
@@ -122,8 +121,7 @@ Public Class CometProxy
     ''' </summary>
     Private Sub NotifyPush(ByVal Nof As Main.NotificationType)
         Try
-            Dim popup As NotifyWindow = Nothing
-            popup = New NotifyWindow(Main.gLinkText, Main.gLabelText)
+            Dim popup As New NotifyWindow(Main.gLinkText, Main.gLabelText)
             AddHandler popup.TitleClicked, AddressOf Main.titleClick
             AddHandler popup.TextClicked, AddressOf Main.textClick
             popup.SetDimensions(296, 140)

@@ -7,8 +7,8 @@ Module WebService
         Started
         Completed
     End Enum
-    Dim iAsyncState As AsyncState = AsyncState.Completed
-    Dim iAsyncState1 As AsyncState = AsyncState.Completed
+    Dim iChatsAsyncState As AsyncState = AsyncState.Completed
+    Dim iOnlineAsyncState As AsyncState = AsyncState.Completed
     Dim oPendingOnlineService As DradaRioService
     Dim oPendingChatsService As DradaRioService
     Dim bLoggingError As Boolean = False
@@ -54,9 +54,9 @@ Module WebService
     End Sub
     Public Function isProxyEnabled() As Boolean
         Dim isEnabled As Boolean = False
-        Dim mosproxyEN As IWebProxy = System.Net.WebRequest.DefaultWebProxy()
+        Dim oDefaultProxy As IWebProxy = System.Net.WebRequest.DefaultWebProxy()
         Try
-            If mosproxyEN.GetProxy(New System.Uri("http://www.google.com")).Equals(New System.Uri("http://www.google.com")) Then
+            If oDefaultProxy.GetProxy(New System.Uri("http://www.google.com")).Equals(New System.Uri("http://www.google.com")) Then
                 isEnabled = False
             Else
                 isEnabled = True
@@ -64,7 +64,7 @@ Module WebService
         Catch ex As Exception
 
         Finally
-            mosproxyEN = Nothing
+            oDefaultProxy = Nothing
         End Try
         Return isEnabled
     End Function
@@ -283,7 +283,7 @@ Module WebService
     Private Sub HasNewChatsCallsTicketsCompleted(ByVal sender As Object, ByVal args As welberio.alerter.HasNewChatsCallsTicketsCompletedEventArgs)
         Dim iResult As Integer = 0
         Try
-            iAsyncState = AsyncState.Completed
+            iChatsAsyncState = AsyncState.Completed
             iResult = args.Result
             If iResult > 0 Then
                 gURL = args.surl
@@ -310,7 +310,7 @@ Module WebService
     Private Sub IsOperatorOnlineCompleted(ByVal sender As Object, ByVal args As welberio.alerter.IsOperatorOnlineCompletedEventArgs)
         Dim StatusFound As Integer = 1
         Try
-            iAsyncState1 = AsyncState.Completed
+            iOnlineAsyncState = AsyncState.Completed
             StatusFound = args.Result
             ' Status = 0 means the operator is offline
             If StatusFound = 0 Then
@@ -318,7 +318,7 @@ Module WebService
                 frmAlert.LogOut()
             End If
         Catch ex As Exception
-            iAsyncState1 = AsyncState.Completed
+            iOnlineAsyncState = AsyncState.Completed
         End Try
     End Sub
     Public Sub IsOperatorOnlineAsync()
@@ -327,13 +327,13 @@ Module WebService
         Dim iCallerStatus As Integer = 0
         Try
 
-            If iAsyncState1 = AsyncState.Started Then
-                iAsyncState1 = AsyncState.Completed
+            If iOnlineAsyncState = AsyncState.Started Then
+                iOnlineAsyncState = AsyncState.Completed
                 oPendingOnlineService.Abort()
             Else
                 If IsConnectionAvailable() Then
                     AddProxy(oService)
-                    iAsyncState1 = AsyncState.Started
+                    iOnlineAsyncState = AsyncState.Started
                     oPendingOnlineService = oService
 
                     AddHandler oService.IsOperatorOnlineCompleted, AddressOf IsOperatorOnlineCompleted
@@ -356,13 +356,13 @@ Module WebService
         Dim iCallerStatus As Integer = 0
 
         Try
-            If Not bLoggedIN Or iAsyncState = AsyncState.Started Then
-                iAsyncState = AsyncState.Completed
+            If Not bLoggedIN Or iChatsAsyncState = AsyncState.Started Then
+                iChatsAsyncState = AsyncState.Completed
                 If Not oPendingChatsService Is Nothing Then oPendingChatsService.Abort()
             Else
                 If IsConnectionAvailable() Then
                     AddProxy(oService)
-                    iAsyncState = AsyncState.Started
+                    iChatsAsyncState = AsyncState.Started
                     oPendingChatsService = oService
                     AddHandler oService.HasNewChatsCallsTicketsCompleted, AddressOf HasNewChatsCallsTicketsCompleted
                     oService.HasNewChatsCallsTicketsAsync(gOperatorID, gURL, gLabelText, gLinkText, EncryptText(gUserName, "ENCRYPTION_KEY_PLACEHOLDER"), EncryptText(gPassword, "ENCRYPTION_KEY_PLACEHOLDER"))

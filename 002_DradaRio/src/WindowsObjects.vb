@@ -43,13 +43,11 @@ Module WindowsObjects
     ''' Kill failed. An empty title builds the pattern "**", which matches every title. Characters
     ''' such as ? # [ in the title act as Like wildcards.
     ''' </summary>
-    Public Sub Terminate(ByVal sTartgetTitile As String)
+    Public Sub Terminate(ByVal sTargetTitle As String)
         On Error Resume Next
-        Dim mTartgetTitile As String
-        mTartgetTitile = sTartgetTitile
         Dim aProcess As System.Diagnostics.Process
         For Each aProcess In System.Diagnostics.Process.GetProcesses()
-            If aProcess.MainWindowTitle Like "*" & mTartgetTitile & "*" Then
+            If aProcess.MainWindowTitle Like "*" & sTargetTitle & "*" Then
                 Call aProcess.Kill()
                 Exit Sub
             End If
@@ -62,20 +60,17 @@ Module WindowsObjects
     ''' The result depends only on frmWebBrowser being visible and not minimized; the three
     ''' arguments do not change it. Nothing or hidden gives False.
     ''' </summary>
-    Public Function IsLHNWEBOpen(ByVal sTartgetTitile As String, ByVal bSetFocus As Boolean, ByVal bTerminate As Boolean) As Boolean
+    Public Function IsLHNWEBOpen(ByVal sTargetTitle As String, ByVal bSetFocus As Boolean, ByVal bTerminate As Boolean) As Boolean
         On Error Resume Next
-        Dim mTartgetTitile As Boolean
-        mTartgetTitile = False
         If Not frmWebBrowser Is Nothing Then
             If frmWebBrowser.Visible = True Then
                 If (frmWebBrowser.WindowState = FormWindowState.Maximized) Or (frmWebBrowser.WindowState = FormWindowState.Normal) Then
-                    mTartgetTitile = True
                     IsLHNWEBOpen = True
                     Exit Function
                 End If
             End If
         End If
-        IsLHNWEBOpen = mTartgetTitile
+        IsLHNWEBOpen = False
     End Function
 #End Region
 
