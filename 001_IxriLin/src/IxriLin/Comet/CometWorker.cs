@@ -618,10 +618,10 @@ namespace IxriLin.Comet
             // A request answered as the client page needs no connection handling and stops here.
             if (ClientConnections.TryServeClientPage(p)) return;
             
-			String clientId = p.GetParam(Variables.RetryClientId);                    
-            // A client retrying with its own id keeps that id as Kind. The ConnectionEstablished
+			String clientId = p.GetParam(IxriLinConstants.PARAM_REQUEST);                    
+            // A client retrying with its own id keeps that id as Kind. The ACTION_LISTEN_COMET
             // marker is treated the same as having no id.
-            if (clientId != Variables.ConnectionEstablished && clientId != null)
+            if (clientId != IxriLinConstants.ACTION_LISTEN_COMET && clientId != null)
                 p.Kind = clientId;
             else
             {
@@ -732,7 +732,7 @@ namespace IxriLin.Comet
                 }
                 else
                 {
-                    return ClientConnections.TryRefreshClient(clientId, Variables.CometRemoveClientReason);
+                    return ClientConnections.TryRefreshClient(clientId, Variables.ForceExitSessionClose);
                 }
             return true;
         }
@@ -1168,7 +1168,7 @@ namespace IxriLin.Comet
                     ResponseWriter.SendToAllList(ref cIds, Variables.Group_KickMessage);
 
                     foreach (string s in cIds)
-                        ClientConnections.TryRefreshClient(s, Variables.Group_KickReason);
+                        ClientConnections.TryRefreshClient(s, Variables.ForceExitSessionClose);
                 }
             }
         }

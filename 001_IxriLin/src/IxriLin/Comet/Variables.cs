@@ -20,8 +20,6 @@ namespace IxriLin.Comet
     /// </summary>
     internal static class Variables
     {
-        internal const string RetryClientId = IxriLinConstants.PARAM_REQUEST;
-        internal const string ConnectionEstablished = IxriLinConstants.ACTION_LISTEN_COMET;
         internal const string InvokePrivateUIMethodName = "InvokePrivateUI";
         internal const string InvokeUIMethodName = "InvokeUI";
         // the thread data slot ScriptDispatcher fills with the request's session
@@ -32,8 +30,6 @@ namespace IxriLin.Comet
         internal const string Connection_NotFoundForSession = "No client was found for this session.";
         // the connection id UnregisterClient reads as "every connection of the client"
         internal static readonly string ForceExitSessionClose = bh.StringTable.agj(1584);
-        internal static readonly string CometRemoveClientReason = ForceExitSessionClose;
-        internal static readonly string Group_KickReason = ForceExitSessionClose;
         internal const string CometRemoveClientMessage = "IxriLin.Close();";
         internal const string Group_KickMessage = "IxriLin.Close();";
         // the parameters ResourceManager.GetResourceURL writes, and the ResourceType names
