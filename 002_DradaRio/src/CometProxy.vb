@@ -102,7 +102,7 @@ Public Class CometProxy
             End If
         Catch ex As Exception
             Dim sbError As String = gOperatorID & " | " & ex.Source.ToString() & " | CometProxy.NotificationUpdate"
-            WebService.LogError("Alerter", ex.ToString, ex.Message.ToString, sbError)
+            WebService.LogError("Alerter", ex.ToString, ex.Message, sbError)
         End Try
     End Sub
 
@@ -112,7 +112,7 @@ Public Class CometProxy
             frm.LogOut()
         Catch ex As Exception
             Dim sbError As String = gOperatorID & " | " & ex.Source.ToString() & " | CometProxy.OFTerminate"
-            WebService.LogError("Alerter", ex.ToString, ex.Message.ToString, sbError)
+            WebService.LogError("Alerter", ex.ToString, ex.Message, sbError)
         End Try
     End Sub
     ''' <summary>
@@ -160,7 +160,7 @@ Public Class CometProxy
 
         Catch ex As Exception
             Dim sbError As String = gOperatorID & " | " & ex.Source.ToString() & " | Cometproxy.Notify"
-            WebService.LogError("Alerter", ex.ToString, ex.Message.ToString, sbError)
+            WebService.LogError("Alerter", ex.ToString, ex.Message, sbError)
         End Try
 
     End Sub

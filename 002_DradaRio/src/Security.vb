@@ -16,7 +16,7 @@ Module Security
         Catch ex As Exception
 
             Dim Source As String = ex.Source.ToString() + " | Security.EncryptText"
-            WebService.LogError("Alerter", ex.ToString, ex.Message.ToString, Source)
+            WebService.LogError("Alerter", ex.ToString, ex.Message, Source)
 
         End Try
 
@@ -31,7 +31,7 @@ Module Security
         Catch ex As Exception
 
             Dim Source As String = ex.Source.ToString() + " | Security.DecryptText"
-            WebService.LogError("Alerter", ex.ToString, ex.Message.ToString, Source)
+            WebService.LogError("Alerter", ex.ToString, ex.Message, Source)
 
         End Try
 

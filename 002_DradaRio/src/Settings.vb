@@ -374,11 +374,6 @@ Partial Public Class Settings
         Public Function IsLogOffOnLockNull() As Boolean
             Return IsNull("LogOffOnLock")
         End Function
-
-        ' frmAlert calls the proxy password's null test under this name too.
-        Public Function IsProxyPassword() As Boolean
-            Return IsProxyPasswordNull()
-        End Function
     End Class
 
 End Class

@@ -56,7 +56,7 @@ Public Class Sound
             ' The exception source is tagged with this method's name to locate the failure in the
             ' remote log.
             Dim sForm As String = ex.Source.ToString & " | Sound.PlayWaveResource"
-            WebService.LogError("Alerter", ex.ToString, ex.Message.ToString, sForm)
+            WebService.LogError("Alerter", ex.ToString, ex.Message, sForm)
         End Try
 
 

@@ -46,7 +46,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.AddProxy"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             oCredentials = Nothing
             oProxy = Nothing
@@ -99,7 +99,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.AddProxy"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
             GetProxy = Nothing
         Finally
             oCredentials = Nothing
@@ -149,7 +149,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.ValidateLogin"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
             ValidateLogin = False
             iStatus = 4
         Finally
@@ -179,7 +179,7 @@ Module WebService
             evlatroCHATLogin = True
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.evlatroCHATLogin"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
             Return False
         Finally
             If Not oService Is Nothing Then
@@ -222,7 +222,7 @@ Module WebService
 
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.IENavigate"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
         End Try
 
@@ -241,7 +241,7 @@ Module WebService
             IsOperatorOnline = True
             iStatus = 13
             Dim sSource As String = ex.Source.ToString & " | WebService.IsOperatorOnline"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -272,7 +272,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasNewChatters"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -343,7 +343,7 @@ Module WebService
 
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.IsOperatorOnline"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -370,7 +370,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasNewChatters"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -409,7 +409,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasNewChatters"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -442,7 +442,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasNewChatterMessages"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -471,7 +471,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasNewOperatorMessages"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -501,7 +501,7 @@ Module WebService
 
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasNewAnnouncements"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -532,7 +532,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasNewVisitors"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -560,7 +560,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasCallsRequested"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -588,7 +588,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.HasTickets"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -612,7 +612,7 @@ Module WebService
 
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.LogMeOff"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -635,7 +635,7 @@ Module WebService
 
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.LogMeOn"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -653,7 +653,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.GetCurrentVersion"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -685,7 +685,7 @@ Module WebService
 
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.getProperties"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -716,7 +716,7 @@ Module WebService
 
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.getProperties"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()
@@ -816,7 +816,7 @@ Module WebService
             End If
         Catch ex As Exception
             Dim sSource As String = ex.Source.ToString & " | WebService.TodayStats"
-            LogError("Alerter", ex.ToString, ex.Message.ToString, sSource)
+            LogError("Alerter", ex.ToString, ex.Message, sSource)
         Finally
             If Not oService Is Nothing Then
                 oService.Dispose()

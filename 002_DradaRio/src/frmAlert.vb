@@ -113,7 +113,7 @@ Public Class frmAlert
 
         Catch ex As Exception
             Dim strErrorSource As String = ex.Source.ToString & " | frmAlert.SwitchIcon"
-            Call LogError("Alerter", ex.ToString, ex.Message.ToString, strErrorSource)
+            Call LogError("Alerter", ex.ToString, ex.Message, strErrorSource)
         End Try
 
     End Sub
@@ -204,7 +204,7 @@ Public Class frmAlert
 
                     'alert
                     If Not drSettingsMain.IsProxyUsernameNull Then gProxyUserName = drSettingsMain.ProxyUserName
-                    If Not drSettingsMain.IsProxyPassword Then gProxyPassword = drSettingsMain.ProxyPassword
+                    If Not drSettingsMain.IsProxyPasswordNull Then gProxyPassword = drSettingsMain.ProxyPassword
                     If Not drSettingsMain.IsProxyDomainNull Then gProxyDomain = drSettingsMain.ProxyDomain
                     If Not drSettingsMain.IsUseDefaultProxyNull Then gUseDefaultProxy = drSettingsMain.UseDefaultproxy
                     If Not drSettingsMain.IsProxyPortNull Then gProxyPort = drSettingsMain.ProxyPort
@@ -298,7 +298,7 @@ Public Class frmAlert
 
         Catch ex As Exception
             strSource = ex.Source.ToString & " | frmAlert.GetSettings"
-            Call LogError("Alerter", ex.ToString, ex.Message.ToString, strSource)
+            Call LogError("Alerter", ex.ToString, ex.Message, strSource)
 
         Finally
             If Not dsxSettings Is Nothing Then
@@ -395,7 +395,7 @@ Public Class frmAlert
 
         Catch ex As Exception
             Dim strErrorSource As String = ex.Source.ToString & " | frmAlert_Load"
-            Call LogError("Alerter", ex.ToString, ex.Message.ToString, strErrorSource)
+            Call LogError("Alerter", ex.ToString, ex.Message, strErrorSource)
         End Try
 
     End Sub
@@ -486,7 +486,7 @@ Public Class frmAlert
             End If
         Catch ex As Exception
             Dim strErrorSource As String = gOperatorID & " | " & Now & " | " & ex.Source.ToString & " | frmAlert.Login"
-            Call LogError("Alerter", ex.ToString, ex.Message.ToString, strErrorSource)
+            Call LogError("Alerter", ex.ToString, ex.Message, strErrorSource)
         Finally
         End Try
 
@@ -542,7 +542,7 @@ Public Class frmAlert
 
         Catch ex As Exception
             Dim strErrorSource As String = gOperatorID & " | " & Now & " | " & ex.Source.ToString & " | frmAlert.Logout"
-            Call LogError("Alerter", ex.ToString, ex.Message.ToString, strErrorSource)
+            Call LogError("Alerter", ex.ToString, ex.Message, strErrorSource)
         End Try
 
     End Function
@@ -579,13 +579,13 @@ Public Class frmAlert
 
                 ' Only a successful LogIn moves dUptimeLastTime, so this fires once two minutes
                 ' have passed since the last login. bTryingToConnect allows one ping at a time
-                ' until PingResult2 clears it.
+                ' until PingResult clears it.
                 If DateDiff(DateInterval.Minute, dUptimeLastTime, Now) >= 2 And bTryingToConnect = False Then
                     bTryingToConnect = True
                     objPing = New Ping
-                    AddHandler objPing.PingCompleted, AddressOf PingResult2
+                    AddHandler objPing.PingCompleted, AddressOf PingResult
                     objPing.SendAsync(My.MySettings.Default.PingHost, 1000)
-                    ' The ping now belongs to PingResult2, which disposes it when it completes.
+                    ' The ping now belongs to PingResult, which disposes it when it completes.
                     objPing = Nothing
 
                     ' After more than 15 minutes without a successful login, the timer stops and
@@ -599,9 +599,9 @@ Public Class frmAlert
 
         Catch ex As Exception
             Dim strErrorSource As String = gOperatorID & " | " & Now & " | " & ex.Source.ToString & " | frmAlert.maintimer_tick"
-            Call LogError("Alerter", ex.ToString, ex.Message.ToString, strErrorSource)
+            Call LogError("Alerter", ex.ToString, ex.Message, strErrorSource)
         Finally
-            ' A ping still held here never started, so no PingResult2 will clear the flag.
+            ' A ping still held here never started, so no PingResult will clear the flag.
             If Not objPing Is Nothing Then
                 bTryingToConnect = False
                 objPing.Dispose()
@@ -614,10 +614,10 @@ Public Class frmAlert
     ''' A successful ping reconnects through LogIn, which also resets the uptime window. The flag is
     ''' cleared in Finally so the next tick can ping again whatever happens here.
     ''' </summary>
-    Private Sub PingResult2(ByVal sender As Object, ByVal e As PingCompletedEventArgs)
+    Private Sub PingResult(ByVal sender As Object, ByVal e As PingCompletedEventArgs)
         Try
             If e.Error Is Nothing Then
-                If CBool(e.Reply.Status = IPStatus.Success) Then
+                If e.Reply.Status = IPStatus.Success Then
                     Call LogIn()
                 End If
             End If
@@ -645,7 +645,7 @@ Public Class frmAlert
 
             gUserName = txtUsername.Text & ""
             gPassword = txtPassword.Text & ""
-            bRememberME = CBool(chkRememberMeHere.Checked)
+            bRememberME = chkRememberMeHere.Checked
             If cboVOX.Visible Then
                 gSpeechSpeaker = cboVOX.SelectedIndex
             Else
@@ -742,7 +742,7 @@ Public Class frmAlert
                             If Not drSettingsMain.IsProxyUsernameNull Then
                                 drSettingsMain.SetProxyUserNameNULL()
                             End If
-                            If Not drSettingsMain.IsProxyPassword Then
+                            If Not drSettingsMain.IsProxyPasswordNull Then
                                 drSettingsMain.SetProxyPasswordNULL()
                             End If
                             If Not drSettingsMain.IsProxyPortNull Then
@@ -793,14 +793,14 @@ Public Class frmAlert
 
             Catch ex As Exception
                 strSource = ex.Source.ToString & " | frmAlert.Ok_Click"
-                Call LogError("Alerter", ex.ToString, ex.Message.ToString, strSource)
+                Call LogError("Alerter", ex.ToString, ex.Message, strSource)
             Finally
                 Me.Cursor = Cursors.Default
             End Try
 
         Catch ex As Exception
             Dim strErrorSource As String = gOperatorID & " | " & Now & " | " & ex.Source.ToString & " | frmAlert.btnOK_Click"
-            Call LogError("Alerter", ex.ToString, ex.Message.ToString, strErrorSource)
+            Call LogError("Alerter", ex.ToString, ex.Message, strErrorSource)
         End Try
 
     End Sub

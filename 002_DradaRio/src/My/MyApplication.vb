@@ -14,7 +14,7 @@ Namespace My
 
             Catch ex As Exception
                 Dim Source As String = ex.Source.ToString() + " | MyApplication_StartupNextInstance"
-                WebService.LogError("Alerter", ex.ToString, ex.Message.ToString, Source)
+                WebService.LogError("Alerter", ex.ToString, ex.Message, Source)
             End Try
 
 
