@@ -191,9 +191,9 @@ namespace ClientWriter
                         continue;
                     }
                 }
-                lock (Registries.BufferRegistry.BroadcastScripts[i])
+                lock (Registries.BufferRegistry.HiddenRedirects[i])
                 {
-                    Registries.BufferRegistry.BroadcastScripts[i].Enqueue(script);
+                    Registries.BufferRegistry.HiddenRedirects[i].Enqueue(script);
                 }
             }
         }

@@ -23,8 +23,8 @@ namespace Registries
         internal static readonly List<Dictionary<string, List<CometAsyncResult>>> NewListeners = NewShards<Dictionary<string, List<CometAsyncResult>>>();
         // active listeners, keyed by shard number
         internal static readonly Dictionary<int, Dictionary<string, List<CometAsyncResult>>> ActiveListeners = NewShardMap();
-        // broadcast messages, per shard
-        internal static readonly List<Queue<string>> BroadcastScripts = NewShards<Queue<string>>();
+        // scripts sent to every listener (broadcasts), per shard
+        internal static readonly List<Queue<string>> HiddenRedirects = NewShards<Queue<string>>();
         // connected client ids
         internal static readonly Dictionary<string, bool> ConnectedClientIds = new Dictionary<string, bool>();
         // requests waiting for the script dispatcher, per shard

@@ -69,7 +69,7 @@ namespace Workers
         /// </summary>
         internal static void RunWorkerLoop(Object index)
         {
-            Int32 Place;
+            Int32 shard;
             Dictionary<String, List<CometAsyncResult>> WorkerRegistry;
             Dictionary<String, String> Redirect;
             Dictionary<String, ClientCodeStatus> WorkerStatuses;
@@ -84,10 +84,10 @@ namespace Workers
                 }
                 // Dequeue throws if the queue is empty, which happens when there are more running
                 // loops than shards.
-                lock (Distribution) { Place = Distribution.Dequeue(); }
-                lock (BufferRegistry.ActiveListeners) { BufferRegistry.ActiveListeners.TryGetValue(Place, out WorkerRegistry); }
+                lock (Distribution) { shard = Distribution.Dequeue(); }
+                lock (BufferRegistry.ActiveListeners) { BufferRegistry.ActiveListeners.TryGetValue(shard, out WorkerRegistry); }
                 // Idle cleanup runs at most every 7.5 seconds for each shard.
-                if ((DateTime.Now - CycleStart[Place]).TotalMilliseconds > 7500)
+                if ((DateTime.Now - CycleStart[shard]).TotalMilliseconds > 7500)
                 {
                     Redirect = new Dictionary<string, string>();
                     DateTime EachLoopStart;
@@ -99,53 +99,53 @@ namespace Workers
                     // ConnectionLostTimeout plus ListenerTimeout; for example, 30000 + 20000 ms
                     // gives a cutoff 50 seconds ago.
                     LastSeenDate = EachLoopStart.AddMilliseconds((-1*(CometSettings.ConnectionLostTimeout + CometSettings.ListenerTimeout)));
-                    lock (BufferRegistry.ClientStatuses[Place])
+                    lock (BufferRegistry.ClientStatuses[shard])
                     {
-                        WorkerStatuses = BufferRegistry.ClientStatuses[Place];
-                        foreach (String Role in WorkerStatuses.Keys)
+                        WorkerStatuses = BufferRegistry.ClientStatuses[shard];
+                        foreach (String clientId in WorkerStatuses.Keys)
                         {
-                            sampleStatus = WorkerStatuses[Role];
-                            foreach (String IPOnRole in sampleStatus.uniqueIds.Keys)
+                            sampleStatus = WorkerStatuses[clientId];
+                            foreach (String connectionId in sampleStatus.uniqueIds.Keys)
                             {
-                                if (sampleStatus.uniqueIds[IPOnRole].lastOperation < LastSeenDate)
+                                if (sampleStatus.uniqueIds[connectionId].lastOperation < LastSeenDate)
                                 {
                                     // Stale ids are gathered while the lock is held and removed
                                     // after it is released, so UnregisterClient runs outside this
                                     // lock.
-                                    Redirect[IPOnRole] = Role;
+                                    Redirect[connectionId] = clientId;
                                 }
                             }
                         }
                     }
-                    foreach (String IPOnRole in Redirect.Keys)
+                    foreach (String connectionId in Redirect.Keys)
                     {
-                        associatedCode = Redirect[IPOnRole];
+                        associatedCode = Redirect[connectionId];
                         WorkerPool.LogMessage("Logout from " + associatedCode + " for ID");
-                        ClientConnections.UnregisterClient(associatedCode, IPOnRole);
+                        ClientConnections.UnregisterClient(associatedCode, connectionId);
                     }
-                    CycleStart[Place] = DateTime.Now;
+                    CycleStart[shard] = DateTime.Now;
                     #endregion
                 }
                 #region *First we collect Redirctions*
                 Output = string.Empty;
                 // Pending redirects are joined into one Output string for every listener on the
                 // shard; with no registry they are thrown away.
-                lock (BufferRegistry.BroadcastScripts[Place])
+                lock (BufferRegistry.HiddenRedirects[shard])
                 {
                     if (WorkerRegistry != null)
                     {
                         StringBuilder HR = new StringBuilder();
                         /* While has Hidden Redirect(s) not sent */
-                        while (BufferRegistry.BroadcastScripts[Place].Count > 0)
+                        while (BufferRegistry.HiddenRedirects[shard].Count > 0)
                         {
-                            HR.Append(BufferRegistry.BroadcastScripts[Place].Dequeue());
+                            HR.Append(BufferRegistry.HiddenRedirects[shard].Dequeue());
                         }
                         if (HR.Length > 0)
                         {
                             Output = HR.ToString();
                         }
                     }
-                    else BufferRegistry.BroadcastScripts[Place].Clear();
+                    else BufferRegistry.HiddenRedirects[shard].Clear();
                 }
                 #endregion
                 #region **trying to answer listeners**
@@ -154,155 +154,155 @@ namespace Workers
                     #region Cleanning
                     lock (WorkerRegistry)
                     {
-                        /* Check each Role ...*/
-                        foreach (String Role in WorkerRegistry.Keys)
+                        /* Check each clientId ...*/
+                        foreach (String clientId in WorkerRegistry.Keys)
                         {
                             if (ResponseWriter.IsStopping)
                                 break;
-                            var ListenersCount = WorkerRegistry[Role].Count;
+                            var ListenersCount = WorkerRegistry[clientId].Count;
                             var ListenersContainErrorCount = 0;
                             // Counts listeners that have a context and a known route; the count is
                             // used as a countdown index below.
                             for (var i = ListenersCount - 1; i >= 0; i--)
                             {
-                                var Iter = WorkerRegistry[Role][i];
-                                if (Iter.Context != null && Iter.Mode != ClientConnections.RouteResult.None)
+                                var listener = WorkerRegistry[clientId][i];
+                                if (listener.Context != null && listener.Mode != ClientConnections.RouteResult.None)
                                     ListenersContainErrorCount += 1;
                             }
                             /* Go through all cached values and collect in Output */
                             for (var j = ListenersCount - 1; j >= 0; j--)
                             {
-                                var IterClient = WorkerRegistry[Role][j];
+                                var listener = WorkerRegistry[clientId][j];
                                 // This returns from the method, skipping the shard re-enqueue and
                                 // the final stop check.
                                 if (ResponseWriter.IsStopping)
                                     return;
                                 #region Remove listeners that no behaviors
                                 // Listeners routed to None are removed and completed at once.
-                                if (IterClient.Mode == ClientConnections.RouteResult.None)
+                                if (listener.Mode == ClientConnections.RouteResult.None)
                                 {
-                                    WorkerRegistry[Role].RemoveAt(j);
-                                    IterClient.Complete();
-                                    WorkerPool.LogMessage("Remove listener for " + Role + " by NONE");
+                                    WorkerRegistry[clientId].RemoveAt(j);
+                                    listener.Complete();
+                                    WorkerPool.LogMessage("Remove listener for " + clientId + " by NONE");
                                 }
                                 #endregion
-                                else if (IterClient.Context != null || IterClient.Separator != null)
+                                else if (listener.Context != null || listener.Separator != null)
                                 {
                                     /* When this client was answered */
                                     ClientConnections.RouteResult correspondingType = ClientConnections.RouteResult.Undefined;
                                     #region HiddenRedirect
-                                    if (IterClient.Format == null)
+                                    if (listener.Format == null)
                                     {
                                         var sentCache = Output;
-                                        if (IterClient.Buffer.Length > 0)
+                                        if (listener.Buffer.Length > 0)
                                         {
                                             // Buffered messages go before the shared redirects,
                                             // and the buffer is emptied so nothing is sent twice.
-                                            sentCache = IterClient.Buffer + sentCache;
-                                            IterClient.Buffer.Remove(0, IterClient.Buffer.Length);
+                                            sentCache = listener.Buffer + sentCache;
+                                            listener.Buffer.Remove(0, listener.Buffer.Length);
                                         }
-                                        if (IterClient.Separator != null)
+                                        if (listener.Separator != null)
                                         {
-                                            ClientConnections.ResolveClientResponse(ref IterClient, out correspondingType, false, 0, ref sentCache);
+                                            ClientConnections.ResolveClientResponse(ref listener, out correspondingType, false, 0, ref sentCache);
                                         }
                                         else
                                         {
                                             /* Count back the number correpsonds to this iteration*/
-                                            ClientConnections.ResolveClientResponse(ref IterClient, out correspondingType, false, --ListenersContainErrorCount, ref sentCache);
+                                            ClientConnections.ResolveClientResponse(ref listener, out correspondingType, false, --ListenersContainErrorCount, ref sentCache);
                                         }
                                     }
-                                    IterClient.Mode = correspondingType;
+                                    listener.Mode = correspondingType;
                                     #endregion
                                     if (correspondingType != ClientConnections.RouteResult.Undefined)
                                     {
                                         #region Cleanup IDs hat do not receive any thing
-                                        if (IterClient.Mode == ClientConnections.RouteResult.None)
+                                        if (listener.Mode == ClientConnections.RouteResult.None)
                                         {
-                                            lock (BufferRegistry.ClientStatuses[Place])
+                                            lock (BufferRegistry.ClientStatuses[shard])
                                             {
-                                                if (BufferRegistry.ClientStatuses[Place].ContainsKey(Role) && BufferRegistry.ClientStatuses[Place][Role].uniqueIds.ContainsKey(IterClient.Kind))
+                                                if (BufferRegistry.ClientStatuses[shard].ContainsKey(clientId) && BufferRegistry.ClientStatuses[shard][clientId].uniqueIds.ContainsKey(listener.Kind))
                                                 {
-                                                    ClientStatus status = BufferRegistry.ClientStatuses[Place][Role].uniqueIds[IterClient.Kind];
+                                                    ClientStatus status = BufferRegistry.ClientStatuses[shard][clientId].uniqueIds[listener.Kind];
                                                     // Setting the last activity back by ListenerTimeout
                                                     // brings this id closer to the idle cutoff used in
                                                     // cleanup.
                                                     status.lastOperation = DateTime.Now.AddMilliseconds(-1 * CometSettings.ListenerTimeout);
                                                 }
                                             }
-                                            IterClient.IsEnabled = false;
+                                            listener.IsEnabled = false;
                                         }
                                         #endregion 
-                                        else if (IterClient.Context != null)
+                                        else if (listener.Context != null)
                                         {
-                                            IterClient.IsEnabled = true;
-                                            // When it is the only listener for the role it is
+                                            listener.IsEnabled = true;
+                                            // When it is the only listener for the client it is
                                             // completed but kept in the list with a null Context,
                                             // so a new listener can take over its buffer.
-                                            if (WorkerRegistry[Role].Count ==1)
+                                            if (WorkerRegistry[clientId].Count ==1)
                                             {
-                                                WorkerPool.LogMessage("Odd case. Hidden Message for " + Role);
-                                                IterClient.Complete();
-                                                IterClient.Context = null;
+                                                WorkerPool.LogMessage("Odd case. Hidden Message for " + clientId);
+                                                listener.Complete();
+                                                listener.Context = null;
                                                 continue;
                                             }
                                         }
-                                        WorkerPool.LogMessage("Kill this iteration" + Role);
-                                        WorkerRegistry[Role].RemoveAt(j);
-                                        IterClient.Complete();
+                                        WorkerPool.LogMessage("Kill this iteration" + clientId);
+                                        WorkerRegistry[clientId].RemoveAt(j);
+                                        listener.Complete();
                                     }
                                 }
-                                else if (IterClient.Format == null)
+                                else if (listener.Format == null)
                                 {
                                     // Listeners without a context and with nothing to deliver are
                                     // left alone.
-                                    if (Output.Length <= 0 && IterClient.Buffer.Length <=0)
+                                    if (Output.Length <= 0 && listener.Buffer.Length <=0)
                                         continue; // no need to trigger IPs with not hidden redirect and no messages
-                                    /* Check whether subcribers of the Role with existing HiddenRedirectType*/
-                                    var foundHiddenRedirectRole = false;
+                                    /* Check whether subcribers of the client with existing HiddenRedirectType*/
+                                    var handledByHub = false;
                                     if (CometHub.Listener != null)
                                     {
-                                        if (IterClient.Buffer.Length > 0)
+                                        if (listener.Buffer.Length > 0)
                                         {
-                                            var caserBackendMessage = IterClient.Buffer.ToString();
+                                            var pendingMessages = listener.Buffer.ToString();
                                             if (Output.Length > 0)
                                             {
-                                                caserBackendMessage += Output;
+                                                pendingMessages += Output;
                                             }
                                             // The buffer is cleared only when the hub accepted the
                                             // message; otherwise the messages stay buffered.
-                                            if (CometHub.TrySend(Role, IterClient.Kind, ref caserBackendMessage))
+                                            if (CometHub.TrySend(clientId, listener.Kind, ref pendingMessages))
                                             {
-                                                IterClient.Buffer.Remove(0, IterClient.Buffer.Length);
-                                                foundHiddenRedirectRole = true;
+                                                listener.Buffer.Remove(0, listener.Buffer.Length);
+                                                handledByHub = true;
                                             }
                                         }
                                         else
                                         {
                                             #region Lookup in executors (dynamical events)
-                                            lock (CometHub.Buckets[IterClient.ChannelId])
+                                            lock (CometHub.Buckets[listener.ChannelId])
                                             {
-                                                if (CometHub.Buckets[IterClient.ChannelId].ContainsKey(Role) &&
-                                                        CometHub.Buckets[IterClient.ChannelId][Role].ContainsKey(IterClient.Kind))
+                                                if (CometHub.Buckets[listener.ChannelId].ContainsKey(clientId) &&
+                                                        CometHub.Buckets[listener.ChannelId][clientId].ContainsKey(listener.Kind))
                                                 {
-                                                   foundHiddenRedirectRole = true;
+                                                   handledByHub = true;
                                                 }
                                             }
                                             #endregion
                                         }
                                     }
-                                    if (foundHiddenRedirectRole == false)
+                                    if (handledByHub == false)
                                     {// keep listen, save the buffer
                                         if (Output.Length > 0)
                                         {
                                             /* save the unsent messages */
-                                            WorkerRegistry[Role][j].Buffer.Append(Output);
+                                            WorkerRegistry[clientId][j].Buffer.Append(Output);
                                         }
                                     }
                                     else
                                     { // kill listen, sent all buffer
-                                        WorkerPool.LogMessage("Kill/Sent old Listener for Role: " + Role + " because HiddenRedirect");
-                                        WorkerRegistry[Role].RemoveAt(j);
-                                        IterClient.Complete();
+                                        WorkerPool.LogMessage("Kill/Sent old Listener for Role: " + clientId + " because HiddenRedirect");
+                                        WorkerRegistry[clientId].RemoveAt(j);
+                                        listener.Complete();
                                     }
                                 }
                             }
@@ -311,36 +311,36 @@ namespace Workers
                     #endregion
                     if (ResponseWriter.IsStopping)
                         break;
-                    #region *Registering new Role, listener pair*
+                    #region *Registering new client, listener pair*
 
                     Dictionary<String, List<CometAsyncResult>> LastMomentListenersEntry = new Dictionary<string,List<CometAsyncResult>>();
 
-                    // New listeners are copied out under the threshold lock, and the list is
+                    // New listeners are copied out under their lock, and the list is
                     // cleared, before they are merged.
-                    lock (BufferRegistry.NewListeners[Place])
+                    lock (BufferRegistry.NewListeners[shard])
                     {
-                        foreach (String Role in BufferRegistry.NewListeners[Place].Keys)
+                        foreach (String clientId in BufferRegistry.NewListeners[shard].Keys)
                         {
-                            if (!LastMomentListenersEntry.ContainsKey(Role))
+                            if (!LastMomentListenersEntry.ContainsKey(clientId))
                             {
-                                LastMomentListenersEntry.Add(Role, new List<CometAsyncResult>());
+                                LastMomentListenersEntry.Add(clientId, new List<CometAsyncResult>());
                             }
-                            LastMomentListenersEntry[Role].AddRange(BufferRegistry.NewListeners[Place][Role]);
+                            LastMomentListenersEntry[clientId].AddRange(BufferRegistry.NewListeners[shard][clientId]);
                         }
-                        BufferRegistry.NewListeners[Place].Clear();
+                        BufferRegistry.NewListeners[shard].Clear();
                     }
 
                     /* Register new listeners */
                     if (LastMomentListenersEntry.Count > 0)
                     {
-                        lock (BufferRegistry.ActiveListeners[Place])
+                        lock (BufferRegistry.ActiveListeners[shard])
                         {
-                            foreach (String Role in LastMomentListenersEntry.Keys)
+                            foreach (String clientId in LastMomentListenersEntry.Keys)
                             {
-                                if (!BufferRegistry.ActiveListeners[Place].ContainsKey(Role))
-                                    BufferRegistry.ActiveListeners[Place].Add(Role, new List<CometAsyncResult>());
-                                var ClientEntries = LastMomentListenersEntry[Role];
-                                var OldEntries = BufferRegistry.ActiveListeners[Place][Role];
+                                if (!BufferRegistry.ActiveListeners[shard].ContainsKey(clientId))
+                                    BufferRegistry.ActiveListeners[shard].Add(clientId, new List<CometAsyncResult>());
+                                var ClientEntries = LastMomentListenersEntry[clientId];
+                                var OldEntries = BufferRegistry.ActiveListeners[shard][clientId];
                                 foreach (var NewEntryIter in ClientEntries)
                                 {
                                     var oldEntriesCount = OldEntries.Count;
@@ -372,7 +372,7 @@ namespace Workers
                 
                 lock (Distribution)
                 {
-                    Distribution.Enqueue(Place);
+                    Distribution.Enqueue(shard);
                 }
                 
                 // A short pause keeps the loop from spinning hard when there is nothing to do.
