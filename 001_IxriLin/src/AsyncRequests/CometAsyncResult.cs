@@ -40,18 +40,18 @@ namespace AsyncRequests
                 var buffer = new byte[context.Request.InputStream.Length];
                 context.Request.InputStream.Read(buffer, 0, (int)context.Request.InputStream.Length);
                 string str = CometSettings.serializationEncoding.GetString(buffer);
-                var params1 = str.Split('&');
-                QueryParams = new NameValueCollection(params1.Length);
-                foreach (var item in params1)
+                var pairs = str.Split('&');
+                QueryParams = new NameValueCollection(pairs.Length);
+                foreach (var item in pairs)
                 {
-                    var params2 = item.Split(new[] { '=' }, 2);
-                    if (params2.Length > 1)
+                    var pair = item.Split(new[] { '=' }, 2);
+                    if (pair.Length > 1)
                     {
-                        QueryParams.Add(HttpUtility.UrlDecode(params2[0]), HttpUtility.UrlDecode(params2[1]));
+                        QueryParams.Add(HttpUtility.UrlDecode(pair[0]), HttpUtility.UrlDecode(pair[1]));
                     }
                     else
                     {
-                        QueryParams.Add(HttpUtility.UrlDecode(params2[0]), "");
+                        QueryParams.Add(HttpUtility.UrlDecode(pair[0]), "");
                     }
                 }
             }

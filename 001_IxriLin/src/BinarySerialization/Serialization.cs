@@ -62,15 +62,15 @@ namespace Parsing {
                               json.Append(t.AssemblyQualifiedName);
                          }
                     }
-                    string bozp = json.ToString();
+                    string typeKey = json.ToString();
                     XmlSerializer xml;
                     lock (serializerCacheByTypes)
-                         serializerCacheByTypes.TryGetValue(bozp, out xml);
+                         serializerCacheByTypes.TryGetValue(typeKey, out xml);
                     if (xml == null) {
 
                          xml = new XmlSerializer(typeof(XMLTransfer), types.ToArray());
                          lock (serializerCacheByTypes)
-                              serializerCacheByTypes[bozp] = xml;
+                              serializerCacheByTypes[typeKey] = xml;
 
                     }
                     types.Clear();
@@ -111,15 +111,15 @@ namespace Parsing {
                          json = json.Replace("]" + types, string.Empty);
                          // json now holds the type list "[|T1|T2" and types the XML with its
                          // closing "|".
-                         string ninja = json.TrimStart('[');
-                         string[] typs = ninja.Split(new char[] { '|' });
+                         string typeList = json.TrimStart('[');
+                         string[] typs = typeList.Split(new char[] { '|' });
                          byte[] data = CometSettings.SerializationEncoding.GetBytes(types.TrimEnd('|'));
                          using (MemoryStream m2 = new MemoryStream(data)) {
 
                               XmlSerializer xml;
                               lock (serializerCacheByName)
                                    if (typs.Length > 0) {
-                                        serializerCacheByName.TryGetValue(ninja, out xml);
+                                        serializerCacheByName.TryGetValue(typeList, out xml);
                                    }
                                    else {
                                         serializerCacheByName.TryGetValue("non", out xml);
@@ -139,7 +139,7 @@ namespace Parsing {
                                         }
                                         xml = new XmlSerializer(typeof(XMLTransfer), tys.ToArray());
                                         lock (serializerCacheByName)
-                                             serializerCacheByName.Add(ninja, xml);
+                                             serializerCacheByName.Add(typeList, xml);
                                    }
                                    else {
                                         xml = new XmlSerializer(typeof(XMLTransfer));

@@ -140,10 +140,10 @@ namespace ClientLogging
                                 String[] shorttag = stag.Split(new char[] { '.' });
                                 for (int l = 0; l < ritems.Length; l++)
                                 {
-                                    String crit = ritems[l];
-                                    if (crit.Contains("[Handler") || crit.Contains("[Context"))
-                                        crit = Codec.CometScriptBuilder.TransformScriptString(shorttag[1], crit,true);
-                                    ritems[l] = crit;
+                                    String item = ritems[l];
+                                    if (item.Contains("[Handler") || item.Contains("[Context"))
+                                        item = Codec.CometScriptBuilder.TransformScriptString(shorttag[1], item,true);
+                                    ritems[l] = item;
                                 }
                                 tempItems.AddRange(ritems);
                             }

@@ -662,7 +662,7 @@ namespace ClientSessions
 
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        internal static string ProcessClientRequest(string automaticDomId, ref AsyncRequests.CometAsyncResult deHandler)
+        internal static string ProcessClientRequest(string automaticDomId, ref AsyncRequests.CometAsyncResult asyncRequest)
         {
             string requestedAutoDomId;
             IxriLin.Comet.ConnectionDetails cd;
@@ -688,11 +688,11 @@ namespace ClientSessions
 
                 string sessionId = String.Empty;
 
-                if (deHandler.Context.Session != null)
+                if (asyncRequest.Context.Session != null)
                 {
                     try
                     {
-                        sessionId += deHandler.Context.Session.SessionID;
+                        sessionId += asyncRequest.Context.Session.SessionID;
                     }
                     catch (Exception)
                     {
@@ -700,16 +700,16 @@ namespace ClientSessions
                 }
 
                 uniqueId = string.Empty;
-                cd.url = deHandler.Context.Request.Url;
-                foreach (string key in deHandler.Context.Request.Params.Keys)
+                cd.url = asyncRequest.Context.Request.Url;
+                foreach (string key in asyncRequest.Context.Request.Params.Keys)
                 {
-                    cd.RequestParams.Add(key, deHandler.Context.Request.Params[key]);
+                    cd.RequestParams.Add(key, asyncRequest.Context.Request.Params[key]);
                 }
-                cd.requestPath = deHandler.Context.Request.Path;
-                cd.url = deHandler.Context.Request.Url;
-                cd.urlReferrer = deHandler.Context.Request.UrlReferrer;
-                cd.userAgent = deHandler.Context.Request.UserAgent;
-                cd.userHostAddress = deHandler.Context.Request.UserHostAddress;
+                cd.requestPath = asyncRequest.Context.Request.Path;
+                cd.url = asyncRequest.Context.Request.Url;
+                cd.urlReferrer = asyncRequest.Context.Request.UrlReferrer;
+                cd.userAgent = asyncRequest.Context.Request.UserAgent;
+                cd.userHostAddress = asyncRequest.Context.Request.UserHostAddress;
                 if (String.IsNullOrEmpty(cd.userHostAddress))
                 {
                     try
@@ -730,15 +730,15 @@ namespace ClientSessions
                         }
                     }
                 }
-                cd.userHostName = deHandler.Context.Request.UserHostName;
-                if (deHandler.Context.Request.UserLanguages != null)
+                cd.userHostName = asyncRequest.Context.Request.UserHostName;
+                if (asyncRequest.Context.Request.UserLanguages != null)
                 {
-                    cd.UserLanguages = (string[])deHandler.Context.Request.UserLanguages.Clone();
+                    cd.UserLanguages = (string[])asyncRequest.Context.Request.UserLanguages.Clone();
                 }
-                cd.isSecureConnection = deHandler.Context.Request.IsSecureConnection;
-                cd.isAuthenticated = deHandler.Context.Request.IsAuthenticated;
+                cd.isSecureConnection = asyncRequest.Context.Request.IsSecureConnection;
+                cd.isAuthenticated = asyncRequest.Context.Request.IsAuthenticated;
                 cd.sessionId = sessionId;
-                cd.context = deHandler.Context;
+                cd.context = asyncRequest.Context;
 
 
                 requestpath = cd.Url.AbsolutePath;
@@ -749,10 +749,10 @@ namespace ClientSessions
 
                 if (cd.RequestParams.ContainsKey(bh.StringTable.agj(1792)))
                 {
-                    deHandler.ClientId = cd.RequestParams[bh.StringTable.agj(1812)];
+                    asyncRequest.ClientId = cd.RequestParams[bh.StringTable.agj(1812)];
                 }
 
-                if (!deHandler.Context.Request.IsLocal && Cryptography2.CipherCodec.IsFallback && ClientWriter.ResponseWriter.DelayStep < 1)
+                if (!asyncRequest.Context.Request.IsLocal && Cryptography2.CipherCodec.IsFallback && ClientWriter.ResponseWriter.DelayStep < 1)
                 {
                     ClientWriter.ResponseWriter.DelayMarker = bh.StringTable.agj(1832);
                     ClientWriter.ResponseWriter.DelayStep = 2;
@@ -763,7 +763,7 @@ namespace ClientSessions
                     cd.isVisualJSCall = true;
                 }
 
-                if (IxriLin.Comet.CometWorker.reconnectionDecisionHandlers != null && !cd.isVisualJSCall && deHandler.IsClosed && IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout > 0 && !String.IsNullOrEmpty(sessionId))
+                if (IxriLin.Comet.CometWorker.reconnectionDecisionHandlers != null && !cd.isVisualJSCall && asyncRequest.IsClosed && IxriLin.Comet.CometSettings.ReConnectToSameInstanceTimeout > 0 && !String.IsNullOrEmpty(sessionId))
                 {
                     Int32 i = BucketIndexing.CacheBuckets.ComputeBucket(sessionId);
 
@@ -792,10 +792,10 @@ namespace ClientSessions
                                 cd.clientId = uniqueId;
                                 CacheManagement.CacheManager.RemoveKeyGroup(uniqueId);
                                 cd.reConnected = true;
-                                string msg = Codec.CometScriptBuilder.BuildInlineScript(uniqueId, requestpath, requestpath, true, requestedAutoDomId, deHandler.IsPosted, deHandler.Kind);
-                                deHandler.SetChannel(uniqueId);
+                                string msg = Codec.CometScriptBuilder.BuildInlineScript(uniqueId, requestpath, requestpath, true, requestedAutoDomId, asyncRequest.IsPosted, asyncRequest.Kind);
+                                asyncRequest.SetChannel(uniqueId);
                                 msg += bh.StringTable.agj(1890);
-                                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref deHandler);
+                                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref asyncRequest);
 
                                 Int32 statusIndex = BucketIndexing.CacheBuckets.GetBucketIndex(uniqueId);
                                 lock (Registries.BufferRegistry.ClientStatuses[statusIndex])
@@ -804,13 +804,13 @@ namespace ClientSessions
                                     {
                                         Registries.BufferRegistry.ClientStatuses[statusIndex].Add(uniqueId, new IxriLin.Comet.ClientCodeStatus());
                                     }
-                                    if (!Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds.ContainsKey(deHandler.Kind))
+                                    if (!Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds.ContainsKey(asyncRequest.Kind))
                                     {
-                                        Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds[deHandler.Kind] = new IxriLin.Comet.ClientStatus();
+                                        Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds[asyncRequest.Kind] = new IxriLin.Comet.ClientStatus();
                                     }
                                     else
                                     {
-                                        Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds[deHandler.Kind].lastOperation = DateTime.Now;
+                                        Registries.BufferRegistry.ClientStatuses[statusIndex][uniqueId].uniqueIds[asyncRequest.Kind].lastOperation = DateTime.Now;
                                     }
                                 }
                                 return string.Empty;
@@ -825,26 +825,26 @@ namespace ClientSessions
                 }
 
 
-                if (string.IsNullOrEmpty(deHandler.GetChannel()))
+                if (string.IsNullOrEmpty(asyncRequest.GetChannel()))
                 {
-                    uniqueId = GenerateClientId(deHandler.Kind);
+                    uniqueId = GenerateClientId(asyncRequest.Kind);
                     cd.clientId = uniqueId;
                 }
                 else
                 {
-                    uniqueId = deHandler.GetChannel();
-                    cd.clientId = deHandler.GetChannel();
+                    uniqueId = asyncRequest.GetChannel();
+                    cd.clientId = asyncRequest.GetChannel();
                 }
 
 
-                if (deHandler.IsPosted)
+                if (asyncRequest.IsPosted)
                 {
                     cd.isDesktopClient = true;
                 }
 
-                bool isRemote = !deHandler.Context.Request.IsLocal;
+                bool isRemote = !asyncRequest.Context.Request.IsLocal;
 
-                deHandler.SetChannel(uniqueId);
+                asyncRequest.SetChannel(uniqueId);
 
                 Int32 mod = 1;
 
@@ -871,17 +871,17 @@ namespace ClientSessions
 
                 if (!canUseAutoDom)
                 {
-                    if (IxriLin.Comet.CometWorker.connectedHandlers == null && IxriLin.Comet.CometWorker.secondaryConnectedHandlers == null && (!Dispatch2.EventDispatcher.HasHandlers || deHandler.ClientId == ""))
+                    if (IxriLin.Comet.CometWorker.connectedHandlers == null && IxriLin.Comet.CometWorker.secondaryConnectedHandlers == null && (!Dispatch2.EventDispatcher.HasHandlers || asyncRequest.ClientId == ""))
                     {
-                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(1922), null, ref deHandler);
+                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(1922), null, ref asyncRequest);
                         return bh.StringTable.agj(2046);
                     }
                 }
                 else if (IxriLin.Comet.CometWorker.firstJointHandlers == null)
                 {
-                    if (!Dispatch2.EventDispatcher.HasHandlers || deHandler.ClientId == "")
+                    if (!Dispatch2.EventDispatcher.HasHandlers || asyncRequest.ClientId == "")
                     {
-                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2170), null, ref deHandler);
+                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2170), null, ref asyncRequest);
                         return bh.StringTable.agj(2284);
                     }
                 }
@@ -890,7 +890,7 @@ namespace ClientSessions
                 Int32 i1 = BucketIndexing.CacheBuckets.GetBucketIndex(uniqueId);
                 if (mod % 2 == 0)
                 {
-                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2398), null, ref deHandler);
+                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2398), null, ref asyncRequest);
                     return bh.StringTable.agj(2600);
                 }
 
@@ -900,7 +900,7 @@ namespace ClientSessions
                     {
                         Registries.BufferRegistry.ClientStatuses[i1][uniqueId] = new IxriLin.Comet.ClientCodeStatus(uniqueId);
                     }
-                    Registries.BufferRegistry.ClientStatuses[i1][uniqueId].uniqueIds[deHandler.Kind] = new IxriLin.Comet.ClientStatus();
+                    Registries.BufferRegistry.ClientStatuses[i1][uniqueId].uniqueIds[asyncRequest.Kind] = new IxriLin.Comet.ClientStatus();
                 }
 
                 lock (Registries.BufferRegistry.ConnectedClientIds)
@@ -936,13 +936,13 @@ namespace ClientSessions
                     {
                         if (!LegacyHandlerMode)
                         {
-                            if (!Dispatch2.EventDispatcher.HasHandlers && deHandler.ClientId == "")
+                            if (!Dispatch2.EventDispatcher.HasHandlers && asyncRequest.ClientId == "")
                             {
                                 IxriLin.Comet.CometWorker.connectedHandlers(cd, ref modules);
                             }
-                            else if (!Dispatch2.EventDispatcher.DispatchClientConnected(ref cd, ref modules, ref deHandler.ClientId))
+                            else if (!Dispatch2.EventDispatcher.DispatchClientConnected(ref cd, ref modules, ref asyncRequest.ClientId))
                             {
-                                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2802), null, ref deHandler);
+                                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(2802), null, ref asyncRequest);
                                 return bh.StringTable.agj(2926);
                             }
                         }
@@ -954,15 +954,15 @@ namespace ClientSessions
                             }
                             else
                             {
-                                if (string.IsNullOrEmpty(deHandler.ClientId))
+                                if (string.IsNullOrEmpty(asyncRequest.ClientId))
                                 {
                                     IxriLin.Comet.CometWorker.connectedHandlers(cd, ref modules);
                                 }
                                 else
                                 {
-                                    if (!Dispatch2.EventDispatcher.DispatchClientConnected(ref cd, ref modules, ref deHandler.ClientId))
+                                    if (!Dispatch2.EventDispatcher.DispatchClientConnected(ref cd, ref modules, ref asyncRequest.ClientId))
                                     {
-                                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3050), null, ref deHandler);
+                                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3050), null, ref asyncRequest);
                                         return bh.StringTable.agj(3174);
                                     }
                                 }
@@ -971,13 +971,13 @@ namespace ClientSessions
                     }
                     else
                     {
-                        if (!Dispatch2.EventDispatcher.HasHandlers && deHandler.ClientId == "")
+                        if (!Dispatch2.EventDispatcher.HasHandlers && asyncRequest.ClientId == "")
                         {
                             IxriLin.Comet.CometWorker.firstJointHandlers(cd, automaticDomId, ref modules);
                         }
-                        else if (!Dispatch2.EventDispatcher.DispatchFirstJoint(ref cd, ref automaticDomId, ref modules, ref deHandler.ClientId))
+                        else if (!Dispatch2.EventDispatcher.DispatchFirstJoint(ref cd, ref automaticDomId, ref modules, ref asyncRequest.ClientId))
                         {
-                            ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3298), null, ref deHandler);
+                            ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3298), null, ref asyncRequest);
                             return bh.StringTable.agj(3412);
                         }
                         Storage.SessionStore.SetSessionValue(uniqueId, automaticDomId);
@@ -1038,13 +1038,13 @@ namespace ClientSessions
             if (automaticDomId != string.Empty && IxriLin.Comet.CometWorker.joinedHandlers != null)
             {
                 Dictionary<string, object> joinedModules = new Dictionary<string, object>();
-                if (!Dispatch2.EventDispatcher.HasHandlers && deHandler.ClientId == "")
+                if (!Dispatch2.EventDispatcher.HasHandlers && asyncRequest.ClientId == "")
                 {
                     IxriLin.Comet.CometWorker.joinedHandlers(cd, automaticDomId, ref joinedModules);
                 }
-                else if (!Dispatch2.EventDispatcher.DispatchClientJoined(ref cd, ref automaticDomId, ref joinedModules, ref deHandler.ClientId))
+                else if (!Dispatch2.EventDispatcher.DispatchClientJoined(ref cd, ref automaticDomId, ref joinedModules, ref asyncRequest.ClientId))
                 {
-                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3532), null, ref deHandler);
+                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(3532), null, ref asyncRequest);
                     return bh.StringTable.agj(3640);
                 }
 
@@ -1121,42 +1121,42 @@ namespace ClientSessions
                     Registries.BufferRegistry.ReconnectCache.Insert(uniqueId + bh.StringTable.agj(4060), bh.StringTable.agj(4074));
                 }
 
-                var msg = Codec.CometScriptBuilder.BuildModuleScript(uniqueId, requestpath, rootPath, ref moduleDefiner, requestedAutoDomId, ref deHandler);
-                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref deHandler);
+                var msg = Codec.CometScriptBuilder.BuildModuleScript(uniqueId, requestpath, rootPath, ref moduleDefiner, requestedAutoDomId, ref asyncRequest);
+                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref asyncRequest);
 
                 return string.Empty;
             }
 
             else
             {
-                var msg = Codec.CometScriptBuilder.BuildInlineScript(uniqueId, requestpath, rootPath, true, requestedAutoDomId, cd.IsDesktopClient, deHandler.Kind);
-                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref deHandler);
+                var msg = Codec.CometScriptBuilder.BuildInlineScript(uniqueId, requestpath, rootPath, true, requestedAutoDomId, cd.IsDesktopClient, asyncRequest.Kind);
+                ClientWriter.ResponseWriter.TryWriteResponse(msg, null, ref asyncRequest);
                 return string.Empty;
             }
 
         }
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        internal static bool TryServeStaticResponse(ref string _accessToken, ref AsyncRequests.CometAsyncResult deHandler)
+        internal static bool TryServeStaticResponse(ref string _accessToken, ref AsyncRequests.CometAsyncResult asyncRequest)
         {
 
-            if (deHandler.IsPosted && _accessToken != null && deHandler.GetParam(bh.StringTable.agj(4094)) == bh.StringTable.agj(4112))
+            if (asyncRequest.IsPosted && _accessToken != null && asyncRequest.GetParam(bh.StringTable.agj(4094)) == bh.StringTable.agj(4112))
             {
                 string status = bh.StringTable.agj(4118);
 
                 Hub.CometHub.SendToGroup(_accessToken, ref status);
 
-                deHandler.Context.Response.Write(bh.StringTable.agj(4138));
+                asyncRequest.Context.Response.Write(bh.StringTable.agj(4138));
 
-                if (deHandler.IsClosed)
-                    deHandler.Complete();
+                if (asyncRequest.IsClosed)
+                    asyncRequest.Complete();
                 return true;
             }
             return false;
         }
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        internal static void HandleClientRequest(ref AsyncRequests.CometAsyncResult deHandler)
+        internal static void HandleClientRequest(ref AsyncRequests.CometAsyncResult asyncRequest)
         {
-            HttpContext context = deHandler.Context;
+            HttpContext context = asyncRequest.Context;
 
             string method = "";
             string module = "";
@@ -1166,34 +1166,34 @@ namespace ClientSessions
 
             try
             {
-                method = deHandler.GetParam(bh.StringTable.agj(4150));
-                module = deHandler.GetParam(bh.StringTable.agj(4162));
-                _accessToken = deHandler.GetParam(bh.StringTable.agj(4170));
-                fileUploadCall = deHandler.GetParam(bh.StringTable.agj(4176)) != null;
+                method = asyncRequest.GetParam(bh.StringTable.agj(4150));
+                module = asyncRequest.GetParam(bh.StringTable.agj(4162));
+                _accessToken = asyncRequest.GetParam(bh.StringTable.agj(4170));
+                fileUploadCall = asyncRequest.GetParam(bh.StringTable.agj(4176)) != null;
 
-                deHandler.IsPosted = deHandler.GetParam(bh.StringTable.agj(4182)) == bh.StringTable.agj(4190);
+                asyncRequest.IsPosted = asyncRequest.GetParam(bh.StringTable.agj(4182)) == bh.StringTable.agj(4190);
 
             }
             catch
             {
             }
 
-            if (deHandler.IsPosted && !IxriLin.Comet.CometSettings.acceptDesktopClients)
+            if (asyncRequest.IsPosted && !IxriLin.Comet.CometSettings.acceptDesktopClients)
             {
                 try
                 {
-                    deHandler.Context.Response.Write(bh.StringTable.agj(4196));
+                    asyncRequest.Context.Response.Write(bh.StringTable.agj(4196));
                 }
                 catch
                 {
                 }
 
-                if (deHandler.IsClosed)
-                    deHandler.Complete();
+                if (asyncRequest.IsClosed)
+                    asyncRequest.Complete();
                 return;
             }
 
-            if (TryServeStaticResponse(ref _accessToken, ref deHandler))
+            if (TryServeStaticResponse(ref _accessToken, ref asyncRequest))
                 return;
 
 
@@ -1204,7 +1204,7 @@ namespace ClientSessions
             if (method != null && module == null && !fileUploadCall)
             {
                 IxriLin.Comet.CometWorker.ServeResource(ref context);
-                deHandler.Complete();
+                asyncRequest.Complete();
                 return;
             }
 
@@ -1214,31 +1214,31 @@ namespace ClientSessions
                 {
                     if (module.ToLower().Trim() == bh.StringTable.agj(4218))
                     {
-                        string requestParam = deHandler.GetParam(bh.StringTable.agj(4236));
+                        string requestParam = asyncRequest.GetParam(bh.StringTable.agj(4236));
                         if (requestParam == null)
                             requestParam = string.Empty;
 
-                        if (deHandler.IsClosed)
+                        if (asyncRequest.IsClosed)
                         {
-                            deHandler.SessionKey = requestParam;
+                            asyncRequest.SessionKey = requestParam;
                             if (HttpContext.Current != null)
                             {
-                                deHandler.SessionState = HttpContext.Current.Session;
-                                if (deHandler.SessionState != null)
+                                asyncRequest.SessionState = HttpContext.Current.Session;
+                                if (asyncRequest.SessionState != null)
                                 {
-                                    deHandler.Topic = HttpContext.Current.Session.SessionID;
+                                    asyncRequest.Topic = HttpContext.Current.Session.SessionID;
                                 }
                             }
-                            CometServer.ScriptDispatcher.EnqueueRequest(ref deHandler);
+                            CometServer.ScriptDispatcher.EnqueueRequest(ref asyncRequest);
                         }
                         else
                         {
-                            deHandler.Label = context.Request.Url.OriginalString;
-                            ProcessClientRequest(requestParam, ref deHandler);
-                            string ds = deHandler.GetChannel();
-                            if (Dispatch2.EventDispatcher.HasHandlers && deHandler.ClientId != "")
+                            asyncRequest.Label = context.Request.Url.OriginalString;
+                            ProcessClientRequest(requestParam, ref asyncRequest);
+                            string ds = asyncRequest.GetChannel();
+                            if (Dispatch2.EventDispatcher.HasHandlers && asyncRequest.ClientId != "")
                             {
-                                Dispatch2.EventDispatcher.DispatchClientCreated(ref ds, ref deHandler.ClientId);
+                                Dispatch2.EventDispatcher.DispatchClientCreated(ref ds, ref asyncRequest.ClientId);
                             }
                             else if (IxriLin.Comet.CometWorker.createdHandlers != null)
                             {
@@ -1251,48 +1251,48 @@ namespace ClientSessions
                 {
                     try
                     {
-                        deHandler.Context.Response.Write(bh.StringTable.agj(4242));
+                        asyncRequest.Context.Response.Write(bh.StringTable.agj(4242));
                     }
                     catch
                     {
                     }
-                    deHandler.Complete();
+                    asyncRequest.Complete();
                 }
                 return;
             }
 
-            deHandler.SetChannel(_accessToken);
+            asyncRequest.SetChannel(_accessToken);
 
-            if (!fileUploadCall && IsClientStale(_accessToken, deHandler.Kind))
+            if (!fileUploadCall && IsClientStale(_accessToken, asyncRequest.Kind))
             {
-                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(4248) + _accessToken + bh.StringTable.agj(4332) + deHandler.Kind + bh.StringTable.agj(4338), null, ref deHandler);
-                if (deHandler.IsClosed)
-                    deHandler.Complete();
+                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(4248) + _accessToken + bh.StringTable.agj(4332) + asyncRequest.Kind + bh.StringTable.agj(4338), null, ref asyncRequest);
+                if (asyncRequest.IsClosed)
+                    asyncRequest.Complete();
                 return;
             }
 
             if (module == null && !fileUploadCall)
             {
-                deHandler.SetKeepAlive(true);
-                if (QueueClientRequest(ref deHandler, deHandler.IsClosed))
+                asyncRequest.SetKeepAlive(true);
+                if (QueueClientRequest(ref asyncRequest, asyncRequest.IsClosed))
                 {
-                    deHandler.IsEnabled = true;
+                    asyncRequest.IsEnabled = true;
                     return;
                 }
             }
             else
             {
-                SendClientScript(ref deHandler, true, ref module);
+                SendClientScript(ref asyncRequest, true, ref module);
                 try
                 {
                     if (!fileUploadCall)
-                        deHandler.Context.Response.Write(';');
+                        asyncRequest.Context.Response.Write(';');
                 }
                 catch
                 {
                 }
-                if (deHandler.IsClosed)
-                    deHandler.Complete();
+                if (asyncRequest.IsClosed)
+                    asyncRequest.Complete();
 
             }
 
@@ -1315,18 +1315,18 @@ namespace ClientSessions
             return true;
         }
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        internal static void SendClientScript(ref AsyncRequests.CometAsyncResult deHandler, bool js, ref string module)
+        internal static void SendClientScript(ref AsyncRequests.CometAsyncResult asyncRequest, bool js, ref string module)
         {
             if (module != null && module.StartsWith(bh.StringTable.agj(4346)))
                 return;
 
-            string id = deHandler.GetChannel();
+            string id = asyncRequest.GetChannel();
 
-            if (!deHandler.IsRelayed)
+            if (!asyncRequest.IsRelayed)
             {
-                HttpContext context = deHandler.Context;
+                HttpContext context = asyncRequest.Context;
 
-                if (deHandler.GetParam(bh.StringTable.agj(4364)) != null)
+                if (asyncRequest.GetParam(bh.StringTable.agj(4364)) != null)
                 {
                     ProcessUploadedFiles(id, ref context);
                     return;
@@ -1343,10 +1343,10 @@ namespace ClientSessions
                 {
                     return;
                 }
-                string domain = deHandler.GetParam(bh.StringTable.agj(4370));
+                string domain = asyncRequest.GetParam(bh.StringTable.agj(4370));
 
                 if (module != bh.StringTable.agj(4378)
-                    && !IxriLin.Comet.CometSettings.CrossDomain && deHandler.GetParam(bh.StringTable.agj(4396)) == null)
+                    && !IxriLin.Comet.CometSettings.CrossDomain && asyncRequest.GetParam(bh.StringTable.agj(4396)) == null)
                 {
                     if (domain == null || context.Request.ServerVariables[bh.StringTable.agj(4406)] == null)
                     {
@@ -1360,67 +1360,67 @@ namespace ClientSessions
             }
             else
             {
-                module = deHandler.Reply;
+                module = asyncRequest.Reply;
             }
 
 
             if (IxriLin.Comet.CometSettings.LogClientScripts)
             {
-                ClientLogging.ScriptLogger.AddLogEntry(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4478) + module);
+                ClientLogging.ScriptLogger.AddLogEntry(asyncRequest.GetChannel(), asyncRequest.Kind, bh.StringTable.agj(4478) + module);
             }
 
             bool nn;
             bool mcc;
 
-            if (!deHandler.IsRelayed)
+            if (!asyncRequest.IsRelayed)
             {
                 nn = false;
                 mcc = false;
 
-                if (!TryLoadClientStatus(ref deHandler, ref nn, ref mcc))
+                if (!TryLoadClientStatus(ref asyncRequest, ref nn, ref mcc))
                 {
                     if (IxriLin.Comet.CometSettings.LogClientScripts)
                     {
-                        ClientLogging.ScriptLogger.AddLogEntry(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4500));
+                        ClientLogging.ScriptLogger.AddLogEntry(asyncRequest.GetChannel(), asyncRequest.Kind, bh.StringTable.agj(4500));
                     }
-                    TryRefreshClient(deHandler.GetChannel(), deHandler.Kind);
-                    ClientWriter.ResponseWriter.WriteScript(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4614), ref deHandler);
+                    TryRefreshClient(asyncRequest.GetChannel(), asyncRequest.Kind);
+                    ClientWriter.ResponseWriter.WriteScript(asyncRequest.GetChannel(), asyncRequest.Kind, bh.StringTable.agj(4614), ref asyncRequest);
                     return;
                 }
             }
 
-            deHandler.IsFlushed = ShouldUseChunkedMode(ref deHandler);
+            asyncRequest.IsFlushed = ShouldUseChunkedMode(ref asyncRequest);
 
-            ClientWriter.ResponseWriter.QueueResponse(ref deHandler, ref module);
+            ClientWriter.ResponseWriter.QueueResponse(ref asyncRequest, ref module);
 
 
-            if (module.IndexOf(deHandler.GetChannel() + bh.StringTable.agj(4692)) >= 0)
+            if (module.IndexOf(asyncRequest.GetChannel() + bh.StringTable.agj(4692)) >= 0)
             {
                 if (IxriLin.Comet.CometSettings.LogClientScripts)
                 {
-                    ClientLogging.ScriptLogger.AddLogEntry(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4710));
+                    ClientLogging.ScriptLogger.AddLogEntry(asyncRequest.GetChannel(), asyncRequest.Kind, bh.StringTable.agj(4710));
                 }
-                ClientWriter.ResponseWriter.WriteScript(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(4962), ref deHandler);
+                ClientWriter.ResponseWriter.WriteScript(asyncRequest.GetChannel(), asyncRequest.Kind, bh.StringTable.agj(4962), ref asyncRequest);
                 return;
             }
 
-            if (IxriLin.Comet.CometSettings.sleepMode && !deHandler.IsRelayed)
+            if (IxriLin.Comet.CometSettings.sleepMode && !asyncRequest.IsRelayed)
             {
-                bool isunplugPinned = false;
-                object unplug = CacheManagement.CacheManager.Caches[deHandler.ChannelId][deHandler.GetChannel() + bh.StringTable.agj(5048) + deHandler.Kind + bh.StringTable.agj(5054)];
+                bool unplugged = false;
+                object unplug = CacheManagement.CacheManager.Caches[asyncRequest.ChannelId][asyncRequest.GetChannel() + bh.StringTable.agj(5048) + asyncRequest.Kind + bh.StringTable.agj(5054)];
                 if (unplug != null && Convert.ToBoolean(unplug))
                 {
-                    isunplugPinned = true;
+                    unplugged = true;
                 }
-                if (!isunplugPinned)
+                if (!unplugged)
                 {
-                    CacheManagement.CacheManager.Caches[deHandler.ChannelId][deHandler.GetChannel() + bh.StringTable.agj(5096) + deHandler.Kind + bh.StringTable.agj(5102)] = true;
+                    CacheManagement.CacheManager.Caches[asyncRequest.ChannelId][asyncRequest.GetChannel() + bh.StringTable.agj(5096) + asyncRequest.Kind + bh.StringTable.agj(5102)] = true;
 
                     DateTime pauseStart = System.DateTime.Now;
                     DateTime isTimedOut = pauseStart.AddMilliseconds(IxriLin.Comet.CometSettings.ConnectionLostTimeout);
                     while (System.DateTime.Now < isTimedOut)
                     {
-                        if (deHandler.IsAlive)
+                        if (asyncRequest.IsAlive)
                             break;
                         System.Threading.Thread.Sleep(100);
                     }
@@ -1428,8 +1428,8 @@ namespace ClientSessions
                     System.Threading.Thread.Sleep(100);
                     ClientConnections.RouteResult repColl = ClientConnections.RouteResult.None;
                     string isSent = string.Empty;
-                    ClientConnections.ResolveClientResponse(ref deHandler, out repColl, true, 0, ref isSent);
-                    CacheManagement.CacheManager.Caches[deHandler.ChannelId][deHandler.GetChannel() + bh.StringTable.agj(5144) + deHandler.Kind + bh.StringTable.agj(5150)] = false;
+                    ClientConnections.ResolveClientResponse(ref asyncRequest, out repColl, true, 0, ref isSent);
+                    CacheManagement.CacheManager.Caches[asyncRequest.ChannelId][asyncRequest.GetChannel() + bh.StringTable.agj(5144) + asyncRequest.Kind + bh.StringTable.agj(5150)] = false;
                 }
             }
         }
@@ -1474,16 +1474,16 @@ namespace ClientSessions
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        internal static bool TryLoadClientStatus(ref AsyncRequests.CometAsyncResult deHandler, ref bool isNewConnection, ref bool connectionRePinned)
+        internal static bool TryLoadClientStatus(ref AsyncRequests.CometAsyncResult asyncRequest, ref bool isNewConnection, ref bool connectionRePinned)
         {
             connectionRePinned = false;
             bool nc = false;
 
             IxriLin.Comet.ClientCodeStatus ccs;
 
-            lock (Registries.BufferRegistry.ClientStatuses[deHandler.ChannelId])
+            lock (Registries.BufferRegistry.ClientStatuses[asyncRequest.ChannelId])
             {
-                Registries.BufferRegistry.ClientStatuses[deHandler.ChannelId].TryGetValue(deHandler.GetChannel(), out ccs);
+                Registries.BufferRegistry.ClientStatuses[asyncRequest.ChannelId].TryGetValue(asyncRequest.GetChannel(), out ccs);
             }
 
             if (ccs != null)
@@ -1493,11 +1493,11 @@ namespace ClientSessions
                     isNewConnection = ccs.NewConnection;
                     if (!isNewConnection)
                     {
-                        isNewConnection = !ccs.uniqueIds.ContainsKey(deHandler.Kind);
+                        isNewConnection = !ccs.uniqueIds.ContainsKey(asyncRequest.Kind);
                     }
                     if (isNewConnection)
                     {
-                        if (!string.IsNullOrEmpty(deHandler.Topic))
+                        if (!string.IsNullOrEmpty(asyncRequest.Topic))
                         {
                             nc = true;
                         }
@@ -1505,25 +1505,25 @@ namespace ClientSessions
                     }
                 }
 
-                if (!string.IsNullOrEmpty(deHandler.Topic))
+                if (!string.IsNullOrEmpty(asyncRequest.Topic))
                 {
-                    ccs.SessionId = deHandler.Topic;
+                    ccs.SessionId = asyncRequest.Topic;
                 }
             }
 
-            if (nc && deHandler.Topic != null)
+            if (nc && asyncRequest.Topic != null)
             {
-                Int32 i = BucketIndexing.CacheBuckets.ComputeBucket(deHandler.Topic);
+                Int32 i = BucketIndexing.CacheBuckets.ComputeBucket(asyncRequest.Topic);
 
                 lock (Registries.BufferRegistry.SessionClientIdPrimaryKeys[i])
                 {
-                    if (!Registries.BufferRegistry.SessionClientIdPrimaryKeys[i].ContainsKey(deHandler.Topic))
+                    if (!Registries.BufferRegistry.SessionClientIdPrimaryKeys[i].ContainsKey(asyncRequest.Topic))
                     {
-                        Registries.BufferRegistry.SessionClientIdPrimaryKeys[i].Add(deHandler.Topic, new Dictionary<string, bool>());
+                        Registries.BufferRegistry.SessionClientIdPrimaryKeys[i].Add(asyncRequest.Topic, new Dictionary<string, bool>());
                     }
-                    if (!Registries.BufferRegistry.SessionClientIdPrimaryKeys[i][deHandler.Topic].ContainsKey(deHandler.GetChannel()))
+                    if (!Registries.BufferRegistry.SessionClientIdPrimaryKeys[i][asyncRequest.Topic].ContainsKey(asyncRequest.GetChannel()))
                     {
-                        Registries.BufferRegistry.SessionClientIdPrimaryKeys[i][deHandler.Topic].Add(deHandler.GetChannel(), true);
+                        Registries.BufferRegistry.SessionClientIdPrimaryKeys[i][asyncRequest.Topic].Add(asyncRequest.GetChannel(), true);
                     }
                 }
             }
@@ -1531,9 +1531,9 @@ namespace ClientSessions
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        internal static bool ShouldUseChunkedMode(ref AsyncRequests.CometAsyncResult deHandler)
+        internal static bool ShouldUseChunkedMode(ref AsyncRequests.CometAsyncResult asyncRequest)
         {
-            if (deHandler.CometRequest != null)
+            if (asyncRequest.CometRequest != null)
                 return true;
 
             bool isPost = false;
@@ -1541,8 +1541,8 @@ namespace ClientSessions
             bool urlManipulationSupport = true;
             try
             {
-                isPost = deHandler.Context.Request.RequestType.ToLower() == bh.StringTable.agj(5248);
-                string userAgent = deHandler.Context.Request.UserAgent;
+                isPost = asyncRequest.Context.Request.RequestType.ToLower() == bh.StringTable.agj(5248);
+                string userAgent = asyncRequest.Context.Request.UserAgent;
                 if (String.IsNullOrEmpty(userAgent))
                 {
                     userAgent = "";
@@ -1562,19 +1562,19 @@ namespace ClientSessions
 
             bool retVal = false;
 
-            if (!urlManipulationSupport && !isPost && !deHandler.IsPosted && !IxriLin.Comet.CometSettings.sleepMode)
+            if (!urlManipulationSupport && !isPost && !asyncRequest.IsPosted && !IxriLin.Comet.CometSettings.sleepMode)
             {
                 retVal = IxriLin.Comet.CometSettings.ChunkedMode;
             }
 
-            if (deHandler.Topic == null)
+            if (asyncRequest.Topic == null)
             {
-                deHandler.Topic = "";
-                if (deHandler.Context != null && deHandler.Context.Session != null)
+                asyncRequest.Topic = "";
+                if (asyncRequest.Context != null && asyncRequest.Context.Session != null)
                 {
                     try
                     {
-                        deHandler.Topic = deHandler.Context.Session.SessionID;
+                        asyncRequest.Topic = asyncRequest.Context.Session.SessionID;
                     }
                     catch (Exception)
                     {
@@ -1585,10 +1585,10 @@ namespace ClientSessions
             return retVal;
         }
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        internal static bool QueueClientRequest(ref AsyncRequests.CometAsyncResult deHandler, bool bufferBackup, bool manualPush = false)
+        internal static bool QueueClientRequest(ref AsyncRequests.CometAsyncResult asyncRequest, bool bufferBackup, bool manualPush = false)
         {
 
-            string clientId = deHandler.GetChannel();
+            string clientId = asyncRequest.GetChannel();
 
             bool retVal = false;
 
@@ -1600,35 +1600,35 @@ namespace ClientSessions
 
             if (!manualPush)
             {
-                deHandler.IsFlushed = ShouldUseChunkedMode(ref deHandler);
+                asyncRequest.IsFlushed = ShouldUseChunkedMode(ref asyncRequest);
             }
 
-            if (!TryLoadClientStatus(ref deHandler, ref specialCase, ref connectionRePinned))
+            if (!TryLoadClientStatus(ref asyncRequest, ref specialCase, ref connectionRePinned))
             {
                 if (IxriLin.Comet.CometSettings.LogClientScripts)
                 {
-                    ClientLogging.ScriptLogger.AddLogEntry(deHandler.GetChannel(), deHandler.Kind, bh.StringTable.agj(5302));
+                    ClientLogging.ScriptLogger.AddLogEntry(asyncRequest.GetChannel(), asyncRequest.Kind, bh.StringTable.agj(5302));
                 }
                 if (!manualPush)
                 {
-                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(5498), null, ref deHandler);
+                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(5498), null, ref asyncRequest);
                 }
                 retVal = true;
             }
             else
             {
-                string kma = deHandler.GetParam(bh.StringTable.agj(5634));
+                string kma = asyncRequest.GetParam(bh.StringTable.agj(5634));
                 if (specialCase || kma != null)
                 {
-                    string msg = bh.StringTable.agj(5644) + deHandler.Kind + bh.StringTable.agj(5720);
+                    string msg = bh.StringTable.agj(5644) + asyncRequest.Kind + bh.StringTable.agj(5720);
                     if (!manualPush)
                     {
-                        string nm = (string)msg.Clone();
+                        string plain = msg;
                         if (IxriLin.Comet.CometSettings.base64EncryptedTransfers)
                         {
-                            msg = Codec.CometScriptBuilder.TransformScriptString("", nm, false);
+                            msg = Codec.CometScriptBuilder.TransformScriptString("", plain, false);
                         }
-                        ClientWriter.ResponseWriter.TryWriteResponse(msg, nm, ref deHandler);
+                        ClientWriter.ResponseWriter.TryWriteResponse(msg, plain, ref asyncRequest);
                     }
                     isFileUpload = true;
                     retVal = true;
@@ -1637,143 +1637,143 @@ namespace ClientSessions
 
             if (retVal)
             {
-                deHandler.Complete();
+                asyncRequest.Complete();
                 return isFileUpload;
             }
 
             string eventMethod = null;
             if (!manualPush)
             {
-                eventMethod = deHandler.GetParam(bh.StringTable.agj(5760));
+                eventMethod = asyncRequest.GetParam(bh.StringTable.agj(5760));
             }
 
             if (!string.IsNullOrEmpty(eventMethod) && eventMethod == bh.StringTable.agj(5768))
             {
-                UnregisterClient(clientId, deHandler.Kind);
-                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(5774), null, ref deHandler);
-                deHandler.Complete();
+                UnregisterClient(clientId, asyncRequest.Kind);
+                ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(5774), null, ref asyncRequest);
+                asyncRequest.Complete();
                 return false;
             }
 
             Workers.WorkerPool.Start();
-            lock (Registries.BufferRegistry.NewListeners[deHandler.ChannelId])
+            lock (Registries.BufferRegistry.NewListeners[asyncRequest.ChannelId])
             {
-                if (!Registries.BufferRegistry.NewListeners[deHandler.ChannelId].ContainsKey(clientId))
+                if (!Registries.BufferRegistry.NewListeners[asyncRequest.ChannelId].ContainsKey(clientId))
                 {
-                    Registries.BufferRegistry.NewListeners[deHandler.ChannelId].Add(clientId, new List<AsyncRequests.CometAsyncResult>());
+                    Registries.BufferRegistry.NewListeners[asyncRequest.ChannelId].Add(clientId, new List<AsyncRequests.CometAsyncResult>());
                 }
-                Registries.BufferRegistry.NewListeners[deHandler.ChannelId][clientId].Add(deHandler);
+                Registries.BufferRegistry.NewListeners[asyncRequest.ChannelId][clientId].Add(asyncRequest);
             }
 
             if (!manualPush && !bufferBackup)
             {
-                deHandler.WaitForCompletion();
+                asyncRequest.WaitForCompletion();
             }
 
             return true;
         }
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        internal static void ResolveClientResponse(ref AsyncRequests.CometAsyncResult deHandler, out ClientConnections.RouteResult responseCollectionStatus, bool waitLogic, Int32 retryCount, ref string nr)
+        internal static void ResolveClientResponse(ref AsyncRequests.CometAsyncResult asyncRequest, out ClientConnections.RouteResult responseCollectionStatus, bool waitLogic, Int32 retryCount, ref string pending)
         {
-            if (deHandler.Separator == null && !deHandler.Context.Response.IsClientConnected)
+            if (asyncRequest.Separator == null && !asyncRequest.Context.Response.IsClientConnected)
             {
                 responseCollectionStatus = ClientConnections.RouteResult.None;
-                Workers.WorkerPool.LogMessage(bh.StringTable.agj(5910) + deHandler.GetChannel() + bh.StringTable.agj(5928));
+                Workers.WorkerPool.LogMessage(bh.StringTable.agj(5910) + asyncRequest.GetChannel() + bh.StringTable.agj(5928));
                 return;
             }
 
             string response;
 
-            bool ooooo = false;
+            bool overflow = false;
 
-            bool ft = retryCount == 0;
-            if (deHandler.IsPosted)
+            bool remove = retryCount == 0;
+            if (asyncRequest.IsPosted)
             {
-                ft = true;
+                remove = true;
             }
 
-            if (OutputBuffers.OutputBufferStore.ReadAndConsume(ref deHandler, out response, ft, ref ooooo))
+            if (OutputBuffers.OutputBufferStore.ReadAndConsume(ref asyncRequest, out response, remove, ref overflow))
             {
-                if (response.Length > 0 || nr != string.Empty)
+                if (response.Length > 0 || pending != string.Empty)
                 {
-                    response = response + bh.StringTable.agj(6008) + nr;
+                    response = response + bh.StringTable.agj(6008) + pending;
 
-                    bool gpcc = false;
+                    bool suffixAdded = false;
 
                     if (!IxriLin.Comet.CometSettings.sleepMode)
                     {
-                        if (!deHandler.IsFlushed || ooooo)
+                        if (!asyncRequest.IsFlushed || overflow)
                         {
                             response += bh.StringTable.agj(6014);
-                            gpcc = true;
+                            suffixAdded = true;
                         }
                     }
 
-                    if (!deHandler.IsFlushed || ooooo)
+                    if (!asyncRequest.IsFlushed || overflow)
                     {
                         responseCollectionStatus = ClientConnections.RouteResult.Answered;
-                        Workers.WorkerPool.LogMessage(bh.StringTable.agj(6052) + deHandler.GetChannel() + bh.StringTable.agj(6070));
+                        Workers.WorkerPool.LogMessage(bh.StringTable.agj(6052) + asyncRequest.GetChannel() + bh.StringTable.agj(6070));
                     }
                     else
                     {
                         responseCollectionStatus = ClientConnections.RouteResult.Undefined;
                     }
 
-                    if (!gpcc)
+                    if (!suffixAdded)
                     {
-                        if (deHandler.IsExpired() || responseCollectionStatus == ClientConnections.RouteResult.Answered)
+                        if (asyncRequest.IsExpired() || responseCollectionStatus == ClientConnections.RouteResult.Answered)
                         {
                             responseCollectionStatus = ClientConnections.RouteResult.Answered;
                             response += bh.StringTable.agj(6140);
                         }
                     }
 
-                    if (deHandler.Separator == null)
+                    if (asyncRequest.Separator == null)
                     {
-                        string msg = Codec.CometScriptBuilder.TransformScriptString(deHandler.Kind, response, false);
-                        ClientWriter.ResponseWriter.TryWriteResponse(msg, response, ref deHandler);
+                        string msg = Codec.CometScriptBuilder.TransformScriptString(asyncRequest.Kind, response, false);
+                        ClientWriter.ResponseWriter.TryWriteResponse(msg, response, ref asyncRequest);
                     }
                     return;
                 }
             }
-            bool isntcond = true;
+            bool clientConnected = true;
 
-            if (deHandler.Context != null)
+            if (asyncRequest.Context != null)
             {
-                isntcond = deHandler.Context.Response.IsClientConnected;
+                clientConnected = asyncRequest.Context.Response.IsClientConnected;
             }
 
 
-            if (response == null || !isntcond)
+            if (response == null || !clientConnected)
             {
                 responseCollectionStatus = ClientConnections.RouteResult.None;
-                if (isntcond && deHandler.Separator == null && TryRefreshClient(deHandler.GetChannel(), deHandler.Kind))
+                if (clientConnected && asyncRequest.Separator == null && TryRefreshClient(asyncRequest.GetChannel(), asyncRequest.Kind))
                 {
-                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(6178), null, ref deHandler);
+                    ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(6178), null, ref asyncRequest);
                 }
-                Workers.WorkerPool.LogMessage(bh.StringTable.agj(6258) + deHandler.GetChannel() + bh.StringTable.agj(6276));
+                Workers.WorkerPool.LogMessage(bh.StringTable.agj(6258) + asyncRequest.GetChannel() + bh.StringTable.agj(6276));
                 return;
             }
 
 
-            if (deHandler.IsExpired() || IxriLin.Comet.CometSettings.sleepMode || ooooo)
+            if (asyncRequest.IsExpired() || IxriLin.Comet.CometSettings.sleepMode || overflow)
             {
-                if (!waitLogic || ooooo)
+                if (!waitLogic || overflow)
                 {
                     responseCollectionStatus = ClientConnections.RouteResult.Answered;
-                    Workers.WorkerPool.LogMessage(bh.StringTable.agj(6344) + deHandler.GetChannel() + bh.StringTable.agj(6362));
+                    Workers.WorkerPool.LogMessage(bh.StringTable.agj(6344) + asyncRequest.GetChannel() + bh.StringTable.agj(6362));
                 }
                 else
                 {
                     responseCollectionStatus = ClientConnections.RouteResult.Undefined;
                 }
 
-                if (!IxriLin.Comet.CometSettings.sleepMode || ooooo)
+                if (!IxriLin.Comet.CometSettings.sleepMode || overflow)
                 {
-                    if (deHandler.Separator == null)
+                    if (asyncRequest.Separator == null)
                     {
-                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(6438), null, ref deHandler);
-                        Workers.WorkerPool.LogMessage(bh.StringTable.agj(6474) + deHandler.GetChannel() + bh.StringTable.agj(6492));
+                        ClientWriter.ResponseWriter.TryWriteResponse(bh.StringTable.agj(6438), null, ref asyncRequest);
+                        Workers.WorkerPool.LogMessage(bh.StringTable.agj(6474) + asyncRequest.GetChannel() + bh.StringTable.agj(6492));
                     }
                 }
             }
@@ -1825,22 +1825,22 @@ namespace ClientSessions
             htmlGenericControl.Style[HtmlTextWriterStyle.Padding] = bh.StringTable.agj(6762);
 
             // Hidden Msgs
-            HtmlGenericControl htmlGenericControl1 = new HtmlGenericControl(bh.StringTable.agj(6772));
-            htmlGenericControl1.InnerHtml = bh.StringTable.agj(6788);
-            htmlGenericControl1.InnerHtml += bh.StringTable.agj(6856);
-            htmlGenericControl1.InnerHtml += bh.StringTable.agj(6960);
+            HtmlGenericControl hiddenMessages = new HtmlGenericControl(bh.StringTable.agj(6772));
+            hiddenMessages.InnerHtml = bh.StringTable.agj(6788);
+            hiddenMessages.InnerHtml += bh.StringTable.agj(6856);
+            hiddenMessages.InnerHtml += bh.StringTable.agj(6960);
 
 
             // form
-            HtmlForm htmlEffect = new HtmlForm();
-            htmlEffect.Name = bh.StringTable.agj(7076);
-            htmlEffect.ID = bh.StringTable.agj(7100);
-            htmlEffect.Method = bh.StringTable.agj(7124);
-            htmlEffect.Enctype = bh.StringTable.agj(7136);
-            HtmlInputHidden hih1 = new HtmlInputHidden();
-            hih1.Name = bh.StringTable.agj(7178);
-            hih1.ID = bh.StringTable.agj(7184);
-            hih1.Value = data;
+            HtmlForm form = new HtmlForm();
+            form.Name = bh.StringTable.agj(7076);
+            form.ID = bh.StringTable.agj(7100);
+            form.Method = bh.StringTable.agj(7124);
+            form.Enctype = bh.StringTable.agj(7136);
+            HtmlInputHidden hiddenInput = new HtmlInputHidden();
+            hiddenInput.Name = bh.StringTable.agj(7178);
+            hiddenInput.ID = bh.StringTable.agj(7184);
+            hiddenInput.Value = data;
             HtmlInputFile hfile = new HtmlInputFile();
             hfile.Name = bh.StringTable.agj(7190);
             hfile.ID = bh.StringTable.agj(7214);
@@ -1848,10 +1848,10 @@ namespace ClientSessions
             hfile.Style[HtmlTextWriterStyle.Height] = (h - 2).ToString() + bh.StringTable.agj(7246);
             try
             {
-                htmlEffect.Controls.Add(hfile);
-                htmlEffect.Controls.Add(hih1);
-                htmlGenericControl.Controls.Add(htmlEffect);
-                htmlGenericControl.Controls.Add(htmlGenericControl1);
+                form.Controls.Add(hfile);
+                form.Controls.Add(hiddenInput);
+                htmlGenericControl.Controls.Add(form);
+                htmlGenericControl.Controls.Add(hiddenMessages);
                 page.Controls.Add(htmlGenericControl);
 
             }

@@ -111,8 +111,8 @@ namespace CometServer
 								LocalDataStoreSlot session = Thread.GetNamedDataSlot(bh.StringTable.agj(23046));
 								Thread.SetData(session, request.Session);
 
-								LocalDataStoreSlot canal = Thread.GetNamedDataSlot(bh.StringTable.agj(23064));
-								Thread.SetData(canal, request.Topic);
+								LocalDataStoreSlot topicSlot = Thread.GetNamedDataSlot(bh.StringTable.agj(23064));
+								Thread.SetData(topicSlot, request.Topic);
 
 								ClientSessions.ClientConnections.ProcessClientRequest(request.SessionKey, ref request);
 								string strongName = request.GetChannel();
@@ -156,8 +156,8 @@ namespace CometServer
 									LocalDataStoreSlot session = Thread.GetNamedDataSlot(bh.StringTable.agj(23104));
 									Thread.SetData(session, request.Session);
 
-									LocalDataStoreSlot canal = Thread.GetNamedDataSlot(bh.StringTable.agj(23122));
-									Thread.SetData(canal, request.Topic);
+									LocalDataStoreSlot topicSlot = Thread.GetNamedDataSlot(bh.StringTable.agj(23122));
+									Thread.SetData(topicSlot, request.Topic);
 									string sn = request.GetChannel();
 									DispatchScript(ref sn, ref not, request.Kind);
 								}

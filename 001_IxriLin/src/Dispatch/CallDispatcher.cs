@@ -148,7 +148,7 @@ namespace Dispatch
                     string sParams = mResults[i].Groups["params"].Value.Trim();
 
                     object instance = null;
-                    bool gaudyOverException = false;
+                    bool thrownByDispatcher = false;
 
                     try
                     {
@@ -161,7 +161,7 @@ namespace Dispatch
                         }
                         catch (Exception e)
                         {
-                            gaudyOverException = true;
+                            thrownByDispatcher = true;
                             throw new Exception(method + ": " + e.Message);
                         }
 
@@ -180,7 +180,7 @@ namespace Dispatch
 
                         if (instance == null)
                         {
-                            gaudyOverException = true;
+                            thrownByDispatcher = true;
                             throw new Exception("Client side has no a valid object instance. Callee: " + method);
                         }
 
@@ -189,7 +189,7 @@ namespace Dispatch
 
                         if (rMethod == null)
                         {
-                            gaudyOverException = true;
+                            thrownByDispatcher = true;
                             throw new Exception("Remote action does not exists in this instance: " + method);
                         }
 
@@ -200,7 +200,7 @@ namespace Dispatch
                     catch ( Exception e)
                     {
                         Exception baseEx;
-                        if(!gaudyOverException)
+                        if(!thrownByDispatcher)
                         {
                             baseEx = e.InnerException;
                             if(baseEx != null )

@@ -99,7 +99,7 @@ namespace IxriLin
             if (t.IsEnum) throw new Exception("JSON does not support Enum parsing by default");
 
             // numbers
-            bool i_int = (t == typeof(double) || t == typeof(byte) || t == typeof(int)
+            bool isNumber = (t == typeof(double) || t == typeof(byte) || t == typeof(int)
                 || t == typeof(decimal) || t == typeof(long) || t == typeof(short)
                 || t == typeof(float));
 
@@ -118,7 +118,7 @@ namespace IxriLin
             }
 
             // parse int
-            else if (i_int)
+            else if (isNumber)
             {
                 // int
                 val = Convert.ToString(o, CultureInfo.InvariantCulture).Replace("False", "false");

@@ -367,7 +367,7 @@ namespace IxriLin.Comet
 			try
 			{
 				int mod = CacheBuckets.GetBucketIndex(clientId);
-				object strgObject = null;
+				object storedObject = null;
                 
 				bool Lock = false;
 				try
@@ -377,14 +377,14 @@ namespace IxriLin.Comet
 					// the lock is released, and any other value is cast directly.
 					if (CacheManager.Caches[mod].ContainsKey(clientId + Variables.ClientObjectSeparator + objectClientName))
 					{
-						strgObject = CacheManager.Caches[mod][clientId + Variables.ClientObjectSeparator + objectClientName];
-						if (strgObject is PBox)
+						storedObject = CacheManager.Caches[mod][clientId + Variables.ClientObjectSeparator + objectClientName];
+						if (storedObject is PBox)
 						{
-							strgObject = (PBox)CacheManager.Caches[mod][clientId + Variables.ClientObjectSeparator + objectClientName];
+							storedObject = (PBox)CacheManager.Caches[mod][clientId + Variables.ClientObjectSeparator + objectClientName];
 						}
 						else
 						{
-							clientObject = (T)strgObject;
+							clientObject = (T)storedObject;
 							return;
 						}
 					}
@@ -394,13 +394,13 @@ namespace IxriLin.Comet
 					if (Lock) Monitor.Exit(CacheManager.Caches[mod]);
 				}
 				
-				if (strgObject == null)
+				if (storedObject == null)
 				{
 					clientObject = default(T);
 				}
 				else
 				{
-					clientObject = (T)((PBox)strgObject).StoredObject;
+					clientObject = (T)((PBox)storedObject).StoredObject;
 				}
                 
 			}
@@ -447,17 +447,17 @@ namespace IxriLin.Comet
                 obj = CacheManager.Caches[mod][clientId + Variables.ClientObjectSeparator + dataKey];
                 if (obj != null)
                 {
-                    bool Lock2 = false;
+                    bool lockTaken = false;
                     try
                     {
                         // Each object is locked while it is added, so a writer holding that
                         // object's lock is waited for.
-                        Monitor.Enter(synLock = obj, ref Lock2);
+                        Monitor.Enter(synLock = obj, ref lockTaken);
                         clientObjects.Add(obj);
                     }
                     finally
                     {
-                        if (Lock2) Monitor.Exit(synLock);
+                        if (lockTaken) Monitor.Exit(synLock);
                     }
                 }
 			}

@@ -556,16 +556,16 @@ namespace IxriLin.Comet
 								}
 								else
 								{
-									MemoryStream msall = new MemoryStream();
-									GZipStream zip = new GZipStream(msall, CompressionMode.Compress);
+									MemoryStream compressed = new MemoryStream();
+									GZipStream zip = new GZipStream(compressed, CompressionMode.Compress);
 									zip.Write(file, 0, file.Length);
 									zip.Flush();
 									// Closing the gzip stream writes its trailer; the bytes are
 									// read afterwards so the output is complete. ToArray still
 									// works on the closed MemoryStream.
 									zip.Close();
-									file = msall.ToArray();
-									msall.Close();
+									file = compressed.ToArray();
+									compressed.Close();
 
 									ClientConnections.BinaryCache.Add(specialName + "gzip", file);
 								}
@@ -597,15 +597,15 @@ namespace IxriLin.Comet
 								}
 								else
 								{
-									MemoryStream msall = new MemoryStream();
-									DeflateStream zip = new DeflateStream(msall, CompressionMode.Compress);
+									MemoryStream compressed = new MemoryStream();
+									DeflateStream zip = new DeflateStream(compressed, CompressionMode.Compress);
 									zip.Write(file, 0, file.Length);
 									zip.Flush();
 									// As with gzip, the deflate stream must be closed before
 									// reading so the final block is written.
 									zip.Close();
-									file = msall.ToArray();
-									msall.Close();
+									file = compressed.ToArray();
+									compressed.Close();
 
 									ClientConnections.BinaryCache.Add(specialName + "deflate", file);
 								}
