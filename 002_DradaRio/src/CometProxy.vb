@@ -67,7 +67,7 @@ Public Class CometProxy
             End If
 
             If mSend = True Then
-                gURL = mFields(3).ToString
+                gURL = mFields(3)
                 gLabelText = mFields(1)
                 gLinkText = mFields(2)
                 ' Default sound; type 8 overrides it before its pop-up.

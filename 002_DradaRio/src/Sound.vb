@@ -35,7 +35,7 @@ Public Class Sound
         Dim wavStream As System.IO.Stream
         ' The resource name is the assembly name plus the file name, e.g. assembly "Chat" gives
         ' "Chat.notification.wav".
-        Dim strNamespace As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name.ToString
+        Dim strNamespace As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
         asm = System.Reflection.Assembly.GetExecutingAssembly()
         wavStream = asm.GetManifestResourceStream(strNamespace & ".notification.wav")
         sndPlayer = New System.Media.SoundPlayer(wavStream)
@@ -44,7 +44,7 @@ Public Class Sound
     Public Sub PlayWaveResource(ByVal wav As String)
         Try
             Dim strStream As System.IO.Stream
-            Dim strNamespace As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name.ToString
+            Dim strNamespace As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
             strStream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(strNamespace & "." & wav)
             ' A missing resource returns quietly and logs nothing.
             If strStream Is Nothing Then Return
