@@ -1426,9 +1426,9 @@ namespace ClientSessions
                     }
 
                     System.Threading.Thread.Sleep(100);
-                    ClientConnections.RouteResult repColl = ClientConnections.RouteResult.None;
+                    ClientConnections.RouteResult routeResult = ClientConnections.RouteResult.None;
                     string isSent = string.Empty;
-                    ClientConnections.ResolveClientResponse(ref asyncRequest, out repColl, true, 0, ref isSent);
+                    ClientConnections.ResolveClientResponse(ref asyncRequest, out routeResult, true, 0, ref isSent);
                     CacheManagement.CacheManager.Caches[asyncRequest.ChannelId][asyncRequest.GetChannel() + bh.StringTable.agj(5144) + asyncRequest.Kind + bh.StringTable.agj(5150)] = false;
                 }
             }
