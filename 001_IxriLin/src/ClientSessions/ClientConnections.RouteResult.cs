@@ -3,7 +3,8 @@ namespace ClientSessions
     internal static partial class ClientConnections
     {
         /// <summary>
-        /// How a listener was answered; Unknown before any answer.
+        /// How a listener was answered: Answered, Undefined (keep waiting) or None (nothing to
+        /// deliver); Unknown before any answer.
         /// </summary>
         internal enum RouteResult
         {
